@@ -1,6 +1,6 @@
 Partial Module Common
 
-Public Function ParseString(ByRef InputStr As String, ByVal Separator, _
+Public Function ParseString(ByRef InputStr As String, ByVal Separator As Object, _
        ByRef NoEntries As Integer, Optional ByRef TrimValues As Boolean = True) _
        As String()
 
@@ -129,7 +129,7 @@ NextIteration:
 End Function
 
 
-Public Function ReplaceString(ByRef InputStr As String, Find, ReplaceWith) As String
+Public Function ReplaceString(ByRef InputStr As String, Find As Object, ReplaceWith As Object) As String
 
 '   Loops thru the input string and replaces entries in the Find parameter
 '   with entries in the ReplaceWith parameter.  NOTE that this routine makes
@@ -187,11 +187,11 @@ Public Enum CompareOptions
       CommaSeparatedHeirarchy = 2
    End Enum
 
-Public Sub QuickSort(ByRef SortArray, ByVal First As Integer, ByVal _
-      Last As Integer, Optional ByRef SortAscending = True, Optional _
+Public Sub QuickSort(ByRef SortArray As Object, ByVal First As Integer, ByVal _
+      Last As Integer, Optional ByRef SortAscending As Object = True, Optional _
        ByRef CompareMethod As CompareOptions = CompareOptions.LongThenString, _
-       Optional ByRef SecondArray = Nothing, Optional ByRef ThirdArray = Nothing, _
-       Optional ByRef FourthArray = Nothing, Optional ByRef FifthArray = Nothing, _
+       Optional ByRef SecondArray As Object = Nothing, Optional ByRef ThirdArray As Object = Nothing, _
+       Optional ByRef FourthArray As Object = Nothing, Optional ByRef FifthArray As Object = Nothing, _
        Optional ByRef SortIndexFor2D As Short = -1, Optional ByRef KeepIndexesTogether As Boolean = False)
 
 '   Purpose:
@@ -439,7 +439,7 @@ Err_Handler:
 
 End Sub
 
-Public Function CompareValues(ByVal Value1, ByVal Value2, _
+Public Function CompareValues(ByVal Value1 As Object, ByVal Value2 As Object, _
    ByRef CompareType As String, ByRef CompareMethod As CompareOptions)
 
 '   This routine can be used to compare two values using the following
@@ -568,7 +568,7 @@ ExitCompareHeirarchy:
        CompareValues = TempResult
    End Function
 
-Public Function BinarySearch(ByRef TestValue, ByRef LookupedArray, Optional _
+Public Function BinarySearch(ByRef TestValue As Object, ByRef LookupedArray As Object, Optional _
       ByVal CompareMethod As CompareOptions = CompareOptions.LongThenString, _
       Optional ByRef LookupIndexFor2D As Short = -1) As Integer
 

@@ -25,18 +25,7 @@ Module Expand
         Dim ts As String = Command()
         Dim ResultVar As Boolean
         Dim LicPath As String
-        Dim TxtLine As String
         Dim OpenDialog1 As OpenFileDialog
-        Dim NumLines As Long
-        Dim CurrentFmt As String
-
-        Dim FSO As New FSO2
-        Dim OrigFile As String
-        Dim TempFile As String
-        Dim LineNum As Long
-        Dim SI() As StreamReader
-
-        On Error GoTo ErrHandler
 
         OpenDialog1 = New OpenFileDialog
 
@@ -96,8 +85,28 @@ Module Expand
             End
         End If
 
+        ExpandFile(Command())
+    End Sub
+
+    ''' <summary>
+    ''' The work behind the license check: expands the file that CommandLine names.
+    ''' </summary>
+    Public Sub ExpandFile(ByVal CommandLine As String)
+        Dim ts As String
+        Dim TxtLine As String
+        Dim NumLines As Long
+        Dim CurrentFmt As String
+
+        Dim FSO As New FSO2
+        Dim OrigFile As String
+        Dim TempFile As String
+        Dim LineNum As Long
+        Dim SI() As StreamReader
+
+        On Error GoTo ErrHandler
+
         ' Parse Command line arguments
-        ts = Command().ToString.Trim.ToUpper
+        ts = CommandLine.ToString.Trim.ToUpper
         ' Quotes are removed and the whole remaining command line is taken as one file name, so a
         ' path with spaces needs no quoting. Upper-casing it does not change which file Windows
         ' opens.

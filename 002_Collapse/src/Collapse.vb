@@ -5,11 +5,10 @@ Module Collapse
     Public ErrorEncountered As Boolean
     Dim AppPath As String, HomePath As String
     Sub Main()
-        Dim SafeFSO As New FSO2, Arguement As String = ""
+        Dim Arguement As String = ""
         Dim OpenFile As OpenFileDialog
-        Dim IncludeFile As String, License As Boolean
+        Dim License As Boolean
         Dim my_title As String
-        On Error GoTo CleanUp
         OpenFile = New OpenFileDialog
         my_title = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "BRIRENEX\TARP\TARP.lic")
         If System.IO.File.Exists(my_title) Then
@@ -53,7 +52,16 @@ Module Collapse
             Console.WriteLine("Please contact Northwind Engineering at support@vendor.example for a license file")
             End
         End If
-        Arguement = Command.ToString.Trim.ToUpper
+        CollapseFile(Command())
+    End Sub
+    ''' <summary>
+    ''' The work behind the license check: collapses the file that CommandLine names.
+    ''' </summary>
+    Public Sub CollapseFile(ByVal CommandLine As String)
+        Dim SafeFSO As New FSO2, Arguement As String = ""
+        Dim IncludeFile As String
+        On Error GoTo CleanUp
+        Arguement = CommandLine.ToString.Trim.ToUpper
         Arguement = Arguement.Replace(Chr(34), "")
         If Arguement.Trim = "" Then
             Console.WriteLine("COLLAPSE.EXE")

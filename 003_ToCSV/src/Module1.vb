@@ -9,15 +9,9 @@ Module Module1
 
     Sub Main()
 
-        Dim FSO2 As New Common.FSO2
         Dim OD1 As New System.Windows.Forms.OpenFileDialog
-        Dim lngID As Long
-        Dim strLine As String
-        Dim j As Integer
-        Dim s As IO.StreamWriter
 
         Dim SourceCommandLine As String = Command()
-        Dim SourceParameter As String
         Dim LicensePassed As Boolean
         Dim LicenseFile As String
 
@@ -86,7 +80,23 @@ Module Module1
             End
         End If
 
-        SourceCommandLine = Command().ToString.Trim.ToUpper
+        ConvertFile(Command())
+    End Sub
+
+    ''' <summary>
+    ''' The work behind the license check: converts the output file that CommandLine names.
+    ''' </summary>
+    Public Sub ConvertFile(ByVal CommandLine As String)
+        Dim FSO2 As New Common.FSO2
+        Dim lngID As Long
+        Dim strLine As String
+        Dim j As Integer
+        Dim s As IO.StreamWriter
+
+        Dim SourceCommandLine As String
+        Dim SourceParameter As String
+
+        SourceCommandLine = CommandLine.ToString.Trim.ToUpper
 
 
         SourceCommandLine = SourceCommandLine.Replace("""", "")
