@@ -4,7 +4,7 @@ Partial Public Class ThermalModel
     ''' TextStream as needed. It adds one or more conductors to tmmConductors, keyed by submodel
     ''' prefix and number. CurrentComment becomes the preceding comment of the first conductor made.
     ''' </summary>
-    Sub GetConductor(ByVal InputStr As String, ByVal TextStream As tarpSession.StreamReaderPlus, Optional ByVal CurrentSubmodel As String = "", Optional ByVal CurrentComment As String = "")
+    Sub GetConductor(ByVal InputStr As String, ByVal TextStream As StreamReaderPlus, Optional ByVal CurrentSubmodel As String = "", Optional ByVal CurrentComment As String = "")
         ' Any runtime error jumps to ErrorHandler, such as a missing field, CInt on non-numeric
         ' text or a line that is too short. Conductors already added from this record stay in
         ' tmmConductors.

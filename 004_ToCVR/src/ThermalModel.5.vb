@@ -12,7 +12,7 @@ Partial Public Class ThermalModel
     ''' reported to the user, and to LogStream when it is open, rather than thrown.
     ''' </summary>
     Public Sub GetNode(ByVal InputStr As String, _
-           ByVal TextStream As tarpSession.StreamReaderPlus, _
+           ByVal TextStream As StreamReaderPlus, _
            Optional ByVal CurrentSubmodel As String = "", _
            Optional ByVal CurrentComment As String = "")
         'Receives command line and parses is for both single node definitions

@@ -11,7 +11,7 @@ Partial Public Class ThermalModel
     ''' </summary>
     Sub ReadModel(Optional ByVal ReadNodes As Boolean = True, Optional ByVal ReadConductors As Boolean = True, Optional ByVal ReadAll As Boolean = False, Optional ByVal FormOutput As Boolean = False, Optional ByVal Status As System.Windows.Forms.StatusBar = Nothing, Optional ByVal Progress As System.Windows.Forms.ProgressBar = Nothing)
         Dim FSO As New FSO2
-        Dim fstream As tarpSession.StreamReaderPlus
+        Dim fstream As StreamReaderPlus
         Dim InputStr As String
         Dim ReadStr As String
         Dim Header As String

@@ -31,7 +31,7 @@ Module ToCVR
     Public ValidLicense As Boolean
     Public BetaTest As Boolean = False
     Public SplashShown As Boolean
-    Public LogStream As tarpSession.StreamWriterPlus
+    Public LogStream As StreamWriterPlus
     Public BetaTesters() As String
     Public GUIGroupList() As String
     Public NodeList() As String

@@ -20,7 +20,7 @@ Partial Public Class tarpSession
             Private xlWeights(0, 0) As String
             Private xlSymbols(0, 0) As String
 
-            Public Sub ReadFromSession(ByRef SessionFile As tarpSession.StreamReaderPlus)
+            Public Sub ReadFromSession(ByRef SessionFile As StreamReaderPlus)
                 ' Any conversion failure, such as CByte on text or on a number outside 0 to 255,
                 ' jumps to the handler. The rest of the section is then left unread.
                 On Error GoTo ReadfromSessionErr
