@@ -274,6 +274,11 @@ ErrorHandler:
         CommaSeparatedHeirarchy
         NodePair
         Values
+        StringOnly
+        IgnoreCase
+        Binary
+        AbsoluteLongThenString
+        DoublePrecision
     End Enum
     Public Structure ini_info
         Public GeoMainDir As String

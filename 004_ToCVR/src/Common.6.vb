@@ -187,6 +187,29 @@ Partial Module Common
                 End If
 
                 Return CompareValues(Value1, Value2, CompareType, CompareOptions.LongThenString)
+            ElseIf CompareMethod = CompareOptions.AbsoluteLongThenString Then
+                ' As LongThenString on the names without a leading "-", so "-GL1" equals "GL1".
+                Return CompareValues(If(Value1, "").TrimStart("-"c), If(Value2, "").TrimStart("-"c), CompareType, CompareOptions.LongThenString)
+            Else
+                ' StringOnly and Binary compare character codes, IgnoreCase compares text without
+                ' case, and DoublePrecision compares two numbers as Double and anything else as
+                ' StringOnly does.
+                Dim CompareResult As Integer
+                If CompareMethod = CompareOptions.DoublePrecision AndAlso IsNumericPlus(Value1) AndAlso IsNumericPlus(Value2) Then
+                    CompareResult = CDbl(Value1).CompareTo(CDbl(Value2))
+                ElseIf CompareMethod = CompareOptions.IgnoreCase Then
+                    CompareResult = StrComp(Value1, Value2, Microsoft.VisualBasic.CompareMethod.Text)
+                Else
+                    CompareResult = StrComp(Value1, Value2, Microsoft.VisualBasic.CompareMethod.Binary)
+                End If
+                Select Case CompareType
+                    Case ">=", "GE" : Return CompareResult >= 0
+                    Case ">", "GT" : Return CompareResult > 0
+                    Case "<=", "LE" : Return CompareResult <= 0
+                    Case "<", "LT" : Return CompareResult < 0
+                    Case "=", "EQ" : Return CompareResult = 0
+                    Case "<>", "NE", "!=" : Return CompareResult <> 0
+                End Select
             End If
         End If
         Return CompareValues

@@ -273,6 +273,11 @@ Partial Module Common
             Filename = Path
         End Sub
 
+        Sub New(ByVal Path As String, ByVal Append As Boolean)
+            MyBase.New(Path, Append)
+            Filename = Path
+        End Sub
+
     End Class
 
 #End Region

@@ -1,6 +1,6 @@
 Option Strict Off
 Imports System.IO
-Imports tarpSession
+Imports ToCVR.tarpSession
 
 Partial Public Class ThermalModel
 

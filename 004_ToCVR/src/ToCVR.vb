@@ -69,42 +69,13 @@ Module ToCVR
     ''' sinks. The process ends with End.
     ''' </summary>
     Sub main()
-        ' These preferences are set before any data set is created or read.
-        tarpPreference.OptimizeDataStorage = 1
-        tarpPreference.MaxAllowableGroupLevel = 5
-        tarpPreference.CompressNonVaryingConds = 1
-
-        Dim TargetDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-        TargetDir = Path.Combine(TargetDir, "BRIRENEX")
-        TargetDir = Path.Combine(TargetDir, "COVeR")
-        If Directory.Exists(TargetDir) = False Then
-            Directory.CreateDirectory(TargetDir)
-        End If
-        TargetDir = Path.Combine(TargetDir, "TEMP")
-        If Directory.Exists(TargetDir) = False Then
-            Directory.CreateDirectory(TargetDir)
-        End If
-        ' The scratch directory holds the intermediate backload and sink files read back below.
-        COVeRScratchDirectory = TargetDir
-        HomePath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-        HomePath = Path.Combine(HomePath, "BRIRENEX")
-
-        Dim tempData As New tarpDataSet
-        Dim FSO As New FSO2
-        Dim SubNetNodes(), CompressList() As String
-        Dim cmdText, TempFile, BinaryFile, KHeatsFile, FileList, RadkFile, LicenseFile, SourceFormat As String
-        Dim OptimizeForMemory As Boolean
+        Dim cmdText, LicenseFile As String
         Dim ofSIGMA As New OpenFileDialog
         Dim ok As Boolean
         ' The whole command line is upper-cased and its quotes are removed. Paths containing
         ' spaces are recovered below by testing for an existing file.
         cmdText = Command().ToString.Trim.ToUpper
         cmdText = cmdText.Replace("""", "")
-        ' Adds a leading word so patterns like "* [-]N *", which need a space before the switch,
-        ' also match when the switch comes first.
-        If cmdText.ToUpper Like ("TOCVR*") = False Then
-            cmdText = "TOCVR " & cmdText
-        End If
         Console.WriteLine(cmdText)
         If True Then
             ' Has a valid license file been located.
@@ -166,6 +137,41 @@ Module ToCVR
             End
         End If
 
+        ConvertToCVR(Command())
+        End
+    End Sub
+
+    ''' <summary>
+    ''' The work behind the licence check: converts the files that CommandLine names.
+    ''' </summary>
+    Public Sub ConvertToCVR(ByVal CommandLine As String)
+        ' These preferences are set before any data set is created or read.
+        tarpPreference.OptimizeDataStorage = 1
+        tarpPreference.MaxAllowableGroupLevel = 5
+        tarpPreference.CompressNonVaryingConds = 1
+
+        Dim TargetDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        TargetDir = Path.Combine(TargetDir, "BRIRENEX")
+        TargetDir = Path.Combine(TargetDir, "COVeR")
+        If Directory.Exists(TargetDir) = False Then
+            Directory.CreateDirectory(TargetDir)
+        End If
+        TargetDir = Path.Combine(TargetDir, "TEMP")
+        If Directory.Exists(TargetDir) = False Then
+            Directory.CreateDirectory(TargetDir)
+        End If
+        ' The scratch directory holds the intermediate backload and sink files read back below.
+        COVeRScratchDirectory = TargetDir
+        HomePath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        HomePath = Path.Combine(HomePath, "BRIRENEX")
+
+        Dim tempData As New tarpDataSet
+        Dim FSO As New FSO2
+        Dim SubNetNodes(), CompressList() As String
+        Dim cmdText, TempFile, BinaryFile, KHeatsFile, FileList, RadkFile, SourceFormat As String
+        Dim OptimizeForMemory As Boolean
+        cmdText = CommandLine.ToString.Trim.ToUpper
+        cmdText = cmdText.Replace("""", "")
         Console.WriteLine("Valid License Found")
 
         If cmdText.Trim = "" Then
@@ -187,7 +193,7 @@ Module ToCVR
             Console.WriteLine("--------------------------------------------------------------------------------")
             Exit Sub
         End If
-        If cmdText.Trim = "/?" Or cmdText.Trim = "-?" Or cmdText.Trim = "/h" Or cmdText.Trim = "-h" Or cmdText.Trim = "/help" Or cmdText.Trim = "-help" Then
+        If cmdText.Trim = "/?" Or cmdText.Trim = "-?" Or cmdText.Trim = "/H" Or cmdText.Trim = "-H" Or cmdText.Trim = "/HELP" Or cmdText.Trim = "-HELP" Then
             Console.WriteLine("TOCVR.EXE")
             Console.WriteLine("--------------------------------------------------------------------------------")
             Console.WriteLine("Usage: ToCSV.exe -parameter1 filename1 [-parameter2 filename2] ...")
@@ -204,6 +210,11 @@ Module ToCVR
             Exit Sub
         End If
 
+        ' Adds a leading word so patterns like "* [-]N *", which need a space before the switch,
+        ' also match when the switch comes first.
+        If cmdText.ToUpper Like ("TOCVR*") = False Then
+            cmdText = "TOCVR " & cmdText
+        End If
         Dim i, D As Integer
         Dim BLFile As String
         FileList = ""
@@ -611,7 +622,7 @@ Module ToCVR
                             ' Sorts the capacitance node names with their values carried along.
                             ' The node list is then rebuilt in that order from the radk file's
                             ' nodes.
-                            QuickSort(CapNames, 0, CoverData.Radks.tmmNodes.Count - 1, True, , CapValue, Nothing, Nothing, Nothing, -1, False, "CoverDataSelection.ButtonCreate")
+                            QuickSort(CapNames, 0, CoverData.Radks.tmmNodes.Count - 1, True, CompareOptions.LongThenString, CapValue, Nothing, Nothing, Nothing, -1, False, "CoverDataSelection.ButtonCreate")
                             tmmFile.tmmNodes.Clear()
                             For i = 0 To CoverData.Radks.tmmNodes.Count - 1
                                 tmmFile.tmmNodes.Add(CapNames(i))
@@ -861,7 +872,6 @@ Module ToCVR
                 End With
             End If
         End If
-        End
 
     End Sub
     ''' <summary>

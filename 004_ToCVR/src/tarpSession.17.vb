@@ -420,7 +420,7 @@ Partial Public Class tarpSession
                                     ' later node's. Example: values 10, 3 and 2 give 10 - 3 -
                                     ' 2 = 5. If the first node is not found, the later nodes
                                     ' are subtracted from the starting 0.
-                                    Case ParameterTypes.Sum
+                                    Case ParameterTypes.Difference
                                         For k = 1 To .NodesInParameter.GetUpperBound(0)
                                             CurrentNode = GetNodeIndex(.NodesInParameter(k))
                                             If CurrentNode = -1 Then

@@ -531,7 +531,7 @@ Partial Public Class tarpSession
 
                             With LocalSubmodelParameters.Item(m)
                                 Select Case .ParameterType
-                                    Case tarpSession.ParameterTypes.DiffGroup
+                                    Case tarpSession.ParameterTypes.Difference
                                         ' Difference is the first listed node minus every later
                                         ' one. For example, nodes valued 10, 3 and 2 give 10 - 3 -
                                         ' 2 = 5. If the first node is not found, the later ones

@@ -893,10 +893,10 @@ Partial Public Class tarpSession
                         tarpParameters(tarpParameters.Count - 1).ReadFromSession(mysr)
                         Select Case tarpParameters(tarpParameters.Count - 1).ParameterType
                             Case ParameterTypes.Difference : ParameterText = "Dif"
-                            Case ParameterTypes.MaximumGroup : ParameterText = "MaxGrp"
-                            Case ParameterTypes.MaximumNode : ParameterText = "MaxNds"
-                            Case ParameterTypes.MinimumGroup : ParameterText = "MinGrp"
-                            Case ParameterTypes.MinimumNode : ParameterText = "MinNds"
+                            Case ParameterTypes.MaxGroup : ParameterText = "MaxGrp"
+                            Case ParameterTypes.MaxNodes : ParameterText = "MaxNds"
+                            Case ParameterTypes.MinGroup : ParameterText = "MinGrp"
+                            Case ParameterTypes.MinNodes : ParameterText = "MinNds"
                         End Select
 
                         ' The node is renamed to the parameter name with the type abbreviation in

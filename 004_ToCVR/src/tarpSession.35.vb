@@ -81,7 +81,7 @@ Partial Public Class tarpSession
                     TimestepsToOutput(I) = Temps.OutputTimeStepsBool(I - 1)
                 Next
 
-                Temps.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, RemoveCase:=False, Rows:=TimestepsToOutput)
+                Temps.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, SortData:=False, BoolTimestepsToOutput:=TimestepsToOutput)
                 ' Cancelling between blocks leaves a file holding only the blocks written so far.
                 If Not IsRunning Then GoTo bailOut
 
@@ -104,7 +104,7 @@ Partial Public Class tarpSession
                 Heats.SheetName = "Heat"
                 Heats.GetCSVData(FormOutput:=FormOutput, Status:=Status, Progress:=Progress, RemoveCase:=True)
                 If SubNetworkNodes.GetUpperBound(0) <> 0 Then Heats.MakeNodeSubset(SubNetworkNodes)
-                Heats.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, RemoveCase:=False, Rows:=TimestepsToOutput)
+                Heats.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, SortData:=False, BoolTimestepsToOutput:=TimestepsToOutput)
                 ' Temps is not cleared like Heats and Conds, because its time-step selection is
                 ' copied into Conds below.
                 Heats.Clear()
@@ -152,7 +152,7 @@ Partial Public Class tarpSession
                         End If
                     Next
                 End If
-                Conds.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, RemoveCase:=False, Rows:=TimestepsToOutput)
+                Conds.WriteDataToBINFile(FileName, True, FormOutput, Status, Progress, SortData:=False, BoolTimestepsToOutput:=TimestepsToOutput)
                 Conds.Clear()
                 If Not IsRunning Then GoTo bailOut
 
