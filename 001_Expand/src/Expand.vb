@@ -204,9 +204,9 @@ Module Expand
             ' The format is fixed by the first include statement found in any file and is never
             ' changed after that. It decides how a range after the file name is parsed.
             If CurrentFmt = "" And Not IsNothing(TxtLine) Then
-                If TxtLine.Trim Like "$ADD*" Or TxtLine.Trim Like "$INCLUDE*" Then
+                If TxtLine.ToUpper.Trim Like "$ADD*" Or TxtLine.ToUpper.Trim Like "$INCLUDE*" Then
                     CurrentFmt = "SINDA/G"
-                ElseIf TxtLine.Trim Like "INCLUDE*" Or TxtLine.Trim Like "INSERT*" Then
+                ElseIf TxtLine.ToUpper.Trim Like "INCLUDE*" Or TxtLine.ToUpper.Trim Like "INSERT*" Then
                     CurrentFmt = "SINDA85"
                 End If
             End If
@@ -218,18 +218,13 @@ Module Expand
                      TxtLine.ToUpper.Trim Like "$ADD*" Or TxtLine.ToUpper.Trim Like "$INCLUDE*" Then
                     ' Strip Out Comments
                     If TxtLine.IndexOf("$", 1) <> -1 Then
-                        TxtLine = TxtLine.Substring(1, TxtLine.IndexOf("$", 1) - 1)
+                        TxtLine = TxtLine.Substring(0, TxtLine.IndexOf("$", 1))
                     End If
 
                     TxtLine = TxtLine.Trim
 
                     ' Get the file name from the command string
                     NextInclude = TxtLine.Substring(TxtLine.IndexOf(" ") + 1).Trim
-                    ' A "./" or ".\" prefix is resolved against the backup's folder, which is the
-                    ' input file's folder.
-                    If NextInclude Like "[.]\*" Or NextInclude Like "[.]/*" Then
-                        NextInclude = FSO.GetParentFolderName(TempFile) & NextInclude.Substring(1)
-                    End If
                     NextInclude.Replace("/", "\")
 
                     StartLine = 0
@@ -268,9 +263,9 @@ Module Expand
                         TxtLine = TxtLine.Substring(0, TxtLine.IndexOf(NextInclude)) & NextInclude
 
                     ElseIf CurrentFmt = "SINDA/G" And NextInclude.LastIndexOf(" ") <> -1 Then
-                        EndPos = NextInclude.Substring(NextInclude.LastIndexOf(" " + 1))
+                        EndPos = NextInclude.Substring(NextInclude.LastIndexOf(" ") + 1)
 
-                        NextInclude = NextInclude.Substring(1, NextInclude.IndexOf(" ") - 1).Trim
+                        NextInclude = NextInclude.Substring(0, NextInclude.IndexOf(" ")).Trim
 
                         If EndPos.IndexOf(" ") = -1 Then
                             StartLine = 1
@@ -281,6 +276,11 @@ Module Expand
                         End If
 
                         TxtLine = TxtLine.Substring(0, TxtLine.IndexOf(NextInclude)) & NextInclude
+                    End If
+                    ' A "./" or ".\" prefix is resolved against the backup's folder, which is the
+                    ' input file's folder, only now, so the echo above keeps the name as written.
+                    If NextInclude Like "[.]\*" Or NextInclude Like "[.]/*" Then
+                        NextInclude = FSO.GetParentFolderName(TempFile) & NextInclude.Substring(1)
                     End If
                     ' Lookups are tried in order: the name as written, then the backup folder
                     ' joined directly (for names starting with "\"), then the backup folder plus

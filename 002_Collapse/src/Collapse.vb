@@ -71,7 +71,7 @@ Module Collapse
             Console.WriteLine("Where: filename = Valid Input file including path")
             Console.WriteLine("-------------------------------------------------")
             Exit Sub
-        ElseIf Arguement.Trim = "/?" Or Arguement.Trim = "-?" Or Arguement.Trim = "/h" Or Arguement.Trim = "-h" Or Arguement.Trim = "/help" Or Arguement.Trim = "-help" Then
+        ElseIf Arguement.Trim = "/?" Or Arguement.Trim = "-?" Or Arguement.Trim = "/H" Or Arguement.Trim = "-H" Or Arguement.Trim = "/HELP" Or Arguement.Trim = "-HELP" Then
             Console.WriteLine("COLLAPSE.EXE")
             Console.WriteLine("-------------------------------------------------")
             Console.WriteLine("Usage: Collapse.exe filename")
