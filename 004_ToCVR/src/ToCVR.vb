@@ -219,10 +219,11 @@ Module ToCVR
         Dim BLFile As String
         FileList = ""
         If cmdText Like ("* [-][TQGC][TQGC][TQGC][TQGC] *") Or cmdText Like ("* [-][TQGC][TQGC][TQGC] *") Or cmdText Like ("* [-][TQGC][TQGC] *") Or cmdText Like ("* [-][TQGC] *") Then
-            i = cmdText.IndexOf(" -T") + 2
+            i = cmdText.IndexOf(" -T")
             If i = -1 Then i = cmdText.IndexOf(" -Q")
             If i = -1 Then i = cmdText.IndexOf(" -G")
             If i = -1 Then i = cmdText.IndexOf(" -C")
+            i += 2
             ' File name parsing first tries the whole rest of the line, then grows the name one
             ' space-separated word at a time until it names an existing file. For example, "C:\MY
             ' RUNS\A.OUT -H ..." tries "C:\MY" and then "C:\MY RUNS\A.OUT". If no file is found,
@@ -461,7 +462,7 @@ Module ToCVR
                             .SourceParameter = "Q"
                             Exit For
                         ElseIf Trim(line) Like ("C SINDA/FLUINT data created with Thermal Desktop*") And SourceFormat Like ("DESKTOP-*") = False Then
-                            SourceFormat = "DESKTOP"
+                            SourceFormat = "Desktop"
                             .SourceParameter = "Q"
                             Exit For
                         End If
@@ -728,7 +729,7 @@ Module ToCVR
                         .SourceParameter = "Q"
                         Exit For
                     ElseIf Trim(line) Like ("C SINDA/FLUINT data created with Thermal Desktop*") And SourceFormat Like ("DESKTOP-*") = False Then
-                        SourceFormat = "DESKTOP"
+                        SourceFormat = "Desktop"
                         .SourceParameter = "Q"
                         Exit For
                     End If

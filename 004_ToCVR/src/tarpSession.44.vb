@@ -46,8 +46,117 @@ Partial Public Class tarpSession
                 Next
             End Sub
 
+            ''' <summary>
+            ''' Reads SourceFile with ToCSV's reader, for the same SourceFormat, SourceParameter and
+            ''' SheetName, and stores what ValidDataSet names. Nodes: NodeList and NodeListSorted,
+            ''' the submodels and node numbers, every name as SUB.number, where a name without a
+            ''' submodel becomes ".number" with "" as its submodel. Timesteps: TimeSteps, the steady
+            ''' state and last cycle indexes, and the timesteps to output. All data also splits the
+            ''' values into constant and varying nodes, sorted as GetNodeIndex searches them.
+            ''' </summary>
             Public Sub GetCSVData(Optional ByVal ValidDataSet As ValidData = ValidData.AllData, Optional ByRef FormOutput As Boolean = False, Optional ByRef Status As StatusBar = Nothing, Optional ByRef Progress As ProgressBar = Nothing, Optional ByRef RemoveCase As Boolean = True, Optional ByVal RadkFile As String = "")
-                Throw New NotImplementedException("GetCSVData is written by issue 6")
+                Dim Reader As New Global.ToCSV.tarpDataSet
+                Dim i, j, NoConstant, NoVarying As Integer
+                Dim Values() As String
+                Dim Row() As Single
+                Dim Name As String
+                Dim IsConstant As Boolean
+                Dim SearchMethod As CompareOptions = CompareOptions.StringOnly
+
+                Reader.SourceFile = SourceFile
+                Reader.SourceFormat = SourceFormat
+                Reader.SourceParameter = SourceParameter
+                Reader.SheetName = SheetName
+                Reader.GetCSVData()
+
+                If ValidDataSet <> ValidData.TimestepsOnly Then
+                    NoNodes = Math.Max(Reader.NoNodes, 0)
+                    ReDim NodeList(NoNodes - 1), NodeListSorted(NoNodes - 1), NodeTypeList(NoNodes - 1), NodeTypes(NoNodes - 1)
+                    ReDim NodeNosI(NoNodes - 1), NodeSubmodelsI(NoNodes - 1)
+                    ReDim SubmodelList(0)
+                    For i = 0 To NoNodes - 1
+                        Name = Reader.NodeList(i)
+                        If Name.IndexOf(".") = -1 Then Name = "." & Name
+                        NodeList(i) = Name
+                        NodeListSorted(i) = Name
+                        NodeTypeList(i) = "L"
+                        NodeTypes(i) = 1
+                        Integer.TryParse(Name.Substring(Name.IndexOf(".") + 1), NodeNosI(i))
+                        ' Submodels are listed from 1 in the order first seen.
+                        Name = Name.Substring(0, Name.IndexOf(".")).Replace("-", "")
+                        j = Array.IndexOf(SubmodelList, Name, 1)
+                        If j = -1 Then
+                            ReDim Preserve SubmodelList(SubmodelList.GetUpperBound(0) + 1)
+                            j = SubmodelList.GetUpperBound(0)
+                            SubmodelList(j) = Name
+                        End If
+                        NodeSubmodelsI(i) = j
+                    Next
+                    If NoNodes > 1 Then QuickSort(NodeListSorted, 0, NoNodes - 1, True, CompareOptions.LongThenString, "GetCSVData")
+                End If
+
+                If ValidDataSet <> ValidData.NodesOnly Then
+                    NoTimesteps = Math.Max(Reader.NoTimesteps, 0)
+                    ReDim TimeSteps(NoTimesteps - 1), OutputTimeSteps(NoTimesteps - 1), OutputTimeStepsBool(NoTimesteps - 1)
+                    For i = 0 To NoTimesteps - 1
+                        TimeSteps(i) = Reader.TimeSteps(i)
+                        OutputTimeSteps(i) = Reader.OutputTimeSteps(i)
+                        OutputTimeStepsBool(i) = Reader.OutputTimeStepsBool(i)
+                    Next
+                    NoOutputTimeSteps = Reader.NoOutputTimeSteps
+                    SSIndex = Reader.SSIndex
+                    LastCycleStart = Reader.LastCycleStart
+                    LastCycleEnd = Reader.LastCycleEnd
+                    SSIndexFiltered = Reader.SSIndexFiltered
+                    LastCycleStartFiltered = Reader.LastCycleStartFiltered
+                    LastCycleEndFiltered = Reader.LastCycleEndFiltered
+                End If
+
+                If ValidDataSet <> ValidData.AllData Then Exit Sub
+
+                ' A node is constant when every timestep holds its first value. It is then stored
+                ' once, when storage is optimized and, for conductors, when they may be compressed.
+                ReDim ConstantNodeList(NoNodes - 1), ConstantNodeIndexes(NoNodes - 1), ConstantData(NoNodes - 1)
+                ReDim VaryingNodeList(NoNodes - 1), VaryingNodeIndexes(NoNodes - 1)
+                Dim Data(NoNodes - 1, Math.Max(NoTimesteps - 1, 0)) As Single
+                ReDim Row(NoTimesteps - 1)
+                For i = 0 To NoNodes - 1
+                    Values = Reader.CSVData(i).Split(","c)
+                    ' With OptimizeForMemory the reader's text is dropped once it is parsed.
+                    If tarpPreference.OptimizeForMemory <> 0 Then Reader.CSVData(i) = Nothing
+                    IsConstant = tarpPreference.OptimizeDataStorage <> 0 AndAlso (Not SourceParameter Like "G*" OrElse tarpPreference.CompressNonVaryingConds <> 0)
+                    For j = 0 To NoTimesteps - 1
+                        Row(j) = 0
+                        If j <= Values.GetUpperBound(0) AndAlso IsNumericPlus(Values(j)) Then Row(j) = CSng(Values(j))
+                        If Row(j) <> Row(0) Then IsConstant = False
+                    Next
+                    If IsConstant Then
+                        ConstantNodeList(NoConstant) = NodeList(i)
+                        ConstantData(NoConstant) = Row(0)
+                        ConstantNodeIndexes(NoConstant) = NoConstant
+                        NoConstant += 1
+                    Else
+                        VaryingNodeList(NoVarying) = NodeList(i)
+                        VaryingNodeIndexes(NoVarying) = NoVarying
+                        For j = 0 To NoTimesteps - 1
+                            Data(NoVarying, j) = Row(j)
+                        Next
+                        NoVarying += 1
+                    End If
+                Next
+                ReDim Preserve ConstantNodeList(NoConstant - 1), ConstantNodeIndexes(NoConstant - 1), ConstantData(NoConstant - 1)
+                ReDim Preserve VaryingNodeList(NoVarying - 1), VaryingNodeIndexes(NoVarying - 1)
+                ReDim VaryingData(NoVarying - 1, Math.Max(NoTimesteps - 1, 0))
+                For i = 0 To NoVarying - 1
+                    For j = 0 To NoTimesteps - 1
+                        VaryingData(i, j) = Data(i, j)
+                    Next
+                Next
+
+                ' ESA conductors are searched without their sign.
+                If SourceFormat = "ESABLK" And SourceParameter Like "G*" Then SearchMethod = CompareOptions.AbsoluteLongThenString
+                If NoConstant > 1 Then QuickSort(ConstantNodeList, 0, NoConstant - 1, True, SearchMethod, ConstantData, Nothing, Nothing, Nothing, -1, False, "GetCSVData")
+                If NoVarying > 1 Then QuickSort(VaryingNodeList, 0, NoVarying - 1, True, SearchMethod, VaryingNodeIndexes, Nothing, Nothing, Nothing, -1, False, "GetCSVData")
             End Sub
 
         End Class
