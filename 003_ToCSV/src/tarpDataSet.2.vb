@@ -55,7 +55,7 @@ Partial Public Class tarpDataSet
         ' Every log write is guarded, so a Nothing log file only turns logging off.
         sLogFile = Nothing
         ' Initial capacity is 10001 rows and 1001 timestep labels. Node arrays grow by 10000
-        ' at the end of each pass, while TimeSteps keeps its size throughout the loop.
+        ' and TimeSteps by 1000 at the end of each pass.
         ReDim CSVData(10000)
         ReDim NodeList(10000)
         ReDim NodeTypeList(10000)
@@ -367,7 +367,7 @@ Partial Public Class tarpDataSet
                                                 lNodeListIndex = lIndex + 1
                                                 Exit For
                                             Else
-                                                If NodeList(lIndex).Trim = "" Then
+                                                If Trim(NodeList(lIndex)) = "" Then
                                                     Exit For
                                                 End If
                                             End If
@@ -886,6 +886,7 @@ Partial Public Class tarpDataSet
 
                                 sCoordArray = ParseString(sNodeIDX, ",", iElementCount, True)
 
+                                sCoordArray(0) = sCoordArray(0).Substring(1)
                                 ' A part written with a colon keeps only the text after the
                                 ' last colon. InStrRev's 1-based position used as a 0-based
                                 ' start skips the colon itself.
@@ -895,7 +896,6 @@ Partial Public Class tarpDataSet
                                 If Not (sCoordArray(1).IndexOf(":") = -1) Then
                                     sCoordArray(1) = sCoordArray(1).Substring(InStrRev(sCoordArray(1), ":"))
                                 End If
-                                sCoordArray(0) = sCoordArray(0).Substring(1)
                                 ' With two parts the closing parenthesis is still on the
                                 ' second part and is removed here. With three parts it sits on
                                 ' the third part, which is not compared.
@@ -1327,11 +1327,12 @@ Partial Public Class tarpDataSet
                         End If
                     ElseIf SourceFormat = "TMG" Then
                         ' A "-99999" line starts a new timestep and restarts the row index.
-                        ' The time after the first six characters is kept only in
-                        ' sCurrentTransientTimeStamp.
+                        ' The time after the first six characters becomes its label.
                         If sLineFromFWH Like "-99999*" Then
                             sCurrentTransientTimeStamp = sLineFromFWH.Substring(6).Trim
+                            TimeSteps(NoTimesteps) = sCurrentTransientTimeStamp
                             NoTimesteps += 1
+                            If NoTimesteps = 2 Then NoNodes = lNodeListIndex
                             lNodeListIndex = 0
                         Else
                             If ValidDataSet <> ValidData.TimestepsOnly AndAlso ValidDataSet <> ValidData.NodesOnly Then
@@ -1346,11 +1347,11 @@ Partial Public Class tarpDataSet
                                     lNodeDataLength = 0
                                 End If
                             End If
-                            ' Names and first values are written while NoTimesteps is 2, i.e.
+                            ' Names and first values are written while NoTimesteps is 1, i.e.
                             ' in the block after the first marker, and later blocks append by
                             ' position.
-                            If NoTimesteps = 2 Then
-                                NodeList(lNodeListIndex) = sReturn(x).Substring(0, sReturn(x).IndexOf(" ") - 1).Trim
+                            If NoTimesteps = 1 Then
+                                NodeList(lNodeListIndex) = sReturn(x).Substring(0, sReturn(x).IndexOf(" ")).Trim
                                 CSVData(lNodeListIndex) = sReturn(x).Substring(sReturn(x).IndexOf(" ") + 1).Trim
                                 lNodeListIndex += 1
                             Else
@@ -1972,6 +1973,7 @@ Partial Public Class tarpDataSet
                 ReDim Preserve NodeTypeList(NodeList.GetUpperBound(0))
                 ReDim Preserve CSVData(NodeList.GetUpperBound(0))
             End If
+            If NoTimesteps + 1 > TimeSteps.GetUpperBound(0) Then ReDim Preserve TimeSteps(TimeSteps.GetUpperBound(0) + 1000)
             If CByte(CurrentBytes / TotalBytes * 100) >= ShowProgress + iBlockSize Then
                 ShowProgress = ShowProgress + iBlockSize
             End If
@@ -2333,15 +2335,15 @@ Partial Public Class tarpDataSet
                 NodeList(x) = NodeList(x).Replace(",", ";")
                 ' Every "Z" left in a conductor name must start a key followed by a colon. A
                 ' "Z" without a colon after it makes Substring throw. The matched key and its
-                ' colon are removed from the name. An unknown key shows a message and leaves
-                ' the rest of that name as it is.
+                ' colon become the submodel name stored after the key and a dot. An unknown
+                ' key shows a message and leaves the rest of that name as it is.
                 Do Until NodeList(x).IndexOf("Z") = -1
                     'Find out if Z is valid, and if so, replace it with the SubModelKey value.
                     sKeyCode = NodeList(x).Substring(NodeList(x).IndexOf("Z"))
                     sKeyCode = sKeyCode.Substring(0, sKeyCode.IndexOf(":"))
                     For lIndex = 0 To SubModelIndex
                         If sKeyCode = SubModelKeys(lIndex) Then
-                            NodeList(x) = ReplaceString(NodeList(x), sKeyCode & ":", "")
+                            NodeList(x) = ReplaceString(NodeList(x), sKeyCode & ":", SubModelKeys(lIndex + 1) & ".")
                             Exit For
                         End If
                     Next lIndex
