@@ -13,6 +13,15 @@ Public Class ToCSVTests
     End Sub
 
     <Fact>
+    Public Sub Sinda85TimeRepeatedAtPageSplitKeepsOneColumn()
+        Write("RUN.OUT", " Cullimore and Ring Technologies, Inc.", " FWDBCK", " PROBLEM TIME = 0.0 VS. TIMEND = 9", " SUBMODEL NAME = X",
+              " T     1=  20.0", " PROBLEM TIME = 0.0 VS. TIMEND = 9", " SUBMODEL NAME = X", " T     2=  30.0",
+              " PROBLEM TIME = 9.0 VS. TIMEND = 9", " SUBMODEL NAME = X", " T     1=  21.0      T     2=  31.0")
+        ToCSV.Module1.ConvertFile("-T RUN.OUT")
+        Assert.Equal({"Node#,0.0,9.0", "X.1,20.0,21.0", "X.2,30.0,31.0"}, Read("RUN.csv"))
+    End Sub
+
+    <Fact>
     Public Sub TmgBlocksBecomeColumnsWithFullNodeNames()
         Write("RUN.OUT", "-99999 0.0", "101 20.0", "102 30.0", "-99999 10.0", "101 21.0", "102 31.0")
         ToCSV.Module1.ConvertFile("-T RUN.OUT")

@@ -240,6 +240,9 @@ Partial Public Class tarpDataSet
 
                                 End If
                                 NoTimesteps += 1
+                                ' A time line repeated within this solution, as at a page
+                                ' split, then compares the time or iteration count below.
+                                sLastTimeStamp = sCurrentTimeStamp
                                 ' NoTimesteps reaches 2 exactly when the first timestep has
                                 ' just closed. At that moment lNodeListIndex is the number of
                                 ' rows found in the first step, and that count becomes

@@ -32,9 +32,13 @@ Partial Public Class tarpSession
         tarpBackloads = New tarpBackloadCollection
         tarpBinaryHeatmaps = New tarpBinaryHeatMapCollection
         tarpStaticHeatmaps = New tarpStaticHeatMapCollection
-        AdditionalFiles = New tarpAdditionalFiles
         tarpWorkBookProperties = New tarpWorkBookProperty
-        If SessionFile <> "" Then ReadSession(SessionFile)
+        ' The additional files, which look for Unit_Conversion.csv, belong to a session read
+        ' from a file.
+        If SessionFile <> "" Then
+            AdditionalFiles = New tarpAdditionalFiles
+            ReadSession(SessionFile)
+        End If
     End Sub
 
     Partial Public Class tarpGroupCollection
