@@ -799,9 +799,10 @@ Module ToCVR
                 ' sorted list.
                 .TempDataSet.GetCSVData(tarpDataSet.ValidData.NodesAndTimestepsOnly, False, Nothing, Nothing, False, "")
                 IsRunning = False
-                ReDim .BLNodes(.TempDataSet.NoNodes - 1)
+                ' Slot 0 of BLNodes is unused.
+                ReDim .BLNodes(.TempDataSet.NoNodes)
                 For i = 0 To .TempDataSet.NoNodes - 1
-                    .BLNodes(i) = .TempDataSet.NodeListSorted(i)
+                    .BLNodes(i + 1) = .TempDataSet.NodeListSorted(i)
                 Next
                 .RadkFilename = RadkFile
                 ' The radk format is fixed rather than detected.

@@ -345,7 +345,7 @@ Partial Public Class tarpSession   'Session Class
                             BW.Write(CByte(TMPInt))
                             BW.Write(CInt(ConstantNodeList(A).Substring(ConstantNodeList(A).IndexOf(".") + 1)))
                             If ToCVRDataType = 15 Then
-                                STR12 = NodeWeighting(A)
+                                STR12 = EqSinkStdArr(BinarySearch(ConstantNodeList(A), EqSinkN, 0, -1, 0))
                                 ' Non-numeric weightings are written as 0.0 so every node still
                                 ' gets its 4-byte weight.
                                 If Not IsNumeric(STR12) Then STR12 = "0.0"
@@ -362,9 +362,8 @@ Partial Public Class tarpSession   'Session Class
                                 BW.Write(CByte(TMPInt))
                                 BW.Write(CInt(VaryingNodeList(A).Substring(VaryingNodeList(A).IndexOf(".") + 1)))
                                 If ToCVRDataType = 15 Then
-                                    ' NodeWeighting holds constant nodes first, then varying ones.
-                                    ' With 3 constant nodes, varying node 0 uses entry 3.
-                                    STR12 = NodeWeighting(A + ConstantNodeList.GetUpperBound(0) + 1)
+                                    ' Each node's weight is its conductor sum read from the sink file.
+                                    STR12 = EqSinkStdArr(BinarySearch(VaryingNodeList(A), EqSinkN, 0, -1, 0))
                                     If Not IsNumeric(STR12) Then STR12 = "0.0"
                                     BW.Write(CSng(STR12))
                                 End If

@@ -197,13 +197,12 @@ Partial Public Class tarpSession
                     If IsNothing(tmpString) Then Exit Do
                     ' The + 2 counts the line ending. It only feeds the progress estimate.
                     TotalRead = TotalRead + tmpString.Length + 2
-                    ' Text from the first $ on is cut as a comment, together with the character
-                    ' just before it.
+                    ' Text from the first $ on is cut as a comment.
                     If tmpString.IndexOf("$") <> -1 Then
-                        tmpString = tmpString.Substring(0, tmpString.IndexOf("$") - 1)
+                        tmpString = tmpString.Substring(0, tmpString.IndexOf("$"))
                     End If
-                    ' Lines starting with C or c are comment lines.
-                    If tmpString.Substring(0, 1).ToUpper = "C" Then
+                    ' Blank lines and lines starting with C or c are comment lines.
+                    If tmpString.Trim = "" OrElse tmpString.Substring(0, 1).ToUpper = "C" Then
                     Else
                         ' Exactly three commas mark a conductor line.
                         If Common.SubstringCount(tmpString, ",") = 3 Then

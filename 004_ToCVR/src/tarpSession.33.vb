@@ -215,7 +215,6 @@ Partial Public Class tarpSession
                         ReDim outputStr(Me.BLNodeList.GetUpperBound(0))
                         ArrayNo = CInt(StartingArrayNo)
                         For NodeNo = 0 To Me.BLNodeList.GetUpperBound(0)
-                            outputStr(NodeNo2) &= " + HT" & ArrayNo
                             If IsNumericPlus(Me.BLNodeList(0)) Then
                                 outputStr(NodeNo) = "M" & Space(5) & "Q" & Me.BLNodeList(NodeNo) & " = Q" & Me.BLNodeList(NodeNo)
                             Else

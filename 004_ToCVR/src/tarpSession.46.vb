@@ -50,10 +50,6 @@ Partial Public Class tarpSession
         Inherits CollectionBase
 
         Partial Public Class tarpBackload
-            Public Sub OutputEqSinks()
-                Throw New NotImplementedException("OutputEqSinks is written by issue 8")
-            End Sub
-
             Public Sub ReadFromSession(ByRef SessionFile As StreamReaderPlus)
                 Throw New NotImplementedException("TODO")
             End Sub
