@@ -1,0 +1,20 @@
+Imports ToCVR.Common
+
+Public Class CompareValuesTests
+
+    ' Each new option orders a pair as its name says: equal, less and greater.
+    <Fact>
+    Public Sub NewOptionsCompareAsTheirNamesSay()
+        Dim Cases = {
+            ({"A.1", "A.1", "="}, CompareOptions.StringOnly), ({"A.10", "A.9", "<"}, CompareOptions.StringOnly), ({"b", "a", ">"}, CompareOptions.StringOnly),
+            ({"abc", "ABC", "="}, CompareOptions.IgnoreCase), ({"a", "B", "<"}, CompareOptions.IgnoreCase), ({"b", "A", ">"}, CompareOptions.IgnoreCase),
+            ({"x", "x", "="}, CompareOptions.Binary), ({"B", "a", "<"}, CompareOptions.Binary), ({"a", "B", ">"}, CompareOptions.Binary),
+            ({"-A.2", "A.2", "="}, CompareOptions.AbsoluteLongThenString), ({"-A.9", "A.10", "<"}, CompareOptions.AbsoluteLongThenString), ({"A.10", "-A.9", ">"}, CompareOptions.AbsoluteLongThenString),
+            ({"2.50", "2.5", "="}, CompareOptions.DoublePrecision), ({"1.00000001", "1.00000002", "<"}, CompareOptions.DoublePrecision), ({"10", "9", ">"}, CompareOptions.DoublePrecision)}
+        For Each c In Cases
+            For Each Op In {"<", "=", ">"}
+                Assert.True(CompareValues(c.Item1(0), c.Item1(1), Op, c.Item2) = (Op = c.Item1(2)), c.Item2.ToString & ": " & c.Item1(0) & " " & Op & " " & c.Item1(1))
+            Next
+        Next
+    End Sub
+End Class
