@@ -57,7 +57,7 @@ Partial Public Class ThermalModel
             CurrentSubmodel = CurrentSubmodel & "."
         End If
 
-        While InputStr.Substring(0).ToUpper = "C" Or InputStr.Substring(0, 10) = "       REM"
+        While InputStr.Substring(0).ToUpper = "C" Or InputStr.StartsWith("       REM")
             'Jump over a REM or condenser line
             'it could also be garbage (lines within the ANSI input have been seen, that aren't supposed to be there)
             InputStr = TextStream.ReadLine().Trim()
@@ -71,7 +71,7 @@ Partial Public Class ThermalModel
         ' Nothing rather than "".
         If InputStr.IndexOf("$") <> -1 Then
             Comment = InputStr.Substring(InputStr.IndexOf("$") + 1).Trim()
-            InputStr = InputStr.Substring(1, InputStr.IndexOf("$") - 1).Trim()
+            InputStr = InputStr.Substring(0, InputStr.IndexOf("$")).Trim()
 
         End If
 

@@ -642,8 +642,9 @@ Module ToCVR
                             For i = 0 To CoverData.Radks.tmmConductors.Count - 1
                                 NewSubmodel = CoverData.Radks.tmmConductors.Item(i).SubmodelI.Trim & CoverData.Radks.tmmConductors.Item(i).NodeI
                                 NewNodeNo = CoverData.Radks.tmmConductors.Item(i).SubmodelJ.Trim & CoverData.Radks.tmmConductors.Item(i).NodeJ
-                                ' TMMindex is pointer to CVRindex
-                                TMMindex = BinarySearch(NewSubmodel, CIsplaceString, , -1, 0)
+                                ' TMMindex is pointer to CVRindex. The arrays' last slot stays empty (ranks run
+                                ' 0 to Count - 1), so the search stops before it.
+                                TMMindex = BinarySearch(NewSubmodel, CIsplaceString, , -1, tmmFile.tmmConductors.Count - 1)
                                 If TMMindex = -1 Then Stop
                                 If TMMindex > 0 Then
                                     While CIsplaceString(TMMindex - 1) = CIsplaceString(TMMindex)
