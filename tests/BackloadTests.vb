@@ -19,17 +19,18 @@ Public Class BackloadTests
 
     ''' <summary>The data set sections of a .cvr file by their type byte.</summary>
     Private Function Sections(ByVal Cvr As String) As Dictionary(Of Byte, tarpDataSet)
-        Sections = New Dictionary(Of Byte, tarpDataSet)
+        Dim Found As New Dictionary(Of Byte, tarpDataSet)
         Dim Location As Integer = 0
         Dim Bytes = File.ReadAllBytes(Cvr)
         Do While Location < Bytes.Length
             If Bytes(Location) = 17 Then
                 Location += CInt(New ToCVR.ThermalModel().ReadRadksHeaderFromBinaryFile(Cvr, Location))
             Else
-                Sections(Bytes(Location)) = ToCVRTests.Section(Cvr, Location)
+                Found(Bytes(Location)) = ToCVRTests.Section(Cvr, Location)
                 Location += New tarpDataSet().ReadHeaderFromBINFile(Cvr, Location, True)
             End If
         Loop
+        Return Found
     End Function
 
     <Fact>
