@@ -3,7 +3,6 @@
 ' write workbook files, import text, compute formulas or draw charts: cells and properties hold
 ' what is set on them. Formatting and chart parts that the code reaches only through late-bound
 ' chains (Font, Borders, Axes, Legend...) are Object fields, Nothing until something sets them.
-Imports System.Collections.Generic
 Imports System.Text.RegularExpressions
 
 Namespace Global.Microsoft.Office.Interop.Excel
