@@ -121,12 +121,13 @@ Partial Public Class tarpSession
                 ReDim ConstantNodeList(NoNodes - 1), ConstantNodeIndexes(NoNodes - 1), ConstantData(NoNodes - 1)
                 ReDim VaryingNodeList(NoNodes - 1), VaryingNodeIndexes(NoNodes - 1)
                 Dim Data(NoNodes - 1, Math.Max(NoTimesteps - 1, 0)) As Single
+                Dim MayBeConstant As Boolean = tarpPreference.OptimizeDataStorage <> 0 AndAlso (Not SourceParameter Like "G*" OrElse tarpPreference.CompressNonVaryingConds <> 0)
                 ReDim Row(NoTimesteps - 1)
                 For i = 0 To NoNodes - 1
                     Values = Reader.CSVData(i).Split(","c)
                     ' With OptimizeForMemory the reader's text is dropped once it is parsed.
                     If tarpPreference.OptimizeForMemory <> 0 Then Reader.CSVData(i) = Nothing
-                    IsConstant = tarpPreference.OptimizeDataStorage <> 0 AndAlso (Not SourceParameter Like "G*" OrElse tarpPreference.CompressNonVaryingConds <> 0)
+                    IsConstant = MayBeConstant
                     For j = 0 To NoTimesteps - 1
                         Row(j) = 0
                         If j <= Values.GetUpperBound(0) AndAlso IsNumericPlus(Values(j)) Then Row(j) = CSng(Values(j))
