@@ -6,7 +6,7 @@ Public Class BackloadTests
     Private Const Sigma As Double = 0.0000000567, Offset As Double = 273.15
 
     ' Steady state, then times 0 and 10; A.1 and A.2 see each other through a radk of 0.5, and
-    ' A.1 has a heat rate of 5.
+    ' A.1 has a heat rate of 5, given by SINDA85 (RUN.HRT) or Thermal Desktop (TD.HRT).
     Private Sub WriteInputs()
         Write("RUN.OUT", " Cullimore and Ring Technologies, Inc.", " STDSTL", " PROBLEM TIME = 0.0 VS. TIMEND = 10", " SUBMODEL NAME = A", " T     1=  20.0      T     2=  30.0",
               " FWDBCK", " PROBLEM TIME = 0.0 VS. TIMEND = 10", " SUBMODEL NAME = A", " T     1=  20.0      T     2=  30.0",
@@ -15,6 +15,9 @@ Public Class BackloadTests
               " FWDBCK", " PROBLEM TIME = 0.0 VS. TIMEND = 10", " SUBMODEL NAME = A", " Q     1=  5.0",
               " PROBLEM TIME = 10.0 VS. TIMEND = 10", " SUBMODEL NAME = A", " Q     1=  5.0")
         Write("RUN.RDK", "C Radks", "", "      -1, A.1, A.2, 0.5  $ A to A")
+        Write("TD.HRT", "C SINDA/FLUINT data created with Thermal Desktop 6.2", "C", "HEADER ARRAY DATA, A", "C TIME ARRAY", "        1 = 0.0, 10.0",
+              "C Heating rates for node A.1 solar albedo planetshine", "        2 = 5.0, 5.0",
+              "C Heating rates for node A.2 solar albedo planetshine", "        3 = 0.0, 0.0", "C AVERAGE HEATING", "        4 = 5.0, 0.0", "C RELATIVE NODE STORAGE", "HEADER CARRAY DATA, A", "        5 = A, 1, 2")
     End Sub
 
     ''' <summary>The data set sections of a .cvr file by their type byte.</summary>
@@ -33,10 +36,12 @@ Public Class BackloadTests
         Return Found
     End Function
 
-    <Fact>
-    Public Sub BackloadsAndSinksAgreeWithTheRadks()
+    <Theory>
+    <InlineData("RUN.HRT")>
+    <InlineData("TD.HRT")>
+    Public Sub BackloadsAndSinksAgreeWithTheRadks(ByVal HeatFile As String)
         WriteInputs()
-        ToCVR.ToCVR.ConvertToCVR("-T RUN.OUT -H RUN.HRT -R RUN.RDK -BS 5.67E-8 273.15")
+        ToCVR.ToCVR.ConvertToCVR("-T RUN.OUT -H " & HeatFile & " -R RUN.RDK -BS 5.67E-8 273.15")
         Dim S = Sections("RUN.cvr")
         Dim T = {20.0, 20.0, 25.0}, T2 = {30.0, 30.0, 35.0}
         For k = 0 To 2
@@ -60,5 +65,17 @@ Public Class BackloadTests
         File.Copy("RUN.OUT", "SNK.OUT")
         ToCVR.ToCVR.ConvertToCVR("-T SNK.OUT -H RUN.HRT -R RUN.RDK -S")
         Assert.Equal({0, 1, 15}, Sections("SNK.cvr").Keys.Select(Function(k) CInt(k)).OrderBy(Function(k) k))
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatDoesNotExistLeavesItsSectionOut()
+        WriteInputs()
+        ToCVR.ToCVR.ConvertToCVR("-T NOPE.OUT")
+        Assert.Empty(Directory.GetFiles(Folder, "*.cvr"))
+        For Each Missing In {"-N NOPE.INP", "-H NOPE.HRT", "-R NOPE.RDK"}
+            ToCVR.ToCVR.ConvertToCVR("-T RUN.OUT " & Missing)
+            Assert.Equal({CByte(0)}, Sections("RUN.cvr").Keys)
+            File.Delete("RUN.cvr")
+        Next
     End Sub
 End Class

@@ -52,7 +52,7 @@ Partial Module Common
                 'Note:  TSS output files do not have allow the filename to be determined
                 SourceFormat = "TSS" : SourceFormatIsGood = "Q" : Exit For
             ElseIf Trim(strLine) Like "C SINDA/FLUINT data created with Thermal Desktop*" And Not SourceFormat Like "DESKTOP-*" Then
-                SourceFormat = "DESKTOP" : SourceFormatIsGood = "Q" : Exit For
+                SourceFormat = "Desktop" : SourceFormatIsGood = "Q" : Exit For
             End If
         Next
         ' LineNumber reaches 501 only when all 500 lines were read without a match. A shorter file

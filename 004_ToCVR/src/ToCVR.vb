@@ -231,7 +231,7 @@ Module ToCVR
             i = cmdText.IndexOf(" ", i)
             D = cmdText.IndexOf(" ", i + 1)
             If FSO.FileExists(cmdText.Substring(i + 1)) Then D = cmdText.Length
-            While FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
+            While D <> -1 AndAlso FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
                 D = cmdText.IndexOf(" ", D + 1)
                 If D = -1 Then
                     If FSO.FileExists(cmdText.Substring(i + 1)) Then
@@ -252,7 +252,7 @@ Module ToCVR
             i = cmdText.IndexOf(" ", i)
             D = cmdText.IndexOf(" ", i + 1)
             If FSO.FileExists(cmdText.Substring(i + 1)) Then D = cmdText.Length
-            While FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
+            While D <> -1 AndAlso FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
                 D = cmdText.IndexOf(" ", D + 1)
                 If D = -1 Then
                     If FSO.FileExists(cmdText.Substring(i + 1)) Then
@@ -273,7 +273,7 @@ Module ToCVR
             i = cmdText.IndexOf(" ", i)
             D = cmdText.IndexOf(" ", i + 1)
             If FSO.FileExists(cmdText.Substring(i + 1)) Then D = cmdText.Length
-            While FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
+            While D <> -1 AndAlso FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
                 D = cmdText.IndexOf(" ", D + 1)
                 If D = -1 Then
                     If FSO.FileExists(cmdText.Substring(i + 1)) Then
@@ -294,7 +294,7 @@ Module ToCVR
             i = cmdText.IndexOf(" ", i)
             D = cmdText.IndexOf(" ", i + 1)
             If FSO.FileExists(cmdText.Substring(i + 1)) Then D = cmdText.Length
-            While FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
+            While D <> -1 AndAlso FSO.FileExists(cmdText.Substring(i + 1, D - i - 1)) = False
                 D = cmdText.IndexOf(" ", D + 1)
                 If D = -1 Then
                     If FSO.FileExists(cmdText.Substring(i + 1)) Then
