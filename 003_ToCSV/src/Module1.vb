@@ -122,7 +122,7 @@ Module Module1
 
             Dim s1 As New tarpDataSet
             With s1
-                SourceParameter = SourceCommandLine.Substring(0, SourceCommandLine.IndexOf(" "))
+                If SourceCommandLine.IndexOf(" ") = -1 Then SourceParameter = SourceCommandLine Else SourceParameter = SourceCommandLine.Substring(0, SourceCommandLine.IndexOf(" "))
                 If SourceParameter.Substring(0, 1) = "-" Then SourceParameter = SourceParameter.Substring(1)
 
                 Select Case SourceParameter
