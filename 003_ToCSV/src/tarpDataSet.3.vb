@@ -80,6 +80,7 @@ Partial Public Class tarpDataSet
         End Try
         txtStep = "TextStream Opened"
         If Me.DebugDataset Then MsgBox(txtStep)
+        Try
 
         If TransposeOutput = True Then
             'Output is Transposed
@@ -160,6 +161,11 @@ Partial Public Class tarpDataSet
                                     TimeConversion &= " + " & ConversionArray(1, ConvertParam1From, ConvertParam1To, 1)
                                 ElseIf SourceParameter = "Q" Then
                                     TimeConversion &= " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
+                                ElseIf SourceParameter = "Q""" Then
+                                    TimeConversion &= " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
+                                    TimeConversion &= " / " & ConversionArray(3, ConvertParam1From, ConvertParam1To, 0)
+                                ElseIf SourceParameter = "C" Then
+                                    TimeConversion &= " * " & ConversionArray(6, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "G" Then
                                     ' Conductors of type L use table 4 with Param1 units, and type
                                     ' R use table 3 with Param2 units. Any other type gets
@@ -236,9 +242,9 @@ Partial Public Class tarpDataSet
 
                         ' The filtered cycle and steady-state indices are clamped so they still
                         ' point inside the truncated columns.
-                        If LastCycleStartFiltered > TimestepLimit Then LastCycleStartFiltered = TimestepLimit - 1
-                        If LastCycleEndFiltered > TimestepLimit Then LastCycleEndFiltered = TimestepLimit - 1
-                        If SSIndexFiltered > TimestepLimit Then SSIndexFiltered = TimestepLimit - 1
+                        If LastCycleStartFiltered >= TimestepLimit Then LastCycleStartFiltered = TimestepLimit - 1
+                        If LastCycleEndFiltered >= TimestepLimit Then LastCycleEndFiltered = TimestepLimit - 1
+                        If SSIndexFiltered >= TimestepLimit Then SSIndexFiltered = TimestepLimit - 1
 
                         For a = j To NoTimesteps - 1
                             OutputTimeStepsBool(a) = False
@@ -271,10 +277,9 @@ EndTimestepStorage:
                     NoOutputTimeSteps = 0
                     For j = 0 To NoTimesteps - 1
                         If OutputTimeStepsBool(j) = True Then
-                            ' CBool on the value's text is False for zero, so zero values are
-                            ' written as plain numbers with no conversion formula, even for "T".
+                            ' Empty cells are written as they are, with no conversion formula.
                             If (Not ConvertParam1From = ConvertParam1To Or Not ConvertParam2From = ConvertParam2To) And _
-                            ((Data.Length > 1 AndAlso CBool(Data(i, j).ToString)) OrElse (Data.Length = 1 AndAlso MatrixData(i, j) <> "")) Then
+                            ((Data.Length > 1 AndAlso Data(i, j).ToString <> "") OrElse (Data.Length = 1 AndAlso MatrixData(i, j) <> "")) Then
                                 If Not Data.Length = 1 Then
                                     TimeConversion &= ",=" & Data(i, j).ToString
                                 Else
@@ -288,7 +293,7 @@ EndTimestepStorage:
                                     TimeConversion &= " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "Q""" Then
                                     TimeConversion &= " * " & ConversionArray(2, ConvertParam1From, ConvertParam1To, 0)
-                                    TimeConversion &= " \ " & ConversionArray(3, ConvertParam1From, ConvertParam1To, 0)
+                                    TimeConversion &= " / " & ConversionArray(3, ConvertParam1From, ConvertParam1To, 0)
                                 ElseIf SourceParameter = "G" Then
                                     If NodeTypeList(i) = "L" Then
                                         TimeConversion &= " * " & ConversionArray(4, ConvertParam1From, ConvertParam1To, 0)
@@ -343,7 +348,9 @@ EndTimestepStorage:
 
         End If
 
-        If Not IsNothing(DataStream) Then DataStream.Close()
+        Finally
+            If Not IsNothing(DataStream) Then DataStream.Close()
+        End Try
 
     End Sub
 
