@@ -48,8 +48,12 @@ Partial Public Module Common
 
                 If Not CheckNode.IndexOf(".") = -1 Then
                     ' Only the text after the first dot is parsed, so "PANEL.120" gives 120.
-                    ' "A.B.3" leaves "B.3", which CInt rejects.
-                    CheckNodeNumber = CInt(CheckNode.Substring(CheckNode.IndexOf(".") + 1))
+                    ' "A.B.3" leaves "B.3", which CInt rejects, so the name counts as out of range.
+                    Try
+                        CheckNodeNumber = CInt(CheckNode.Substring(CheckNode.IndexOf(".") + 1))
+                    Catch
+                        Exit Function
+                    End Try
                 Else
                     Exit Function
                 End If
@@ -163,9 +167,10 @@ Partial Public Module Common
                 Dim Temp As String
                 For Counter = 0 To AlternateDirectories.GetUpperBound(0)
                     ' Only the file name is kept and joined to each alternate folder. The Replace
-                    ' makes "C:\dir\" yield "C:\dir\x" instead of a doubled backslash.
+                    ' makes "C:\dir\" yield "C:\dir\x" instead of a doubled backslash; the first
+                    ' character is left out of it, so a network path keeps its leading "\\".
                     Temp = AlternateDirectories(Counter) & "\" & GetFileName(FileName)
-                    Temp = Temp.Replace("\\", "\")
+                    Temp = Temp.Substring(0, 1) & Temp.Substring(1).Replace("\\", "\")
                     File = New System.IO.FileInfo(Temp)
                     FileExists = File.Exists
                     ' The first folder that holds the file wins, so the array order is the search
