@@ -142,12 +142,12 @@ Partial Module Common
         End If
 
 QuickSortR_err:
-        ' Indexes past the upper bound return v (1) with no message, so a caller can tell them
-        ' apart from other failures. Any other error is shown to the user and returns r (0), the
-        ' same value as a finished sort.
+        ' Indexes past the upper bound return v (1) with no message. Any other error is shown
+        ' to the user and also returns v (1), so a caller never takes a failed sort as a
+        ' finished one.
         If First > SortArray.GetUpperBound(0) Or Last > SortArray.GetUpperBound(0) Or ILow > SortArray.GetUpperBound(0) Or IHigh > SortArray.GetUpperBound(0) Then Return v
         MsgBox("Error in QuickSortR" & vbNewLine & Err.Description & vbNewLine & "at line number " & CStr(Err.Erl) & vbNewLine & "Please contact Sample Engineering Co. at support@sample-engineering.example" & IIf(CallingFunction <> "Unknown", vbNewLine & "Called from " & CallingFunction, ""))
-        Return r
+        Return v
 
     End Function
     '--------------------------------------------------------------------------------
