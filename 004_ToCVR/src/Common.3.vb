@@ -142,7 +142,7 @@ QuickSort_Error:
 
     ''' <summary>
     ''' Does the same sort as QuickSort but returns a code instead of always showing a message. It
-    ''' returns 0 on success and 1 when an index went past the upper bound.
+    ''' returns 0 on success and 1 when an index went past the upper bound or another error stopped the sort.
     ''' </summary>
     Public Function QuickSortR(ByRef SortArray() As String, ByVal First As Integer, ByVal Last As Integer, ByRef SortAscending As Boolean, ByRef CompareMethod As CompareOptions, ByRef SecondArray() As Integer, Optional ByRef ThirdArray As Object = Nothing, Optional ByRef FourthArray As Object = Nothing, Optional ByRef FifthArray As Object = Nothing, Optional ByRef SortIndexFor2D As Short = -1, Optional ByRef KeepIndexesTogether As Boolean = False, Optional ByVal CallingFunction As String = "Unknown") As Byte
         Dim CompareValue As String
@@ -243,6 +243,7 @@ QuickSort_Error:
             QuickSortR = 1
         Else
             MsgBox("Error in QuickSortR" & vbNewLine & Err.Description & vbNewLine & "at line number " & Err.Erl & vbNewLine & "Please contact Example Support at support@vendor.example" & (IIf(CallingFunction = "Unknown", "", vbNewLine & "Called from " & CallingFunction)))
+            QuickSortR = 1
         End If
 
     End Function
