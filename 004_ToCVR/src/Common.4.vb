@@ -21,6 +21,7 @@ Partial Module Common
         ' A one-row range is already sorted. The recursive calls below only pass ranges of two or
         ' more rows.
         If First = Last Then Exit Sub
+        If SortArray.Length < 1 Then Exit Sub
 
         ' A companion array takes part only when it is passed. Omitted ones stay Nothing and are
         ' never touched.
@@ -104,7 +105,7 @@ Partial Module Common
                                 SecondArray(J, X) = TempValue
                             Next
                         Else
-                            If SortIndexFor2D <= UBound(SecondArray, 1) Then
+                            If SortIndexFor2D <= UBound(SecondArray, 2) Then
                                 TempValue = SecondArray(I, SortIndexFor2D)
                                 SecondArray(I, SortIndexFor2D) = SecondArray(J, SortIndexFor2D)
                                 SecondArray(J, SortIndexFor2D) = TempValue
@@ -119,7 +120,7 @@ Partial Module Common
                                 ThirdArray(J, X) = TempValue
                             Next
                         Else
-                            If SortIndexFor2D <= UBound(ThirdArray, 1) Then
+                            If SortIndexFor2D <= UBound(ThirdArray, 2) Then
                                 TempValue = ThirdArray(I, SortIndexFor2D)
                                 ThirdArray(I, SortIndexFor2D) = ThirdArray(J, SortIndexFor2D)
                                 ThirdArray(J, SortIndexFor2D) = TempValue
@@ -134,7 +135,7 @@ Partial Module Common
                                 FourthArray(J, X) = TempValue
                             Next
                         Else
-                            If SortIndexFor2D <= UBound(FourthArray, 1) Then
+                            If SortIndexFor2D <= UBound(FourthArray, 2) Then
                                 TempValue = FourthArray(I, SortIndexFor2D)
                                 FourthArray(I, SortIndexFor2D) = FourthArray(J, SortIndexFor2D)
                                 FourthArray(J, SortIndexFor2D) = TempValue
@@ -149,7 +150,7 @@ Partial Module Common
                                 FifthArray(J, X) = TempValue
                             Next
                         Else
-                            If SortIndexFor2D <= UBound(FifthArray, 1) Then
+                            If SortIndexFor2D <= UBound(FifthArray, 2) Then
                                 TempValue = FifthArray(I, SortIndexFor2D)
                                 FifthArray(I, SortIndexFor2D) = FifthArray(J, SortIndexFor2D)
                                 FifthArray(J, SortIndexFor2D) = TempValue
@@ -185,6 +186,7 @@ ErrorHandler:
         Dim TempValue As Integer
 
         Dim TempValue2 As String
+        Dim TempValue3 As Object
         Dim I As Integer, J As Integer, CompareValue As Integer
         Dim SortASecondArray As Boolean
         Dim SortAThirdArray As Boolean
@@ -238,8 +240,8 @@ ErrorHandler:
                     SortArray(J) = TempValue
 
                     ' SecondArray holds strings and swaps through its own String temporary. The
-                    ' third to fifth companions pass through the Integer temporary, so their
-                    ' elements must convert to Integer or the error handler runs.
+                    ' third to fifth companions pass through an Object temporary, so their
+                    ' elements keep their values and types.
                     If SortASecondArray = True Then
                         TempValue2 = SecondArray(I)
                         SecondArray(I) = SecondArray(J)
@@ -247,21 +249,21 @@ ErrorHandler:
 
                     End If
                     If SortAThirdArray = True Then
-                        TempValue = ThirdArray(I)
+                        TempValue3 = ThirdArray(I)
                         ThirdArray(I) = ThirdArray(J)
-                        ThirdArray(J) = TempValue
+                        ThirdArray(J) = TempValue3
 
                     End If
                     If SortAFourthArray = True Then
-                        TempValue = FourthArray(I)
+                        TempValue3 = FourthArray(I)
                         FourthArray(I) = FourthArray(J)
-                        FourthArray(J) = TempValue
+                        FourthArray(J) = TempValue3
 
                     End If
                     If SortAFifthArray = True Then
-                        TempValue = FifthArray(I)
+                        TempValue3 = FifthArray(I)
                         FifthArray(I) = FifthArray(J)
-                        FifthArray(J) = TempValue
+                        FifthArray(J) = TempValue3
 
                     End If
                 Else
