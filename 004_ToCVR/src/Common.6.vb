@@ -54,14 +54,14 @@ Partial Module Common
 
             CompareValues = False
             'If compare1 >= compare2 then
-            If (CompareType = ">=" Or CompareType = "GE") And Value1 >= Value2 Then Return True
-            If (CompareType = ">" Or CompareType = "GT") And Value1 > Value2 Then Return True
+            If (CompareType = ">=" Or CompareType = "GE") And CDbl(Value1) >= CDbl(Value2) Then Return True
+            If (CompareType = ">" Or CompareType = "GT") And CDbl(Value1) > CDbl(Value2) Then Return True
 
-            If (CompareType = "<=" Or CompareType = "LE") And Value1 <= Value2 Then Return True
-            If (CompareType = "<" Or CompareType = "LT") And Value1 < Value2 Then Return True
+            If (CompareType = "<=" Or CompareType = "LE") And CDbl(Value1) <= CDbl(Value2) Then Return True
+            If (CompareType = "<" Or CompareType = "LT") And CDbl(Value1) < CDbl(Value2) Then Return True
 
-            If (CompareType = "=" Or CompareType = "EQ") And Value1 = Value2 Then Return True
-            If (CompareType = "<>" Or CompareType = "NE" Or CompareType = "!=") And Value1 <> Value2 Then Return True
+            If (CompareType = "=" Or CompareType = "EQ") And CDbl(Value1) = CDbl(Value2) Then Return True
+            If (CompareType = "<>" Or CompareType = "NE" Or CompareType = "!=") And CDbl(Value1) <> CDbl(Value2) Then Return True
         Else
             If CompareMethod = CompareOptions.LongThenString Then
                 'Compare Long Before String
@@ -145,30 +145,33 @@ Partial Module Common
                     Else
                         CompareValues = False
                         'If Compare Values >= 0 then
-                        If (CompareType = ">=" Or CompareType = "GE") And Value1 >= Value2 Then Return True
-                        If (CompareType = ">" Or CompareType = "GT") And Value1 > Value2 Then Return True
+                        If (CompareType = ">=" Or CompareType = "GE") And CDbl(Value1) >= CDbl(Value2) Then Return True
+                        If (CompareType = ">" Or CompareType = "GT") And CDbl(Value1) > CDbl(Value2) Then Return True
 
-                        If (CompareType = "<=" Or CompareType = "LE") And Value1 <= Value2 Then Return True
-                        If (CompareType = "<" Or CompareType = "LT") And Value1 < Value2 Then Return True
+                        If (CompareType = "<=" Or CompareType = "LE") And CDbl(Value1) <= CDbl(Value2) Then Return True
+                        If (CompareType = "<" Or CompareType = "LT") And CDbl(Value1) < CDbl(Value2) Then Return True
 
-                        If (CompareType = "=" Or CompareType = "EQ") And Value1 = Value2 Then Return True
-                        If (CompareType = "<>" Or CompareType = "NE" Or CompareType = "!=") And Not (Value1 = Value2) Then Return True
+                        If (CompareType = "=" Or CompareType = "EQ") And CDbl(Value1) = CDbl(Value2) Then Return True
+                        If (CompareType = "<>" Or CompareType = "NE" Or CompareType = "!=") And Not (CDbl(Value1) = CDbl(Value2)) Then Return True
 
                         Return CompareValues
                     End If
                 Next i
 
-                ' This is reached only when every shared level is equal. The result is True unless
-                ' the first value has more levels, and it is inverted below for operators written
-                ' with "<".
-                CompareValues = CBool(IIf(LenV1 > LenV2, False, True))
+                ' This is reached only when every shared level is equal. The value with fewer
+                ' levels sorts as the greater, and equal level counts compare as equal. Example:
+                ' "1,2" against "1,2,3" gives True for ">" and False for "<".
+                Dim LevelResult As Integer = CInt(IIf(LenV1 > LenV2, -1, IIf(LenV1 < LenV2, 1, 0)))
 
-                ' Like matches the symbol forms "<", "<=" and "<>" only, so "LT", "LE" and "NE"
-                ' keep the result above. Example: "1,2" against "1,2,3" gives True for ">" and
-                ' False for "<".
-                If CompareType Like "*<*" Then
-                    Return Not CompareValues
-                End If
+                CompareValues = False
+                If (CompareType = ">=" Or CompareType = "GE") And LevelResult >= 0 Then Return True
+                If (CompareType = ">" Or CompareType = "GT") And LevelResult > 0 Then Return True
+
+                If (CompareType = "<=" Or CompareType = "LE") And LevelResult <= 0 Then Return True
+                If (CompareType = "<" Or CompareType = "LT") And LevelResult < 0 Then Return True
+
+                If (CompareType = "=" Or CompareType = "EQ") And LevelResult = 0 Then Return True
+                If (CompareType = "<>" Or CompareType = "NE" Or CompareType = "!=") And LevelResult <> 0 Then Return True
             ElseIf CompareMethod = CompareOptions.NodePair Then
                 Dim arrNP1, arrNP2
 
@@ -295,10 +298,9 @@ Quit:
                     ElseIf CompareValues(LookupedArray(NextIt), TestValue, "=", CompareMethod) = True Then
                         Return NextIt
                     Else
-                        ' If none of "<", ">" or "=" holds for the pair, the search restarts from
-                        ' MaxLoc / 2 with that step.
-                        NextIt = MaxLoc / 2
-                        StepSize = MaxLoc / 2
+                        ' If none of "<", ">" or "=" holds for the pair, the value is taken as
+                        ' absent.
+                        Return -1
                     End If
                 End If
             Else
@@ -319,10 +321,10 @@ Quit:
             End If
         Loop
 
-' After the message the function falls through and returns 0, the same value as a match at index
-' 0.
+' After the message the function returns -1, the same value as a search that finds nothing.
 Quit:
         MsgBox("Error in BinarySearch" & vbNewLine & Err.Description & vbNewLine & "at line number " & Err.Erl & vbNewLine & "Please contact Contoso Engineering at support@contoso.example")
+        Return -1
     End Function
     Public Function BinarySearch(ByRef TestValue As Integer, ByRef LookupedArray(,) As Integer, Optional ByVal CompareMethod As CompareOptions = CompareOptions.LongThenString, Optional ByRef LookupIndexFor2D As Short = -1) As Integer
         Dim MaxLoc As Integer
@@ -364,6 +366,7 @@ Quit:
         Do
             ''switch between wide and tall. if wide then... bottom
             If LookupIndexFor2D = -1 Then
+                StepSize = 0
             Else
                 If NextIt > MaxLoc Then
                     NextIt = NextIt - (StepSize / 2)
@@ -380,8 +383,7 @@ Quit:
                     ElseIf CompareValues(LookupedArray(NextIt, LookupIndexFor2D), TestValue, "=", CompareMethod) = True Then
                         Return NextIt
                     Else
-                        NextIt = MaxLoc / 2
-                        StepSize = MaxLoc / 2
+                        Return -1
                     End If
 
                 End If
@@ -401,8 +403,9 @@ Quit:
         Loop
 
 Quit:
-        ' After the message the function returns 0, the same value as a match at row 0.
+        ' After the message the function returns -1, the same value as a search that finds nothing.
         MsgBox("Error in BinarySearch" & vbNewLine & Err.Description & vbNewLine & "at line number " & Err.Erl & vbNewLine & "Please contact Contoso Engineering at support@contoso.example")
+        Return -1
     End Function
     Public Function BinarySearch(ByRef TestValue As String, ByRef LookupedArray() As String, Optional ByVal CompareMethod As CompareOptions = CompareOptions.LongThenString, Optional ByRef LookupIndexFor2D As Short = -1, Optional ByRef MaxSearchIndex As Integer = 0) As Integer
         Dim MaxLoc As Integer
@@ -469,8 +472,7 @@ Quit:
                     ElseIf CompareValues(LookupedArray(NextIt), TestValue, "=", CompareMethod) = True Then
                         Return NextIt
                     Else
-                        NextIt = MaxLoc / 2
-                        StepSize = MaxLoc / 2
+                        Return -1
                     End If
                 End If
             Else
@@ -492,8 +494,9 @@ Quit:
         Loop
 
 Quit:
-        ' After the message the function returns 0, the same value as a match at index 0.
+        ' After the message the function returns -1, the same value as a search that finds nothing.
         MsgBox("Error in BinarySearch" & vbNewLine & Err.Description & vbNewLine & "at line number " & Err.Erl & vbNewLine & "Please contact Contoso Engineering at support@contoso.example")
+        Return -1
     End Function
 
 
