@@ -19,6 +19,10 @@ Partial Module Common
 
         ' The lookup falls back to the session folder when the name is not found as given.
         Dim SR As Common.StreamReaderPlus = OpenStreamReader(Filename) 'Source file reader
+        If IsNothing(SR) Then
+            MsgBox("File could not be opened for format detection:" & vbCrLf & Filename)
+            Return SourceFormat & "-" & SourceFormatIsGood
+        End If
 
         'Parse the first 500 lines to look for various identifiers.  Used to set defaults for the source type.
         For LineNumber = 1 To 500
@@ -85,14 +89,14 @@ Partial Module Common
                 'Check the sourcedirectory for the file
                 If Filename Like "*\*" Then
                     Filename = FSO.GetParentFolderName(tarpSession.SessionFilename) & "\" & Filename
-                    ' Any doubled backslash in the joined path becomes single, including one that
-                    ' the join itself created.
-                    Filename = Filename.Replace("\\", "\")   'Cleanup for multiple delimiters
+                    ' Any doubled backslash after the first character becomes single, including one
+                    ' that the join itself created.
+                    Filename = Filename.Substring(0, 1) & Filename.Substring(1).Replace("\\", "\")   'Cleanup for multiple delimiters
                 Else
                     ' Without a backslash, only the bare file name is looked up in the session
                     ' file's folder. With one, the relative path is kept below that folder.
                     Filename = FSO.GetParentFolderName(tarpSession.SessionFilename) & "\" & FSO.GetFileName(Filename)
-                    Filename = Filename.Replace("\\", "\")   'Cleanup for multiple delimiters
+                    Filename = Filename.Substring(0, 1) & Filename.Substring(1).Replace("\\", "\")   'Cleanup for multiple delimiters
                 End If
                 If FSO.FileExists(Filename) Then
                     'All good so proceed on
@@ -174,20 +178,20 @@ Partial Module Common
 
         'Merge the answers together by checking to see if we can move left and right values in the opposite direction
         Left = (First + Pivot) / 2 'Get the pivot between the first and current sort
-        i = 1 : j = 1
-        ' Each pass compares one element left of the pivot with one to its right and swaps them
-        ' while the left value is greater than or equal to the right. Apart from a failed
-        ' comparison, the bound test after the swap is the only exit.
-        Do While CompareValues(SortArray(Pivot - i - 1), SortArray(Pivot + i), ">=", CompareMethod)
-            Temp = SortArray(Pivot - i - 1)
-            SortArray(Pivot - i - 1) = SortArray(Pivot + i)
-            SortArray(Pivot + i) = Temp
+        i = 0 : j = 1
+        ' Each pass compares one element left of the pivot with its mirror to the right and swaps
+        ' them while they are out of order for the sort direction. Apart from a failed
+        ' comparison, the bound tests are the only exits.
+        Do While Pivot - i >= First AndAlso Pivot + 1 + i <= Last AndAlso CompareValues(SortArray(Pivot - i), SortArray(Pivot + 1 + i), If(SortAscending, ">=", "<="), CompareMethod)
+            Temp = SortArray(Pivot - i)
+            SortArray(Pivot - i) = SortArray(Pivot + 1 + i)
+            SortArray(Pivot + 1 + i) = Temp
             i += 1
-            If Pivot - i < First Or Pivot + i - 1 > Last Then Exit Do
+            If Pivot - i < First Or Pivot + 1 + i > Last Then Exit Do
         Loop
 
         'Sort the left hand of the array
-        tmpQuickSort.CompareMethod = CompareMethod : tmpQuickSort.SortAscending = SortAscending : tmpQuickSort.First = First : tmpQuickSort.Last = (First + Pivot) / 2 : tmpQuickSort.SortArray = SortArray
+        tmpQuickSort.CompareMethod = CompareMethod : tmpQuickSort.SortAscending = SortAscending : tmpQuickSort.First = First : tmpQuickSort.Last = Pivot : tmpQuickSort.SortArray = SortArray
         ' This thread is created without IsBackground, so it is a foreground thread, unlike the
         ' first one.
         QuickSortThread = New System.Threading.Thread(AddressOf tmpQuickSort.Sort)
@@ -407,10 +411,10 @@ Partial Module Common
                                 NodesToCheck_Counter += 1
                             End If
 
-                            ' A single number also runs this pass-1 branch, so Nodes ends up
-                            ' holding ">=" plus the number. Node advances only after pass 2 has
+                            ' A single number skips these branches and stays in Nodes as given.
+                            ' Node advances only after pass 2 has
                             ' written the upper bound.
-                            If RangeValuePass = 1 Then
+                            If RangeDelimiterFoundInValue = 2 AndAlso RangeValuePass = 1 Then
                                 'The 1st time through the loop only so that positive and negative numbers don't get confused
                                 'Save this into the Nodes array
                                 Nodes(Node_Counter) = ">=" & TmpValue
@@ -508,7 +512,7 @@ Partial Module Common
                             ' to four levels up, carries that name. Every such group's node IDs
                             ' are gathered.
                             For SecondPointer = 0 To tarpGroups.Count - 1
-                                If Nodes(Node_Counter) = tarpGroups(SecondPointer).GroupName Then
+                                If Nodes(Node_Counter).ToUpper = tarpGroups(SecondPointer).GroupName.ToUpper Then
 
                                     'Resize the array to hold the IDs of the nodes in the group
                                     ReDim Preserve GroupValues(0 To GroupValues.GetUpperBound(0) + tarpGroups(SecondPointer).NodesInGroup.GetUpperBound(0))
@@ -518,7 +522,7 @@ Partial Module Common
                                         GroupValues_Counter += 1
                                     Next
 
-                                ElseIf tarpGroups(SecondPointer).GroupLevel > 1 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Nodes(Node_Counter) = tarpGroups(SecondPointer).ParentGroup Then
+                                ElseIf tarpGroups(SecondPointer).GroupLevel > 1 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Nodes(Node_Counter).ToUpper = UCase(tarpGroups(SecondPointer).ParentGroup) Then
 
                                     'Resize the array to hold the IDs of the nodes in the group
                                     ReDim Preserve GroupValues(0 To GroupValues.GetUpperBound(0) + tarpGroups(SecondPointer).NodesInGroup.GetUpperBound(0))
@@ -528,7 +532,7 @@ Partial Module Common
                                         GroupValues_Counter += 1
                                     Next
 
-                                ElseIf tarpGroups(SecondPointer).GroupLevel > 2 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Nodes(Node_Counter) = tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup Then
+                                ElseIf tarpGroups(SecondPointer).GroupLevel > 2 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Nodes(Node_Counter).ToUpper = UCase(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup) Then
 
                                     'Resize the array to hold the IDs of the nodes in the group
                                     ReDim Preserve GroupValues(0 To GroupValues.GetUpperBound(0) + tarpGroups(SecondPointer).NodesInGroup.GetUpperBound(0))
@@ -537,7 +541,7 @@ Partial Module Common
                                         GroupValues(GroupValues_Counter) = tarpGroups(SecondPointer).NodesInGroup(IndexPointer)
                                         GroupValues_Counter += 1
                                     Next
-                                ElseIf tarpGroups(SecondPointer).GroupLevel > 3 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup)) AndAlso Nodes(Node_Counter) = tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup Then
+                                ElseIf tarpGroups(SecondPointer).GroupLevel > 3 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup)) AndAlso Nodes(Node_Counter).ToUpper = UCase(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup) Then
 
                                     'Resize the array to hold the IDs of the nodes in the group
                                     ReDim Preserve GroupValues(0 To GroupValues.GetUpperBound(0) + tarpGroups(SecondPointer).NodesInGroup.GetUpperBound(0))
@@ -546,7 +550,7 @@ Partial Module Common
                                         GroupValues(GroupValues_Counter) = tarpGroups(SecondPointer).NodesInGroup(IndexPointer)
                                         GroupValues_Counter += 1
                                     Next
-                                ElseIf tarpGroups(SecondPointer).GroupLevel > 4 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup)) AndAlso Nodes(Node_Counter) = tarpGroups(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup).ParentGroup Then
+                                ElseIf tarpGroups(SecondPointer).GroupLevel > 4 AndAlso Not IsNothing(tarpGroups(SecondPointer).ParentGroup) AndAlso Not IsNothing(tarpGroups(tarpGroups(SecondPointer).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup)) AndAlso Not IsNothing(tarpGroups(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup)) AndAlso Nodes(Node_Counter).ToUpper = UCase(tarpGroups(tarpGroups(tarpGroups(tarpGroups(SecondPointer).ParentGroup).ParentGroup).ParentGroup).ParentGroup) Then
 
                                     'Resize the array to hold the IDs of the nodes in the group
                                     ReDim Preserve GroupValues(0 To GroupValues.GetUpperBound(0) + tarpGroups(SecondPointer).NodesInGroup.GetUpperBound(0))
