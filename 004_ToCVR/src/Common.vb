@@ -173,6 +173,7 @@ Partial Module Common
                             If TrimValues Then Tmp(NoEntries) = Trim(Tmp(NoEntries)) 'TrimValues, trim the output values?
                             FirstPos = I + 1
                             NoEntries = NoEntries + 1
+                            If NoEntries > UBound(Tmp) Then ReDim Preserve Tmp(NoEntries + 20)
                             Exit For
                         End If
 
@@ -359,7 +360,7 @@ Partial Module Common
                             ' makes sure that commands like (=AI11,1200,12,600) register AI1 does not get triggered
                             If j = 8 Then
 
-                                If (Not pos1 + 2 + RegisterStr.Length = Inputstr.Length) Then
+                                If (Not pos1 + 1 + RegisterStr.Length = Inputstr.Length) Then
 
                                     pos2 = pos1
 
@@ -399,13 +400,8 @@ Partial Module Common
                         Else
                             temp_str = ""
                         End If
-                        ' When the left token sits at index 0, it is dropped along with the
-                        ' register, so the result starts with RegisterValue.
-                        If Not pos1 = 0 Then
-                            Inputstr = Inputstr.Substring(0, pos1 + 1) & RegisterValue & temp_str
-                        Else
-                            Inputstr = RegisterValue & temp_str
-                        End If
+                        ' A left token at index 0 is kept like any other.
+                        Inputstr = Inputstr.Substring(0, pos1 + 1) & RegisterValue & temp_str
                     ElseIf i = 9 And j = 9 Then
                         ' This is the only way out of the loop. When both For loops finish without
                         ' a match, i and j are both left at 9. If RegisterValue itself holds the
@@ -505,10 +501,10 @@ Partial Module Common
         If CSng(InputStr) = "0.0" Then Return "0.0"
         ' Adds one decimal place per pass until the text is nonzero. Example: 0.004 with "0.0"
         ' gives "0.0", then "0.00", then "0.004". The zero check above must stay first, or a zero
-        ' input would never leave this loop. FormatStr needs a decimal point, or the added zeros
-        ' only widen the integer part.
+        ' input would never leave this loop. A FormatStr without a decimal point gets one along
+        ' with the first added zero.
         While CSng(strTmp) = 0
-            FormatStr = FormatStr + "0"
+            FormatStr = FormatStr + If(InStr(FormatStr, ".") = 0, ".0", "0")
             strTmp = Format(CSng(InputStr), FormatStr)
         End While
 
@@ -516,7 +512,7 @@ Partial Module Common
         'the number to be comparable to 0.0 for deciding whether the setpoint should be at 0.0, after the loop exits the first
         'decimal number will be found out by the first if statement, but the rest would be found out by the last series of if
         'statements
-        If strTmp.Substring(0, 2) = "0." Then
+        If strTmp.StartsWith("0.") Then
             ' Results below one get one more digit. Example: 0.25 with "0.0" formats as "0.3",
             ' then becomes "0.25", and 0.004 ends as "0.0040". Negative results start with "-" and
             ' do not get this digit.
