@@ -105,6 +105,23 @@ Partial Public Class ThermalModel
             End If
         Next '
 
+        For i = 0 To tmmNodes.Count - 1
+            If BinarySearch(tmmNodes(i).Submodel, SubmodelI) = -1 Then
+                ReDim Preserve SubmodelI(SubmodelI.GetUpperBound(0) + 1)
+                SubmodelI(SubmodelI.GetUpperBound(0)) = tmmNodes(i).Submodel
+                If UBound(SubmodelI) = 1 Then
+                    If CompareValues(SubmodelI(0), SubmodelI(1), ">", CompareOptions.LongThenString) Then
+                        'quickswap
+                        TempString = SubmodelI(0)
+                        SubmodelI(0) = SubmodelI(1)
+                        SubmodelI(1) = TempString
+                    End If
+                Else
+                    QuickSort(SubmodelI, 0, SubmodelI.GetUpperBound(0))
+                End If
+            End If
+        Next
+
         ReDim RadkI(tmmConductors.Count - 1)
         ReDim RadkJ(tmmConductors.Count - 1)
         ReDim ConductorIndexes(tmmConductors.Count - 1)
@@ -233,7 +250,11 @@ CleanUp:
 
 ERROR_HANDLER:
 
-        Stop
+        Dim WriteError As Exception = Err.GetException()
+        If IsNothing(ConductorBinaryOutput) = False Then ConductorBinaryOutput.Close()
+        If IsNothing(ConductorOutputFile) = False Then ConductorOutputFile.Close()
+        If IsNothing(Progress) = False Then Progress.Visible = False
+        Throw WriteError
 
 
     End Function
@@ -244,7 +265,7 @@ ERROR_HANDLER:
     ''' </summary>
     Public Function ReadRadksHeaderFromBinaryFile(ByVal FileName As String, Optional ByVal Location As Long = 1, Optional ByVal FormOutput As Boolean = False, Optional ByVal Status As StatusBar = Nothing, Optional ByVal Progress As ProgressBar = Nothing) As Long
 
-        Dim ConductorInputFile As New FileStream(FileName, IO.FileMode.Open)
+        Dim ConductorInputFile As New FileStream(FileName, IO.FileMode.Open, FileAccess.Read)
         Dim ConductorBinaryInput As New BinaryReader(ConductorInputFile)
         Dim ConductorSize As Long
 
@@ -262,13 +283,18 @@ ERROR_HANDLER:
         'need to skip the ascii text at the file header
         RecordLength = 256
 
-        ConductorInputFile.Position = Location
+        Try
+            ConductorInputFile.Position = Location
 
-        OutputRadkHeadByte = ConductorBinaryInput.ReadByte()
-        OutputSubmodelCount = ConductorBinaryInput.ReadByte()
+            OutputRadkHeadByte = ConductorBinaryInput.ReadByte()
+            OutputSubmodelCount = ConductorBinaryInput.ReadByte()
 
-        OutputNodeCount = ConductorBinaryInput.ReadInt32()
-        OutputRadkCount = ConductorBinaryInput.ReadInt32()
+            OutputNodeCount = ConductorBinaryInput.ReadInt32()
+            OutputRadkCount = ConductorBinaryInput.ReadInt32()
+        Finally
+            ConductorBinaryInput.Close()
+            ConductorInputFile.Close()
+        End Try
 
         RecordLength = 256
 
@@ -281,8 +307,6 @@ ERROR_HANDLER:
             ' conductors give 10 + 774 + 900 + 4400 = 6084.
             ConductorSize = CLng(10 + (RecordLength + CInt(IIf(RecordLength = 256, 2, 1))) * OutputSubmodelCount + OutputNodeCount * 9 + OutputRadkCount * 22)
         End If
-        ConductorBinaryInput.Close()
-        ConductorInputFile.Close()
 
         ReadRadksHeaderFromBinaryFile = ConductorSize
 
@@ -329,7 +353,9 @@ ERROR_HANDLER:
         If IsNothing(Progress) = False Then Progress.Visible = True
         If ToCVR.IsRunning = False Then GoTo CleanUp
 
-        ConductorInputFile = New FileStream(FileName, IO.FileMode.Open)
+        On Error GoTo ERROR_HANDLER
+
+        ConductorInputFile = New FileStream(FileName, IO.FileMode.Open, FileAccess.Read)
         ConductorBinaryInput = New BinaryReader(ConductorInputFile)
 
         'need to skip the ascii text at the file header
@@ -422,7 +448,7 @@ ERROR_HANDLER:
             tmmConductors(tmmConductors.Count - 1).IndexForNodeJ = OutputRadkIndex
 
             If FormOutput = True Then
-                If (i * 100 / (tmmConductors.Count - 1) > (Percent + ProgressBarStep)) Then
+                If (i * 100 / OutputRadkCount > (Percent + ProgressBarStep)) Then
 
                     Percent += ProgressBarStep
 
@@ -445,6 +471,13 @@ ERROR_HANDLER:
 CleanUp:
         If IsNothing(ConductorBinaryInput) = False Then ConductorBinaryInput.Close()
         If IsNothing(ConductorInputFile) = False Then ConductorInputFile.Close()
+        Exit Function
+
+ERROR_HANDLER:
+        Dim ReadError As Exception = Err.GetException()
+        If IsNothing(ConductorBinaryInput) = False Then ConductorBinaryInput.Close()
+        If IsNothing(ConductorInputFile) = False Then ConductorInputFile.Close()
+        Throw ReadError
     End Function
 
     ''' <summary>
@@ -558,6 +591,7 @@ CleanUp:
 
                 ReDim ProcessedNodes(0)
                 ReDim CondsToOutput((NodeSubNetwork.GetUpperBound(0) - 1) * 10)
+                CondSearchChildrenCounter = 0
                 NodeSearchChildrenCounter = 0
                 If FormOutput = True Then
                     Status.Panels(0).Text = "Finding subnetwork at level " & i
@@ -660,9 +694,9 @@ CleanUp:
 Skip_Node_Search:
 
                     If FormOutput = True Then
-                        If (Int(ii / (tmmConductors.Count - 1)) > (Int(Progress.Value) + PercentBarStep)) Then
-                            Progress.Value = CInt(ii / (tmmConductors.Count - 1))
-                            Status.Panels(2).Text = Format(CInt(ii / (tmmConductors.Count - 1)), "") + "%"
+                        If (Int(ii * 100 / (tmmConductors.Count - 1)) > (Int(Progress.Value) + PercentBarStep)) Then
+                            Progress.Value = CInt(ii * 100 / (tmmConductors.Count - 1))
+                            Status.Panels(2).Text = Format(CInt(ii * 100 / (tmmConductors.Count - 1)), "") + "%"
                         End If
                     End If
 Not_Relevant_Conductor:
