@@ -102,6 +102,7 @@ Partial Public Class ThermalModel
                 If InputStreamIndex = 0 Then
                     Exit While
                 Else
+                    streaminparray(InputStreamIndex).Close()
                     InputStreamIndex -= 1
                 End If
             Else
@@ -128,6 +129,7 @@ Partial Public Class ThermalModel
                     ' Searching from index 1 skips a leading "$". The text from the second
                     ' character up to the next "$" is kept, so "$INCLUDE a.inp $ note" becomes
                     ' "INCLUDE a.inp ".
+                    InputLine = InputLine.Trim
                     If InputLine.IndexOf("$", 1) <> -1 Then InputLine = InputLine.Substring(1, InputLine.IndexOf("$", 1) - 1)
                     InputLine = InputLine.Trim
                     ' The file name is everything after the first space of the trimmed
@@ -139,7 +141,7 @@ Partial Public Class ThermalModel
                        outerIncludeFile Like "[.]/*" Then
                         outerIncludeFile = FSO.GetParentFolderName(InputFile) & outerIncludeFile.Substring(1)
                     End If
-                    outerIncludeFile.Replace("/", "\")
+                    outerIncludeFile = outerIncludeFile.Replace("/", "\")
                     StartLine = 0
                     StopLine = 0
                     If FileType = "SINDA85" And outerIncludeFile.LastIndexOf(",") <> -1 Then
@@ -167,13 +169,13 @@ Partial Public Class ThermalModel
                             End If
                         End If
                     ElseIf FileType = "SINDA/G" And outerIncludeFile.LastIndexOf(" ") <> -1 Then 'SINDA/G
-                        tmpstring = outerIncludeFile.Substring(outerIncludeFile.LastIndexOf(" ") + 1)
-                        outerIncludeFile = outerIncludeFile.Substring(1, outerIncludeFile.IndexOf(" ") - 1).Trim
+                        tmpstring = outerIncludeFile.Substring(outerIncludeFile.IndexOf(" ") + 1).Trim
+                        outerIncludeFile = outerIncludeFile.Substring(0, outerIncludeFile.IndexOf(" ")).Trim
                         If tmpstring.IndexOf(" ") = -1 Then
                             StartLine = 1
                             StopLine = CLng(tmpstring)
                         Else
-                            StartLine = CLng(tmpstring.Substring(1, tmpstring.IndexOf(" ") - 1))
+                            StartLine = CLng(tmpstring.Substring(0, tmpstring.IndexOf(" ")))
                             StopLine = CLng(tmpstring.Substring(tmpstring.IndexOf(" ") + 1))
                         End If
                     End If
@@ -201,11 +203,13 @@ Partial Public Class ThermalModel
                                         UBnd -= 1
                                         outerIncludeFile = outerIncludeFile.Substring(3)
                                     End While
-                                    outerIncludeFile = ""
+                                    tmpstring = ""
                                     For CharPos = 0 To UBnd
-                                        outerIncludeFile &= PathParts(CharPos) & "\"
+                                        tmpstring &= PathParts(CharPos) & "\"
                                     Next
-                                    streaminparray(InputStreamIndex) = OpenStreamReader(FSO.GetParentFolderName(InputFile) & "\" & outerIncludeFile, True, True, True)
+                                    outerIncludeFile = tmpstring & outerIncludeFile
+                                    InputStreamIndex += 1
+                                    streaminparray(InputStreamIndex) = OpenStreamReader(outerIncludeFile, True, True, True)
                                 Else
                                     MsgBox("Include File " & outerIncludeFile & " not found")
                                     Debugger.Break()
@@ -238,6 +242,10 @@ ErrTrap:
             ToCVR.LogStream.WriteLine("Error in ThermalModel.ExpandIncludes.  Last line processed was " & ControlChars.NewLine & InputLine & ControlChars.NewLine & Err.Description & ControlChars.NewLine & "at line number " & Err.Erl)
         End If
         ToCVR.ErrorEncountered = True
+        For CharPos = 0 To InputStreamIndex
+            If Not IsNothing(streaminparray(CharPos)) Then streaminparray(CharPos).Close()
+        Next
+        If Not IsNothing(streamoutarray(OutputStreamIndex)) Then streamoutarray(OutputStreamIndex).Close()
     End Sub
 #End Region
 
