@@ -26,10 +26,13 @@ Partial Public Class ThermalModel
         ' along with any FAC lines after it. Parsing starts on the first line that begins with
         ' anything else. An empty line makes Substring fail and goes to ErrorHandler.
         Do While InputStr.Substring(0, 1).ToUpper = "C"
-            InputStr = TextStream.ReadLine.Trim
+            InputStr = TextStream.ReadLine
             If IsNothing(InputStr) Then Exit Sub
+            InputStr = InputStr.Trim
             Do While InputStr.ToUpper Like "FAC*"
-                InputStr = TextStream.ReadLine.Trim
+                InputStr = TextStream.ReadLine
+                If IsNothing(InputStr) Then Exit Sub
+                InputStr = InputStr.Trim
             Loop
         Loop
         ' Everything after the first "$" is the trailing comment. With no "$", TrailingComment
@@ -48,6 +51,9 @@ Partial Public Class ThermalModel
         ' and goes to ErrorHandler.
         If InputStr.Substring(3, 1) = "," And Not IsNumericPlus(InputStr.Substring(0, 3)) Then
             InputStr = InputStr.Substring(0, 3) & InputStr.Substring(4)
+        End If
+        If InputStr Like "S[IP][VM][AM],*" Then
+            InputStr = InputStr.Substring(0, 4) & InputStr.Substring(5)
         End If
 
         ' A trailing comma is removed so the split yields no empty last field.
@@ -99,11 +105,12 @@ Partial Public Class ThermalModel
                     ' For example, "10,1,2,3,4" has five fields, so one more line such as "G1" is
                     ' read, giving six.
                     InputStr = InputStr.Trim
-                    MultiLineString = TextStream.ReadLine.Trim
+                    MultiLineString = TextStream.ReadLine
                     If IsNothing(MultiLineString) Then
                         MsgBox("End of file reached prior to multi-line conductor being completed")
                         Exit Sub
                     End If
+                    MultiLineString = MultiLineString.Trim
                     ' Comments on continuation lines are dropped. Only the first line's "$"
                     ' comment is kept.
                     If MultiLineString.IndexOf("$") <> -1 Then MultiLineString = MultiLineString.Substring(0, MultiLineString.IndexOf("$")).Trim
@@ -293,7 +300,7 @@ Partial Public Class ThermalModel
                                 .SubmodelJ = Array1(5).Substring(0, Array1(5).IndexOf(".") + 1)
                                 .NodeJ = CInt(Array1(5).Substring(Array1(5).IndexOf(".") + 1)) + CInt(Array1(6)) * (M - 1)
                             End If
-                            .CondExpression = Array1(3)
+                            .CondExpression = Array1(7)
                             .CondGenerationType = "GEN"
                             If .CondNo < 0 Then
                                 .CondType = "R"
