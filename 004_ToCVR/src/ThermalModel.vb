@@ -147,7 +147,7 @@ Partial Public Class ThermalModel
                     ElseIf Header = "REGISTER DATA" Then
 
                         ' Drops the trailing "$" comment before the label and value are split.
-                        If InputStr.IndexOf("$") <> -1 Then InputStr = InputStr.Substring(0, InputStr.IndexOf("$") - 1)
+                        If InputStr.IndexOf("$") <> -1 Then InputStr = InputStr.Substring(0, InputStr.IndexOf("$"))
                         InputStr = InputStr.ToUpper.Trim
                         ' "INT: N = 5" is stored as label "N" with value "5".
                         If InputStr.Length >= 4 AndAlso InputStr.Substring(0, 4) = "INT:" Then InputStr = InputStr.Substring(4).Trim
@@ -274,15 +274,19 @@ NEXT_FILE_LINE:
 
                     ElseIf Header = "NODE DATA" And ReadNodes = True Then
                         Dim CHANGE As Integer = 0
-                        Do While CHANGE <> 0
+                        Dim Replaced As String
+                        ' Registers are replaced only where they stand between tokens, so register
+                        ' N leaves GEN and AI11 as they are, until no register is left.
+                        Do
                             CHANGE = 0
                             For i = 0 To TotalRegisters - 1 'Insert Register Values
-                                Do While InputStr.IndexOf(RegisterLabel(i)) <> -1
-                                    InputStr = ReplaceString(InputStr, RegisterLabel(i), RegisterValue(i))
+                                Replaced = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
+                                If Replaced <> InputStr Then
+                                    InputStr = Replaced
                                     CHANGE += 1
-                                Loop
+                                End If
                             Next
-                        Loop
+                        Loop While CHANGE <> 0
                         ' Only lines starting with GEN, SIM, SPM, DIM or DPM go through
                         ' ReplaceRegister, once per register in sorted order.
                         If InputStr.Trim.ToUpper.Substring(0, 3) = "GEN" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SPM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DPM" Then
@@ -298,15 +302,19 @@ NEXT_FILE_LINE:
 
                     ElseIf Header = "CONDUCTOR DATA" And ReadConductors = True Then
                         Dim CHANGE As Integer = 0
-                        Do While CHANGE <> 0
+                        Dim Replaced As String
+                        ' Registers are replaced only where they stand between tokens, so register
+                        ' N leaves GEN and AI11 as they are, until no register is left.
+                        Do
                             CHANGE = 0
                             For i = 0 To TotalRegisters - 1 'Insert Register Values
-                                Do While InputStr.IndexOf(RegisterLabel(i)) <> -1
-                                    InputStr = ReplaceString(InputStr, RegisterLabel(i), RegisterValue(i))
+                                Replaced = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
+                                If Replaced <> InputStr Then
+                                    InputStr = Replaced
                                     CHANGE += 1
-                                Loop
+                                End If
                             Next
-                        Loop
+                        Loop While CHANGE <> 0
                         If InputStr.Trim.ToUpper.Substring(0, 3) = "GEN" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SPM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DPM" Then
                             For i = 0 To TotalRegisters - 1 'Replace Registers with values
                                 InputStr = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
@@ -347,6 +355,8 @@ NEXT_FILE_LINE2:
         Exit Sub
 
 ErrorHandler:
+        If Not fstream Is Nothing Then fstream.Close()
+        If FSO.FileExists(FSO.GetParentFolderName(FileName) & "\" & FSO.GetBaseName(FileName) & "_Expanded.tmp") Then Kill(FSO.GetParentFolderName(FileName) & "\" & FSO.GetBaseName(FileName) & "_Expanded.tmp")
         MsgBox("Error reading thermal model: " & FSO.GetBaseName(FileName) & vbCrLf & "Last known InputStr was: " & vbCrLf & InputStr & vbCrLf & "Last known Header was: " & Header & vbCrLf & "Last known Submodel (if any) was: " & SubModel)
         Exit Sub
     End Sub
