@@ -195,7 +195,7 @@ Partial Public Class tarpSession
                                     Sub2GrpIndex = BinarySearch(ThisGroupCollection.Item(GroupIndex).GroupName, Sub2GroupNames, 0, -1, Sub2GroupNames.GetUpperBound(0) - 1)
                                     Sub3GrpIndex = BinarySearch(ThisGroupCollection.Item(GroupIndex).GroupName, Sub3GroupNames, 0, -1, Sub3GroupNames.GetUpperBound(0) - 1)
                                 Case 5
-                                    MajorGrpIndex = BinarySearch(ThisGroupCollection.Item(ThisGroupCollection.Item(ThisGroupCollection.Item(ThisGroupCollection.Item(GroupIndex).ParentGroup).ParentGroup).ParentGroup).ParentGroup, MajorGroupNames, 0, MajorGroupNames.GetUpperBound(0) - 1, 0)
+                                    MajorGrpIndex = BinarySearch(ThisGroupCollection.Item(ThisGroupCollection.Item(ThisGroupCollection.Item(ThisGroupCollection.Item(GroupIndex).ParentGroup).ParentGroup).ParentGroup).ParentGroup, MajorGroupNames, 0, -1, MajorGroupNames.GetUpperBound(0) - 1)
                                     MinorGrpIndex = BinarySearch(ThisGroupCollection.Item(ThisGroupCollection.Item(ThisGroupCollection.Item(GroupIndex).ParentGroup).ParentGroup).ParentGroup, MinorGroupNames, 0, -1, MinorGroupNames.GetUpperBound(0) - 1)
                                     SubGrpIndex = BinarySearch(ThisGroupCollection.Item(ThisGroupCollection.Item(GroupIndex).ParentGroup).ParentGroup, SubGroupNames, 0, -1, SubGroupNames.GetUpperBound(0) - 1)
                                     Sub2GrpIndex = BinarySearch(ThisGroupCollection.Item(GroupIndex).ParentGroup, Sub2GroupNames, 0, -1, Sub2GroupNames.GetUpperBound(0) - 1)
@@ -354,7 +354,7 @@ Partial Public Class tarpSession
 
                                     ' Steps beyond the conductor data's step count reuse its
                                     ' first step, so the conductance is held constant there.
-                                    If TimeStepIndex > Conds.NoTimesteps Then
+                                    If TimeStepIndex >= Conds.NoTimesteps Then
                                         CondRValue = Conds.GetDataPoint(CondDataIndex, 0)
                                     Else
                                         CondRValue = Conds.GetDataPoint(CondDataIndex, TimeStepIndex)
