@@ -140,6 +140,7 @@ Partial Public Class tarpSession
                             For k = 1 To i - 1
                                 If .Value(k) = .Value(i) Then
                                     ToTextArr(i) = ToTextArr(k)
+                                    ValueType(i) = ValueType(k)
                                     Exit For
                                 End If
                             Next
@@ -193,13 +194,15 @@ Partial Public Class tarpSession
                 ' A name without a backslash is also tried relative to the session file's folder.
                 If IsNothing(t) Then
                     If Not .InputRadkFile Like "*\*" And SessionFilename <> "" Then
-                        If FS.FileExists(FS.GetParentFolderName(SessionFilename) & .InputRadkFile) Then
-                            t = OpenStreamReader(FS.GetParentFolderName(SessionFilename) & .InputRadkFile, True, True, True)
-                            InputFile = FS.GetParentFolderName(SessionFilename) & .InputRadkFile
+                        If FS.FileExists(FS.GetParentFolderName(SessionFilename) & "\" & .InputRadkFile) Then
+                            t = OpenStreamReader(FS.GetParentFolderName(SessionFilename) & "\" & .InputRadkFile, True, True, True)
+                            InputFile = FS.GetParentFolderName(SessionFilename) & "\" & .InputRadkFile
                         End If
                     End If
                     If IsNothing(t) Then
                         MsgBox("Error creating TextStream for reading Input Radk File:" & vbCrLf & .InputRadkFile)
+                        ErrorEncountered = True
+                        CloseRadkStreams(t, Nothing, ToTextArr)
                         Exit Sub
 
                     End If
@@ -221,18 +224,20 @@ Partial Public Class tarpSession
                 End If
                 If IsNothing(ToText) Then
                     If Not .OutputRadkFile Like "*\*" And SessionFilename <> "" Then
-                        If FS.FileExists(FS.GetParentFolderName(SessionFilename) & .InputRadkFile) Then
+                        If FS.FileExists(FS.GetParentFolderName(SessionFilename) & "\" & .InputRadkFile) Then
                             If .InputRadkFile = .OutputRadkFile Then
-                                ToText = OpenStreamWriter(FS.GetParentFolderName(SessionFilename) & .OutputRadkFile & "bak", True, True, True)
-                                OrigInputFile = FS.GetParentFolderName(SessionFilename) & .OutputRadkFile & "bak"
+                                ToText = OpenStreamWriter(FS.GetParentFolderName(SessionFilename) & "\" & .OutputRadkFile & "bak", True, True, True)
+                                OrigInputFile = FS.GetParentFolderName(SessionFilename) & "\" & .OutputRadkFile & "bak"
                             Else
-                                ToText = OpenStreamWriter(FS.GetParentFolderName(SessionFilename) & .OutputRadkFile, True, True, True)
-                                OrigInputFile = FS.GetParentFolderName(SessionFilename) & .OutputRadkFile
+                                ToText = OpenStreamWriter(FS.GetParentFolderName(SessionFilename) & "\" & .OutputRadkFile, True, True, True)
+                                OrigInputFile = FS.GetParentFolderName(SessionFilename) & "\" & .OutputRadkFile
                             End If
                         End If
                     End If
                     If IsNothing(ToText) Then
                         MsgBox("Error creating TextStream for writing to Output Radk File:" & vbCrLf & .OutputRadkFile)
+                        ErrorEncountered = True
+                        CloseRadkStreams(t, ToText, ToTextArr)
                         Exit Sub
                     End If
                 End If
@@ -340,9 +345,9 @@ Partial Public Class tarpSession
                         ElseIf c Like "[M ]* G*=*" Then
                             If c.Substring(0, 1).ToUpper = "M" Then c = c.Substring(1)
                             c = c.Trim
-                            ' For "G100 = expr", IndexOf("=") is 5, so Substring(1, 3) gives
-                            ' "100". CondExpr keeps the "=" and everything after it.
-                            fc = c.Substring(1, c.IndexOf("=") - 2).Trim
+                            ' For "G100 = expr", IndexOf("=") is 5, so Substring(1, 4) gives
+                            ' "100 ", trimmed to "100". CondExpr keeps the "=" and everything after it.
+                            fc = c.Substring(1, c.IndexOf("=") - 1).Trim
                             CondExpr = c.Substring(c.IndexOf("=")).Trim
                             If Not IsInteger(fc) Then MsgBox("Illegal value found for conductor number: " & fc)
                             ' The number is negated so that "G100" compares equal to the -100
@@ -458,7 +463,7 @@ Partial Public Class tarpSession
                                     OGCond = OGCond & Arg2 & ", "
                                 Else
                                     ToText.WriteLine(OGCond)
-                                    If .Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Comment Then
+                                    If OGCond Like "C*" Then
                                         OGCond = "CM" & Space(4) & "1" & Space(18) & Arg2 & ", "
                                     Else
                                         OGCond = "M" & Space(4) & "1" & Space(18) & Arg2 & ", "
@@ -468,7 +473,7 @@ Partial Public Class tarpSession
                                     OGCond = OGCond & Arg3 & ", "
                                 Else
                                     ToText.WriteLine(OGCond)
-                                    If .Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Comment Then
+                                    If OGCond Like "C*" Then
                                         OGCond = "CM" & Space(4) & "1" & Space(18) & Arg3 & ", "
                                     Else
                                         OGCond = "M" & Space(4) & "1" & Space(18) & Arg3 & ", "
@@ -478,7 +483,7 @@ Partial Public Class tarpSession
                                     OGCond = OGCond & ReplaceVal & ", "
                                 Else
                                     ToText.WriteLine(OGCond)
-                                    If .Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Comment Then
+                                    If OGCond Like "C*" Then
                                         OGCond = "CM" & Space(4) & "1" & Space(18) & ReplaceVal & ", "
                                     Else
                                         OGCond = "M" & Space(4) & "1" & Space(18) & ReplaceVal & ", "
@@ -488,7 +493,7 @@ Partial Public Class tarpSession
                                     OGCond = OGCond & fc & " )"
                                 Else
                                     ToText.WriteLine(OGCond)
-                                    If .Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Comment Then
+                                    If OGCond Like "C*" Then
                                         OGCond = "CM" & Space(4) & "1" & Space(18) & fc & " )"
                                     Else
                                         OGCond = "M" & Space(4) & "1" & Space(18) & fc & " )"
@@ -503,7 +508,7 @@ Partial Public Class tarpSession
                         chpd = ""
                         If c Like "*$*" Then
                             chpd = c.Substring(c.IndexOf("$") + 1).Trim
-                            c = c.Substring(0, c.IndexOf("$") - 1).Trim
+                            c = c.Substring(0, c.IndexOf("$")).Trim
                         End If
                         c = c.Replace(" ", "")
                         Params = ParseString(c, ",", CountConds, True)
@@ -594,7 +599,7 @@ Partial Public Class tarpSession
                                                 If Not (c.Length > ColPos) Then
                                                     c = c & Space(CInt(ColPos - c.Length))
                                                 End If
-                                                c = c & Params(2) & "$ " & chpd.Trim
+                                                c = c & "$ " & chpd.Trim
                                             End If
                                             ToTextArr(i).WriteLine(c)
 
@@ -604,6 +609,7 @@ Partial Public Class tarpSession
                                         Case tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Renumber
                                             ' The data line takes the negative counter as it
                                             ' stands, e.g. "-100", and the next match gets "-101".
+                                            tmpLastConds(i, NumLastConds(i)) = CLng(Params(0)) : NumLastConds(i) = NumLastConds(i) + 1
                                             Params(0) = ToTextLastCond(i).ToString : ToTextLastCond(i) = ToTextLastCond(i) - 1
                                         Case tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.Scale
                                             ' Scale also records the conductor so that its G
@@ -681,7 +687,7 @@ Partial Public Class tarpSession
                         ToText.WriteLine(chpd)
                     ElseIf tarpRadkManipulations.Item(InputPoint).Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.ListToFile Then
                         ToTextArr(i).Close()
-                    ElseIf tarpRadkManipulations.Item(InputPoint).Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.ListToExcel Then
+                    ElseIf tarpRadkManipulations.Item(InputPoint).Action(i) = tarpRadkManipulationCollection.tarpRadkManipulation.RadkManipulationActions.ListToExcel AndAlso ToTextArr(i).BaseStream IsNot Nothing Then
                         For k = 0 To idx.GetUpperBound(0)
                             ' Rows never filled stay Nothing. In VB, Nothing compares equal to "",
                             ' so those rows are skipped.
@@ -739,6 +745,7 @@ Partial Public Class tarpSession
                 t.Close()
                 If .InputRadkFile = .OutputRadkFile Then
                     FS.CopyFile(.InputRadkFile, FS.GetParentFolderName(.InputRadkFile) & "\" & FS.GetBaseName(.InputRadkFile) & ".bak", True)
+                    FS.CopyFile(.InputRadkFile & "bak", .InputRadkFile, True)
                     FS.DeleteFile(.InputRadkFile & "bak")
                 End If
 
@@ -753,6 +760,17 @@ xErrHandler:
         LogStream.WriteLine("Error in tarpSession.CreateXLRadkManipulations" & vbCrLf & "Last known checkpoint was " & tmpString & vbCrLf & " on RadkManipulation " & tarpRadkManipulations.Item(InputPoint).SheetName & vbCrLf & Err.Description & vbCrLf & "at line number " & Err.Erl)
         ErrorEncountered = True
         If FormOutput Then Progress.Visible = False
+        CloseRadkStreams(t, ToText, ToTextArr)
+    End Sub
+
+    Private Sub CloseRadkStreams(ByVal Reader As StreamReaderPlus, ByVal Writer As StreamWriter, ByVal Writers() As StreamWriter)
+        If Not IsNothing(Reader) Then Reader.Close()
+        If Not IsNothing(Writer) Then Writer.Close()
+        If Not IsNothing(Writers) Then
+            For Each w As StreamWriter In Writers
+                If Not IsNothing(w) Then w.Close()
+            Next
+        End If
     End Sub
 
 #End Region
