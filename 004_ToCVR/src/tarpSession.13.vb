@@ -50,10 +50,12 @@ Partial Public Class tarpSession   'Session Class
                 Dim SubListSorted() As String, SubListSorted2() As Integer
                 Dim SubListBytes() As Byte, NewNodeIndex As Integer
                 Dim IntTmp1 As Integer, IntTmp2 As Integer, IntTmp3 As Integer, IntTmp4 As Integer
+                Dim tmp As StreamReaderPlus = Nothing
 
                 ' The file is opened before error handling is set up, so a failure to open it
                 ' reaches the caller and not the message box below. OpenOrCreate does not truncate
                 ' an existing file, which is what lets Append keep earlier data sets.
+                If Filename = "" Then Filename = "c:\data.bin"
                 FS = New FileStream(Filename, FileMode.OpenOrCreate)
                 Dim BW As New BinaryWriter(FS)
 
@@ -69,7 +71,7 @@ Partial Public Class tarpSession   'Session Class
                     ' Sink node lines are counted between the "C Eq Sink Nodes" marker and the
                     ' next marker. Then the arrays are sized from that count and filled from the
                     ' non-comment lines after the conductor sums marker.
-                    Dim tmp As New StreamReaderPlus(SourceFile)    'Create StreamReaderPlus object for working with files
+                    tmp = New StreamReaderPlus(SourceFile)    'Create StreamReaderPlus object for working with files
                     Dim tmpString As String = tmp.ReadLine()                      'Read a single line, place in ()
                     Dim Remember As Boolean = False, Retrieve As Boolean = False
                     Dim tmpInt2 As Integer = 0
@@ -102,11 +104,9 @@ Partial Public Class tarpSession   'Session Class
                                                 EqSinkQArr = ParseString(tmpString, ",", x, True)
                                                 EqSinkN(tmpInt2) = EqSinkQArr(2)
                                                 If EqSinkQArr(3).IndexOf("$") <> -1 Then
-                                                    ' This drops the "$" comment and the character just
-                                                    ' before it, then trims. Example: "1.5 $x" has "$"
-                                                    ' at 4 and keeps "1.5". A "$" at position 0 gives a
-                                                    ' length of -1 and raises an error.
-                                                    EqSinkStdArr(tmpInt2) = EqSinkQArr(3).Substring(0, EqSinkQArr(3).IndexOf("$") - 1).Trim
+                                                    ' This drops the "$" comment, then trims. Example:
+                                                    ' "1.5 $x" has "$" at 4 and keeps "1.5".
+                                                    EqSinkStdArr(tmpInt2) = EqSinkQArr(3).Substring(0, EqSinkQArr(3).IndexOf("$")).Trim
                                                 Else
                                                     EqSinkStdArr(tmpInt2) = EqSinkQArr(3)
                                                 End If
@@ -120,6 +120,7 @@ Partial Public Class tarpSession   'Session Class
                         tmpString = tmp.ReadLine()                     'Read next line
                     End While
                     tmp.Close()
+                    tmp = Nothing
                     ' Sorts the sink node names and moves each value along with its node.
                     QuickSort(EqSinkN, 0, EqSinkN.GetUpperBound(0), True, 0, EqSinkStdArr, Nothing, Nothing, Nothing, -1, False, "tarpDataSet.WriteDataToBinFile")
                 End If
@@ -178,9 +179,11 @@ Partial Public Class tarpSession   'Session Class
                 ' go out as 4-byte Singles.
                 If NewNodSize = 256 Then ToCVRDataFormat = 2
 
-                ' Without Append, writing starts at offset 0 of the opened file.
+                ' Without Append, the opened file is emptied and writing starts at offset 0.
                 If Append Then
                     FS.Position = FS.Length
+                Else
+                    FS.SetLength(0)
                 End If
                 strSub = "Start:" & FS.Position
 
@@ -338,7 +341,7 @@ Partial Public Class tarpSession   'Session Class
                             ' 12. An ID without "." raises an error.
                             TMPStr1 = ConstantNodeList(A).Substring(0, ConstantNodeList(A).IndexOf(".")).Replace("-", "")
                             TMPInt = BinarySearch(TMPStr1, SubListSorted, 0, -1, 0)
-                            If TMPInt = -1 Then Stop
+                            If TMPInt = -1 Then Throw New InvalidOperationException("Submodel not found: " & TMPStr1)
                             TMPInt = SubListSorted2(TMPInt)
                             ' The original position in SubmodelList is stored as one byte, so it
                             ' must be 255 or less.
@@ -357,7 +360,7 @@ Partial Public Class tarpSession   'Session Class
                             If VaryingNodeList(0) <> "" Then
                                 TMPStr1 = VaryingNodeList(A).Substring(0, VaryingNodeList(A).IndexOf(".")).Replace("-", "")
                                 TMPInt = BinarySearch(TMPStr1, SubListSorted, 0, -1, 0)
-                                If TMPInt = -1 Then Stop
+                                If TMPInt = -1 Then Throw New InvalidOperationException("Submodel not found: " & TMPStr1)
                                 TMPInt = SubListSorted2(TMPInt)
                                 BW.Write(CByte(TMPInt))
                                 BW.Write(CInt(VaryingNodeList(A).Substring(VaryingNodeList(A).IndexOf(".") + 1)))
@@ -395,7 +398,7 @@ Partial Public Class tarpSession   'Session Class
                             If VaryingNodeList(0) <> "" Then
                                 TMPStr1 = VaryingNodeList(A).Substring(0, VaryingNodeList(A).IndexOf("."))
                                 TMPInt = BinarySearch(TMPStr1, SubListSorted, 0, -1, 0)
-                                If TMPInt = -1 Then Stop
+                                If TMPInt = -1 Then Throw New InvalidOperationException("Submodel not found: " & TMPStr1)
                                 TMPInt = SubListSorted2(TMPInt)
                                 BW.Write(CByte(TMPInt))
                                 BW.Write(CInt(VaryingNodeList(A).Substring(VaryingNodeList(A).IndexOf(".") + 1)))
@@ -576,6 +579,7 @@ BuggAlot:       tarpPreference.OptimizeDataStorage = OptimizeSetting 'reset to o
 
                 'Errorhandling routine
 BuggEnd:        tarpPreference.OptimizeDataStorage = OptimizeSetting 'reset to original value
+                If Not IsNothing(tmp) Then tmp.Close()
                 If Not IsNothing(BW) Then BW.Close()      'Close writer
                 If Not IsNothing(FS) Then FS.Close()      'Close file
                 If Not IsNothing(Progress) Then Progress.Visible = False
