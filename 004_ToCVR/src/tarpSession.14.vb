@@ -41,8 +41,9 @@ Partial Public Class tarpSession
                 Dim ConstNo As Integer, VaryNo As Integer, SortNo As Integer
 
                 'Open File for binary read
-                BinFile = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+                BinFile = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 ly = New System.IO.BinaryReader(BinFile)
+                Try
 
                 'Move to the start location in the stream
                 ly.BaseStream.Position = Location
@@ -268,8 +269,10 @@ Partial Public Class tarpSession
                 Next Record
 
                 'Close files
+                Finally
                 ly.Close()
                 BinFile.Close()
+                End Try
 
                 'Build the node list
                 ReDim NodeList(EndNodesNo + EndDataCheck - 1)
@@ -451,8 +454,9 @@ Partial Public Class tarpSession
                 Dim Size As Integer
 
                 'Open File for binary read
-                BinFile = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+                BinFile = New System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 ly = New System.IO.BinaryReader(BinFile)
+                Try
                 'Move to the start location in the stream
                 ly.BaseStream.Position = Location
 
@@ -552,13 +556,13 @@ Partial Public Class tarpSession
                     Next i
 
                     'Read the time of each timestep and bypass its nodal data
-                    TimeSteps(0) = CStr(ly.ReadSingle)
-                    ' After the first time, this skips the constant and varying values at 4 bytes
-                    ' each. Later records skip only the varying values.
-                    ly.BaseStream.Position = ly.BaseStream.Position + (EndDataCheck + EndNodesNo) * 4
+                    If BitRepresentation = 1 Or BitRepresentation = 3 Then TimeSteps(0) = CStr(ly.ReadDouble) Else TimeSteps(0) = CStr(ly.ReadSingle)
+                    ' After the first time, this skips the constant and varying values at the value
+                    ' width (4 or 8 bytes) each. Later records skip only the varying values.
+                    ly.BaseStream.Position = ly.BaseStream.Position + (EndDataCheck + EndNodesNo) * (4 * (1 + BitRepresentation Mod 2))
                     For Record = 1 To EndTimeSteps - 1
-                        TimeSteps(Record) = CStr(ly.ReadSingle)
-                        ly.BaseStream.Position = ly.BaseStream.Position + EndNodesNo * 4
+                        If BitRepresentation = 1 Or BitRepresentation = 3 Then TimeSteps(Record) = CStr(ly.ReadDouble) Else TimeSteps(Record) = CStr(ly.ReadSingle)
+                        ly.BaseStream.Position = ly.BaseStream.Position + EndNodesNo * (4 * (1 + BitRepresentation Mod 2))
                     Next Record
 
                     ly.BaseStream.Position = EndPos
@@ -601,6 +605,10 @@ Partial Public Class tarpSession
 
                     Size = CInt(CT)
                 End If
+                Finally
+                ly.Close()
+                BinFile.Close()
+                End Try
 
                 Return Size
             End Function
@@ -645,6 +653,10 @@ Partial Public Class tarpSession
                         Index = Common.BinarySearch(NodeStr, VaryingNodeList, Common.CompareOptions.AbsoluteLongThenString, -1, 0)
                         If Index = -1 Then
                             Index = Common.BinarySearch("-" & NodeStr, VaryingNodeList, Common.CompareOptions.AbsoluteLongThenString, -1, 0)
+                            If Index <> -1 Then
+                                Index = VaryingNodeIndexes(Index) + ConstantNodeIndexes.GetUpperBound(0) + 1
+                                Return Index
+                            End If
                         Else
                             ' This maps the sorted position back to the VaryingData row and
                             ' offsets it past the constants.
