@@ -59,7 +59,7 @@ Partial Public Class tarpSession
                     End If
                 End If
 
-                FileNameVariable = fso.GetParentFolderName(SourceFile) & "\" & fso.GetBaseName(SourceFile) & "\TS1.txt"
+                FileNameVariable = System.IO.Path.Combine(DirectoryName, "TS1.txt")
 
                 Message = Format(Now, "hh:mm:ss") & ": Opening TextStream"
                 If DebugDataset Then MsgBox(Message)
@@ -108,9 +108,9 @@ Partial Public Class tarpSession
                             ' are clamped to i - 1.
                             If NoOutputTimeSteps = i Then
                                 MsgBox("More Timesteps were found (" & NoTimesteps & ") than can be output (" & i & ") for " & SheetName & vbCrLf & "The data will be truncated in the ouptut" & vbCrLf & vbCrLf & "Solution Options:" & vbCrLf & "  1. Transpose the output" & vbCrLf & "  2. Only output selected Timesteps" & vbCrLf & "  3. Do not output Min, Avg, Max, etc if only a few more columns are needed" & vbCrLf & "  4. Adjust the number of Group related columns output under Tools-Preferences Groups Tab")
-                                If LastCycleStartFiltered > i Then LastCycleStartFiltered = i - 1
-                                If LastCycleEndFiltered > i Then LastCycleEndFiltered = i - 1
-                                If SSIndexFiltered > i Then SSIndexFiltered = i - 1
+                                If LastCycleStartFiltered >= i Then LastCycleStartFiltered = i - 1
+                                If LastCycleEndFiltered >= i Then LastCycleEndFiltered = i - 1
+                                If SSIndexFiltered >= i Then SSIndexFiltered = i - 1
 
                                 ' Clearing the remaining flags changes the dataset's own
                                 ' selection, so later passes over OutputTimeStepsBool skip the
@@ -130,7 +130,9 @@ Partial Public Class tarpSession
                             End If
                         End If
                     Next LoopVariable '  For LoopVariable = 0 To NoTimesteps - 1
+                    If Not IsNothing(f(0)) Then f(0).WriteLine(Row3)
                 End If 'If Transpose = True Then Else
+                If Not IsNothing(f(0)) Then f(0).Close()
 
 
             End Sub
