@@ -220,22 +220,22 @@ Partial Public Class tarpSession
                     If IncludeColumnNumberHeaders Then
                         For Col = 1 To NoOutputTimeSteps
                             If TransposeOutput Then
-                                ' Transposed, the header line sits in column 2 and the labels go
-                                ' to column 1 of the same rows.
-                                xlsheet.Cells(Col + 1 + ColumnOffset, 1).Value2 = "(" & (Col + 1 + ColumnOffset) & ") " & xlsheet.Cells(Col + 1 + ColumnOffset, 2).text
+                                ' Transposed, the header line sits in column RowOffset + 2 and the
+                                ' labels go to column RowOffset + 1 of the same rows.
+                                xlsheet.Cells(Col + 1 + ColumnOffset, RowOffset + 1).Value2 = "(" & (Col + 1 + ColumnOffset) & ") " & xlsheet.Cells(Col + 1 + ColumnOffset, RowOffset + 2).text
                             Else
-                                ' Row 2 holds the imported header line, since FieldNames is on and
-                                ' the import starts on row 2 when headers are requested. With
-                                ' ColumnOffset 0 and Col 1, B1 becomes "(2) " followed by the text
-                                ' of B2.
-                                xlsheet.Cells(1, Col + 1 + ColumnOffset).Value2 = "(" & (Col + 1 + ColumnOffset) & ") " & xlsheet.Cells(2, Col + 1 + ColumnOffset).text
+                                ' Row RowOffset + 2 holds the imported header line, since FieldNames
+                                ' is on and the import starts on that row when headers are
+                                ' requested. With RowOffset 0, ColumnOffset 0 and Col 1, B1 becomes
+                                ' "(2) " followed by the text of B2.
+                                xlsheet.Cells(RowOffset + 1, Col + 1 + ColumnOffset).Value2 = "(" & (Col + 1 + ColumnOffset) & ") " & xlsheet.Cells(RowOffset + 2, Col + 1 + ColumnOffset).text
                             End If
                         Next
-                        ' The temp file is removed only after the import has finished and the
-                        ' header labels have been read from the sheet.
-                        If RemoveIntermediateFiles Then
-                            Kill(ToCVR.TARPScratchDirectory & "\" & SheetName & IIf(NewSheet = 0, "", (NewSheet + 1).ToString) & FSO2.GetBaseName(ToCVR.LogFile) & ".csv_TARP")
-                        End If
+                    End If
+                    ' The temp file is removed only after the import has finished and the
+                    ' header labels have been read from the sheet.
+                    If RemoveIntermediateFiles Then
+                        Kill(ToCVR.TARPScratchDirectory & "\" & SheetName & IIf(NewSheet = 0, "", (NewSheet + 1).ToString) & FSO2.GetBaseName(ToCVR.LogFile) & ".csv_TARP")
                     End If
 
                 Next
