@@ -314,7 +314,7 @@ Partial Public Class tarpSession
                                     Weightsum(j) = Weightsum(j) + Weighting
                                     Nodesum(j) = Nodesum(j) + 1.0#
 
-                                    CurrentNode = GetNodeIndex(DataArray(k))
+                                    CurrentNode = NodeNo
                                     If CurrentNode = -1 Then System.Diagnostics.Debugger.Break()
                                     For l = 0 To .NoTimesteps - 1
                                         CLine = .GetDataPoint(CurrentNode, l)
@@ -447,11 +447,11 @@ Partial Public Class tarpSession
                                                 End If
                                             Next i
                                             ' The loop leaves i at ILoc + 1 only when no name
-                                            ' matched. The Exit For then ends the k loop, so the
-                                            ' parameter's remaining groups are skipped too.
+                                            ' matched. That group is then skipped and the k loop
+                                            ' goes on to the parameter's next group.
                                             If i = ILoc + 1 Then
                                                 'we didn't find a match on the groupname for this parameter.
-                                                Exit For
+                                                Continue For
                                             Else
                                                 DataArray = Common.ParseString(TempPar(i), "|", NoOfNodes, True)
                                                 For l = 0 To NoOfNodes - 1
@@ -503,12 +503,17 @@ Partial Public Class tarpSession
 
                         Next ParamNo
                         ' This applies the same unit conversion as for the group means, here
-                        ' to the min, max and difference values.
+                        ' to the min, max and difference values; a temperature difference takes
+                        ' the scale factor only.
                         If ((.ConvertParam1From <> .ConvertParam1To) Or (.ConvertParam2From <> .ConvertParam2To)) Then
                             For j = 0 To .LocalParameterData.GetUpperBound(0)
                                 For l = 0 To .LocalParameterData.GetUpperBound(1)
                                     If .SourceParameter = "T" Then
-                                        .LocalParameterData(j, l) = (.LocalParameterData(j, l) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0)) + .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 1)
+                                        If LocalParameters(j).ParameterType = ParameterTypes.Difference Then
+                                            .LocalParameterData(j, l) = .LocalParameterData(j, l) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0)
+                                        Else
+                                            .LocalParameterData(j, l) = (.LocalParameterData(j, l) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0)) + .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 1)
+                                        End If
                                     ElseIf .SourceParameter = "Q" Then
                                         .LocalParameterData(j, l) = (.LocalParameterData(j, l) * .ConversionArray(2, .ConvertParam1From, .ConvertParam1To, 0))
                                     ElseIf .SourceParameter = "Q""" Then
