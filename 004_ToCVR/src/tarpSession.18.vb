@@ -329,6 +329,8 @@ Partial Public Class tarpSession
                     Else
                         If Not j = i Then
                             _TempArray(i) = _TempArray(j)
+                            LocalSubmodelList(i) = LocalSubmodelList(j)
+                            LocalSubmodelLevel(i) = LocalSubmodelLevel(j)
                         End If
 
                         i += 1
@@ -340,9 +342,8 @@ Partial Public Class tarpSession
                 TimeStepIndex = i - 1
 
 
-                ' Only _TempArray entries were shifted by the compaction above. LocalSubmodelList
-                ' and LocalSubmodelLevel are only cut to the new length here and keep their order
-                ' from before the compaction.
+                ' _TempArray, LocalSubmodelList and LocalSubmodelLevel were shifted together by
+                ' the compaction above, and are cut to the new length here.
                 ReDim Preserve LocalSubmodelList(TimeStepIndex)
                 ReDim Preserve LocalSubmodelLevel(TimeStepIndex)
                 ReDim Preserve _TempArray(TimeStepIndex)
@@ -422,7 +423,7 @@ Partial Public Class tarpSession
 
                                 Dim NodeIndex As Integer
 
-                                NodeIndex = GetNodeIndex(_SourceNodes(n))
+                                NodeIndex = _SourceNodeIndex
 
                                 If NodeIndex = -1 Then
                                     System.Diagnostics.Debugger.Break()
@@ -566,11 +567,11 @@ Partial Public Class tarpSession
                                             Next p
 
                                             ' A For counter ends one past its bound when no Exit
-                                            ' For ran, so this means no slot matched. That ends
-                                            ' the scan for the whole parameter, and later names in
-                                            ' NodesInParameter are not looked at.
+                                            ' For ran, so this means no slot matched. That name is
+                                            ' then skipped and the n loop goes on to the next name
+                                            ' in NodesInParameter.
                                             If p = TimeStepIndex + 1 Then
-                                                Exit For
+                                                Continue For
                                             End If
 
                                             _SourceNodes = ParseString(_TempArray(p), "|", _SourceNodeCount, True)
@@ -643,7 +644,11 @@ Partial Public Class tarpSession
                             For m = 0 To .LocalParameterData.GetUpperBound(0)
                                 For j = 0 To .LocalParameterData.GetUpperBound(1)
                                     If .SourceParameter = "T" Then
-                                        .LocalSubmodelParameterData(m, j) = .LocalSubmodelParameterData(m, j) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0) + .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 1)
+                                        If LocalSubmodelParameters.Item(m).ParameterType = tarpSession.ParameterTypes.Difference Then
+                                            .LocalSubmodelParameterData(m, j) = .LocalSubmodelParameterData(m, j) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0)
+                                        Else
+                                            .LocalSubmodelParameterData(m, j) = .LocalSubmodelParameterData(m, j) * .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 0) + .ConversionArray(1, .ConvertParam1From, .ConvertParam1To, 1)
+                                        End If
                                     ElseIf .SourceParameter = "Q" Then
                                         .LocalSubmodelParameterData(m, j) = .LocalSubmodelParameterData(m, j) * .ConversionArray(2, .ConvertParam1From, .ConvertParam1To, 0)
                                     ElseIf .SourceParameter = "Q""" Then
