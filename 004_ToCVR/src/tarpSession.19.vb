@@ -63,7 +63,7 @@ Partial Public Class tarpSession
 								If tNoNodes = -1 Then tNoNodes = Common.BinarySearch(.NodeList(q), .ConstantNodeList, Common.CompareOptions.IgnoreCase, -1, 0)
 								If tNoNodes <> -1 Then
 									TempIndex = .ConstantNodeIndexes(tNoNodes)
-									TempStrings(n) = .ConstantNodeList(TempIndex)
+									TempStrings(n) = .ConstantNodeList(tNoNodes)
 									TempData(n) = .ConstantData(TempIndex)
 									' Indexes are renumbered to positions in the new, compacted
 									' constant and varying arrays.
