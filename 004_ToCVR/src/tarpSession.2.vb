@@ -22,6 +22,7 @@ Partial Public Class tarpSession
         Dim StatusMessage As String
 
         Dim mysr As StreamReaderPlus
+        Dim GroupLevelRaised As Boolean = False
         ' Any runtime error jumps to ErrorHandler, which reports the last checkpoint and the last
         ' line read and then ends the load.
         On Error GoTo ErrorHandler
@@ -202,6 +203,7 @@ Partial Public Class tarpSession
         ' afterwards through the prompt. A limit of 0 runs no further pass, so only root groups
         ' load. A negative limit runs every pass and never prompts.
         If tarpPreference.MaxAllowableGroupLevel > 0 Then tarpPreference.MaxAllowableGroupLevel = 5
+        GroupLevelRaised = tarpPreference.MaxAllowableGroupLevel <> tmpMaxAllowableGroupLevel
         ' Pass k, for k from 2 to 5, runs when the working limit is above k-1 or negative.
         If tarpPreference.MaxAllowableGroupLevel > 1 Or tarpPreference.MaxAllowableGroupLevel < 0 Then
             StatusMessage = Format(Now(), "hh:mm:ss") & ": Opening TextStream (2nd Pass)"
@@ -212,6 +214,7 @@ Partial Public Class tarpSession
             ' rereading. An open failure here ends the load with only the groups added so far.
             If IsNothing(mysr) Then
                 MsgBox("Error creating TextStream for reading TARP Session File:" & vbCrLf & SessionFile)
+                tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
                 Exit Sub
             End If
             StatusMessage = Format(Now(), "hh:mm:ss") & ": TextStream Opened"
@@ -284,6 +287,7 @@ Partial Public Class tarpSession
             mysr = OpenStreamReader(SessionFile, True, True, True)
             If IsNothing(mysr) Then
                 MsgBox("Error creating TextStream for reading TARP Session File:" & vbCrLf & SessionFile)
+                tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
                 Exit Sub
             End If
             StatusMessage = Format(Now(), "hh:mm:ss") & ": TextStream Opened"
@@ -314,8 +318,8 @@ Partial Public Class tarpSession
                             ToParent.ReadFromSession(mysr)
                             ' From this pass on, a group is added when its name is not yet
                             ' present. These passes reread every group, including those already
-                            ' added, so the name check is what prevents duplicates. Unlike the
-                            ' second pass, the parent is not looked up here.
+                            ' added, so the name check is what prevents duplicates. As in the
+                            ' second pass, a group waits until its parent is present.
                             If CStr(ToParent.ParentGroup) <> "Root" Then
                                 'Add group if not already present
                                 For i = 0 To Me.tarpGroups.Count - 1
@@ -326,7 +330,7 @@ Partial Public Class tarpSession
                                 ' After a For loop that runs to completion, i equals Count. That
                                 ' value therefore means no group had this name, including when the
                                 ' collection is empty.
-                                If i = Me.tarpGroups.Count Then
+                                If i = Me.tarpGroups.Count AndAlso GroupIsLoaded(CStr(ToParent.ParentGroup)) Then
                                     'Add it
                                     Call Me.tarpGroups.Add(ToParent.GroupName, ToParent.ParentGroup, False)
                                     Me.tarpGroups(ToParent.GroupName).NodesInGroup = ToParent.NodesInGroup
@@ -358,6 +362,7 @@ Partial Public Class tarpSession
             mysr = OpenStreamReader(SessionFile, True, True, True)
             If IsNothing(mysr) Then
                 MsgBox("Error creating TextStream for reading TARP Session File:" & vbCrLf & SessionFile)
+                tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
                 Exit Sub
             End If
             StatusMessage = Format(Now(), "hh:mm:ss") & ": TextStream Opened"
@@ -393,7 +398,7 @@ Partial Public Class tarpSession
                                         Exit For
                                     End If
                                 Next
-                                If i = Me.tarpGroups.Count Then
+                                If i = Me.tarpGroups.Count AndAlso GroupIsLoaded(CStr(ToParent.ParentGroup)) Then
                                     'Add it
                                     Call Me.tarpGroups.Add(ToParent.GroupName, ToParent.ParentGroup, False)
                                     Me.tarpGroups(ToParent.GroupName).NodesInGroup = ToParent.NodesInGroup
@@ -425,6 +430,7 @@ Partial Public Class tarpSession
             mysr = OpenStreamReader(SessionFile, True, True, True)
             If IsNothing(mysr) Then
                 MsgBox("Error creating TextStream for reading TARP Session File:" & vbCrLf & SessionFile)
+                tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
                 Exit Sub
             End If
             StatusMessage = Format(Now(), "hh:mm:ss") & ": TextStream Opened"
@@ -460,7 +466,7 @@ Partial Public Class tarpSession
                                         Exit For
                                     End If
                                 Next
-                                If i = Me.tarpGroups.Count Then
+                                If i = Me.tarpGroups.Count AndAlso GroupIsLoaded(CStr(ToParent.ParentGroup)) Then
                                     'Add it
                                     Call Me.tarpGroups.Add(ToParent.GroupName, ToParent.ParentGroup, False)
                                     Me.tarpGroups(ToParent.GroupName).NodesInGroup = ToParent.NodesInGroup
@@ -643,6 +649,7 @@ Partial Public Class tarpSession
             tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
             tarpPreferences.SavePreferences()
         End If
+        GroupLevelRaised = False
 
         StatusMessage = Format(Now(), "hh:mm:ss") & ": Opening TextStream"
         If tarpPreference.DebugGUI Then MsgBox(StatusMessage)
@@ -1021,9 +1028,12 @@ Partial Public Class tarpSession
         End If
 
         Exit Sub
-' The stream is not closed on this path. The message names the last checkpoint and the last line
+' The stream is closed on this path. The message names the last checkpoint and the last line
 ' read to locate the failure.
 ErrorHandler:
+        IsRunning = False
+        If Not IsNothing(mysr) Then mysr.Close()
+        If GroupLevelRaised Then tarpPreference.MaxAllowableGroupLevel = tmpMaxAllowableGroupLevel
 
         MsgBox("Error occurred in tarpSession.ReadSession" &
                 vbCrLf & "Last known checkpoint was " & StatusMessage &
@@ -1033,6 +1043,14 @@ ErrorHandler:
 
 
     End Sub
+
+    Private Function GroupIsLoaded(ByVal GroupName As String) As Boolean
+        Dim k As Integer
+        For k = 0 To Me.tarpGroups.Count - 1
+            If CStr(Me.tarpGroups(k).GroupName) = GroupName Then Return True
+        Next
+        Return False
+    End Function
 
 
 End Class
