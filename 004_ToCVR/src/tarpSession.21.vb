@@ -204,7 +204,7 @@ Partial Public Class tarpSession
 
                                         SortedNodeList(NodeCount) = Line(2)
                                         If Line(3).IndexOf("$") <> -1 Then
-                                            SortedWeightingArray(NodeCount) = Line(3).Substring(0, Line(3).IndexOf("$") - 1).Trim
+                                            SortedWeightingArray(NodeCount) = Line(3).Substring(0, Line(3).IndexOf("$")).Trim
                                         Else
                                             SortedWeightingArray(NodeCount) = Line(3)
                                         End If
@@ -221,6 +221,7 @@ NextLine:                       DataLine = SR.ReadLine
 
 
                         SR.Close()
+                        SR = Nothing
 
                     End If
 
@@ -565,6 +566,7 @@ NextLine:                       DataLine = SR.ReadLine
                                         SearchIndex = Common.BinarySearch("-" & Line(i), SortedNodeList, 0, -1, 0)
                                     End If
 
+                                    If SearchIndex <> -1 Then
                                     NodeWeight = SortedWeightingArray(SearchIndex)
 
                                     TempNodeWeighting(j) += NodeWeight
@@ -574,7 +576,7 @@ NextLine:                       DataLine = SR.ReadLine
                                     TempSumNodeWeighting(j) += 1.0
 
                                     ' Debugging -
-                                    Index = DataSet.GetNodeIndex(Line(i))
+                                    Index = b
 
                                     If Index = -1 Then
                                         Stop
@@ -608,6 +610,7 @@ NextLine:                       DataLine = SR.ReadLine
                                             GroupNodeSum(j, k) = GroupNodeSum(j, k) + (TempTNode * 1.0)
                                         End If
                                     Next
+                                    End If
                                 End If
                             Next
 
@@ -621,7 +624,7 @@ NextLine:                       DataLine = SR.ReadLine
                                     ' GroupNodeSum divided by the count of nodes found.
                                     For k = 0 To ts.NoTimesteps - 1
                                         If UseT4Calculation = True Then
-                                            ts.LocalGroupData(j, k) = (((GroupNodeSum(j, k) / TempSumNodeWeighting(j)) ^ 0.25) - Math.Abs(Toffset))
+                                            ts.LocalGroupData(j, k) = (GroupNodeSum(j, k) / TempSumNodeWeighting(j))
                                         Else
                                             ts.LocalGroupData(j, k) = (GroupNodeSum(j, k) / TempSumNodeWeighting(j))
                                         End If
@@ -681,6 +684,7 @@ NextLine:                       DataLine = SR.ReadLine
                     Exit Sub
 LocErr:
 
+                    If Not IsNothing(SR) Then SR.Close()
                     MsgBox("Error in CalculateGroupsandParameters Wrapper Function: " & Err.Description)
                 End Sub
 
