@@ -238,9 +238,8 @@ Partial Public Class tarpSession
                     Select Case Key
                         Case "SheetName" : SheetName = Value
                         Case "Nodes"
-                            ' The first character is read without a length check, so this relies
-                            ' on Value being non-empty.
-                            If Not Value.Substring(0, 1) = "," Then Value = "," & Value
+                            ' An empty value is passed on as is, leaving NodeNos with slot 0 only.
+                            If Value <> "" AndAlso Not Value.StartsWith(",") Then Value = "," & Value
                             parseResult = ParseString(Value, ",", numSheets, True)
                             If numSheets = 0 Then
                                 ReDim NodeNos(0) ' (0 To 0)
@@ -518,9 +517,9 @@ errorhandler:
                 'Excel's name for Indigo
                 xlColors(37, 0) = "Indigo"
                 xlColors(37, 1) = "55"
-                'Alternate name for the same color
-                xlColors(38, 0) = "Dark Blue"
-                xlColors(38, 1) = "55"
+                'Excel's name for Gray 80
+                xlColors(38, 0) = "Gray 80"
+                xlColors(38, 1) = "56"
 
                 xlColors(39, 0) = "None"
                 xlColors(39, 1) = "-4142"
