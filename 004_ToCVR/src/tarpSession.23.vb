@@ -292,7 +292,7 @@ Partial Public Class tarpSession
                 xlColors(35, 0) = "Brown" : xlColors(35, 1) = 53
                 xlColors(36, 0) = "Plum" : xlColors(36, 1) = 54
                 xlColors(37, 0) = "Indigo" : xlColors(37, 1) = 55
-                xlColors(38, 0) = "Dark Blue" : xlColors(38, 1) = 55
+                xlColors(38, 0) = "Gray 80" : xlColors(38, 1) = 56
                 ' The "None" and "Default" rows take Excel's no-colour and automatic colour index
                 ' values, not palette entries.
                 xlColors(39, 0) = "None" : xlColors(39, 1) = -4142
