@@ -449,7 +449,7 @@ LocalError:
                 List.RemoveAt(GroupIndex)
                 ' Runs backwards so RemoveAt does not shift entries that are still to be checked.
                 For i = Count - 1 To 0 Step -1
-                    If Me(i).FullGroupName Like "*" & GroupName & ":*" Then List.RemoveAt(i)
+                    If (":" & Me(i).FullGroupName) Like "*:" & GroupName & ":*" Then List.RemoveAt(i)
                 Next
             Else
                 ' The position and parent node are captured before the node is removed, because
@@ -464,24 +464,24 @@ LocalError:
 
 
                 For i = 0 To Count - 1
-                    If Me(i).FullGroupName Like "*" & GroupName & ":*" Then
+                    If (":" & Me(i).FullGroupName) Like "*:" & GroupName & ":*" Then
                         Me(i).GroupLevel = Me(i).GroupLevel - 1
                         ' Removing "B" from "A:B:C" leaves "A:C" at level 2, now parented to A.
-                        Me(i).FullGroupName = ReplaceString(Me(i).FullGroupName, GroupName & ":", "")
+                        Me(i).FullGroupName = Mid(ReplaceString(":" & Me(i).FullGroupName, ":" & GroupName & ":", ":"), 2)
                         If Me(i).ParentGroup = GroupName Then
                             Me(i).ParentGroup = ParentGroupName
                         End If
 
                         ' Former direct children are reinserted at the removed group's place, in
-                        ' list order. Deeper descendants are passed to Add with their updated
-                        ' parent.
+                        ' list order. Deeper descendants get a tree node under their updated
+                        ' parent's node.
                         If Me(i).GroupLevel = GroupLevel Then
                             th = New TreeNode
                             th.Text = Me(i).GroupName
                             p.Nodes.Insert(TreeNodeIndex, th)
                             TreeNodeIndex = TreeNodeIndex + 1
                         Else
-                            Add(Me(i).GroupName, Me(i).ParentGroup, False)
+                            GetNodeFromName(Me(i).ParentGroup).Nodes.Add(Me(i).GroupName)
                         End If
                     End If
                 Next i
@@ -614,6 +614,7 @@ LocalError:
                             If ThisLevel = 1 Then
                                 PN = "Root"
                             Else : PN = tokens(ThisLevel - 2)
+                                If PN.StartsWith("-") Then PN = PN.Substring(1)
                             End If
 
                             ThisHasLevel = False
@@ -642,7 +643,7 @@ LocalError:
                                         End If
                                     Next i
                                 End If
-                            ElseIf ParentExists Then
+                            ElseIf ParentExists And SubName = tokens(maxGroupLevel - 1) Then
                                 ' When the group already exists, its node list is replaced, not
                                 ' merged, because ReDim here does not preserve.
                                 ReDim Me(SubName).NodesInGroup(last(G) - first(G) + 1)
@@ -665,6 +666,7 @@ LocalError:
             Exit Sub
 l1:
             Debugger.Break()
+            MsgBox("Error occurred in tarpGroupCollection.MakeGroupsFromSubmodels" & vbCrLf & Err.Description)
         End Sub
 
     End Class
