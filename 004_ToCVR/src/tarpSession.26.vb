@@ -150,7 +150,7 @@ Partial Public Class tarpSession
                                     End If
                                 Next
 
-
+                                GoTo ContinueLoading
                             End If
                         Next
 ContinueLoading:
