@@ -271,8 +271,8 @@ GetGroupError:
                     ' The tree node and the list entry are removed only inside this branch.
                     If NameExists("Parameters") Then
                         TreeViewControl.Nodes.Remove(GetNodeFromName(NodeName))
-                        List.RemoveAt(Index)
                     End If
+                    List.RemoveAt(Index)
                 End If
             End If
         End Sub
