@@ -140,13 +140,13 @@ Partial Public Class tarpSession
                      OutputRadkFile = ParameterValueString
                   Case "CondNoWidth"
                      ' 20 is the same default that New sets.
-                     CondNoWidth = CType(IIf(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20), Long)
+                     CondNoWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
                   Case "NodeIWidth"
-                     NodeIWidth = CType(IIf(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20), Long)
+                     NodeIWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
                   Case "NodeJWidth"
-                     NodeJWidth = CType(IIf(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20), Long)
+                     NodeJWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
                   Case "CondValWidth"
-                     CondValWidth = CType(IIf(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20), Long)
+                     CondValWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
                   Case "Action"
                      ' Every Action line adds one slot to all four arrays, even if its text
                      ' matches none of the patterns below. This keeps their indexes aligned.
