@@ -504,6 +504,7 @@ ExitSub:
 
         Exit Sub
 Err_Handler:
+        If Not IsNothing(tsStreamIn) Then tsStreamIn.Close()
         ' strStatusInfo and the last line read show how far parsing got before the error.
         MsgBox("Error occurred in tarpSession.ReadThermPlotSession" & vbNewLine & _
                 "Last known checkpoint was " & strStatusInfo & vbNewLine & _
@@ -534,22 +535,29 @@ Err_Handler:
                     Return tvn
                 ElseIf tvnTemp.GetNodeCount(False) <> 0 Then   'Check if there are any subgroups
                     tvnTemp = tvnTemp.FirstNode
-                ElseIf tvnTemp.Text = TreeViewControl.Nodes(TreeViewControl.GetNodeCount(False) - 1).Text Then
+                ElseIf tvnTemp Is TreeViewControl.Nodes(TreeViewControl.GetNodeCount(False) - 1) Then
                     MsgBox(NodeName & " not found")
                     Return tvn
-                ElseIf Not IsNothing(tvnTemp.Parent) AndAlso tvnTemp.Text = tvnTemp.Parent.LastNode.Text Then
+                ElseIf Not IsNothing(tvnTemp.Parent) AndAlso tvnTemp Is tvnTemp.Parent.LastNode Then
                     'Last node of its group, so move on to the next node further up the tree
                     If IsNothing(tvnTemp.NextNode) Then
                         If IsNothing(tvnTemp.Parent) Then
                             Debugger.Break()
                         ElseIf Not IsNothing(tvnTemp.Parent.NextNode) Then
                             tvnTemp = tvnTemp.Parent.NextNode
-                        ElseIf Not IsNothing(tvnTemp.Parent.Parent.NextNode) Then
+                        ElseIf Not IsNothing(tvnTemp.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.NextNode) Then
                             tvnTemp = tvnTemp.Parent.Parent.NextNode
-                        ElseIf Not IsNothing(tvnTemp.Parent.Parent.Parent.NextNode) Then
+                        ElseIf Not IsNothing(tvnTemp.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.Parent.NextNode) Then
                             tvnTemp = tvnTemp.Parent.Parent.Parent.NextNode
-                        ElseIf Not IsNothing(tvnTemp.Parent.Parent.Parent.Parent.NextNode) Then
+                        ElseIf Not IsNothing(tvnTemp.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.Parent.Parent) AndAlso Not IsNothing(tvnTemp.Parent.Parent.Parent.Parent.NextNode) Then
                             tvnTemp = tvnTemp.Parent.Parent.Parent.Parent.NextNode
+                        Else
+                            'Walk up until an ancestor has a next node; Nothing ends the search
+                            tvnTemp = tvnTemp.Parent
+                            Do While Not IsNothing(tvnTemp) AndAlso IsNothing(tvnTemp.NextNode)
+                                tvnTemp = tvnTemp.Parent
+                            Loop
+                            If Not IsNothing(tvnTemp) Then tvnTemp = tvnTemp.NextNode
                         End If
                     Else
                         tvnTemp = tvnTemp.NextNode
