@@ -160,7 +160,7 @@ Partial Public Class tarpSession
                             ' conductance and the spaces removed from the conductor number.
                             If cc = 4 Or cc = 5 Then 'old school WRNDAT2 (no comment) or Fixed Format CONDDATA
                                 If CondData(3) Like "*$*" Then
-                                    CondData(3) = CondData(3).Substring(0, CondData(3).IndexOf("$") - 1).Trim
+                                    CondData(3) = CondData(3).Substring(0, CondData(3).IndexOf("$")).Trim
                                 End If
                                 CondData(0) = CondData(0).Replace(" ", "")
                             End If
@@ -241,7 +241,7 @@ Partial Public Class tarpSession
                 Prog = 0
                 ProgInc = 5
                 StepProgress = fso.GetFile(RadkBFilename).Size
-                ProgOld = 5
+                ProgOld = Max(ProgOld, 5)
                 StartedCondData = True
 
                 Dim CondNoJB2(0 To 50000) As String
@@ -285,7 +285,7 @@ Partial Public Class tarpSession
                             CondData = ParseString(TextLine, ",", cc, True)
                             If cc = 4 Or cc = 5 Then 'old school WRNDAT2 (no comment) or Fixed Format CONDDATA
                                 If CondData(3) Like "*$*" Then
-                                    CondData(3) = CondData(3).Substring(0, CondData(3).IndexOf("$") - 1).Trim
+                                    CondData(3) = CondData(3).Substring(0, CondData(3).IndexOf("$")).Trim
                                 End If
                                 CondData(0) = CondData(0).Replace(" ", "")
                             End If
@@ -530,7 +530,6 @@ Partial Public Class tarpSession
                         RadkCompareSheet.QueryTables.Item(1).Delete()
                         Kill(BothFilename)
                     End If
-                End If
                 If i2B > 0 Then
                     BothFilename = fso.GetParentFolderName(tarpSession.AdditionalFiles.ExcelOutputFile.ToString) & "\" & SheetName & "_RadkB.txt"
                     OutStream = OpenStreamWriter(BothFilename, True, True, True)
@@ -690,6 +689,7 @@ Partial Public Class tarpSession
                         If (i2I + 1) Mod 65531 > 2 Then RadkCompareSheet.Range(RadkCompareSheet.Cells(6, SufCol + 6).address & ":" & RadkCompareSheet.Cells(4 + (i2I + 1) Mod 65531, SufCol + 8).address).FillDown()
                     End If
                 End If
+                End If
                 ' A successful run leaves here, before the handler.
                 Exit Sub
 
@@ -699,6 +699,7 @@ ErrorHandler:
                     LogStream.WriteLine("Error in tarpSession.CreateXLRadkManipulations" & vbCrLf & "Last known checkpoint was " & checkpoint & vbCrLf & " on RadkCompare " & SheetName & vbCrLf & Err.Description & vbCrLf & "at line number " & Erl())
                 End If
                 ErrorEncountered = True
+                If Not IsNothing(InStreamA) Then InStreamA.Close()
                 If FormOutput Then
                     Progress.Visible = False
                 End If
