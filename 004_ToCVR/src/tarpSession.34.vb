@@ -113,7 +113,7 @@ Partial Public Class tarpSession
                                 ' is false. For example, "TFT" gives True, False, True. A single
                                 ' "T" produces the same shape as "All".
                                 ReDim TimestepsToOutput(TempVarValue.Length - 1)
-                                TimestepsToOutput(0) = False
+                                If TempVarValue.Length > 0 Then TimestepsToOutput(0) = False
                                 For i = 0 To TempVarValue.Length - 1
                                     If TempVarValue.Substring(i, 1) = "T" Then 'Value is true
                                         TimestepsToOutput(i) = True
@@ -217,9 +217,9 @@ Partial Public Class tarpSession
                         .NoNodes = 0
                         .NoTimesteps = 0
 
-                        ' The detected format replaces the TMMFormat value copied from the session
-                        ' above.
-                        .SourceFormat = TestString
+                        ' The detected format, when one is found, replaces the TMMFormat value
+                        ' copied from the session above.
+                        If Not IsNothing(TestString) Then .SourceFormat = TestString
                         .SheetName = "Temperatures"
                         IsRunning = True 'needed to avoid calling GetTSData when GetCSVData calls it.
                         .GetCSVData(tarpDataSetCollection.tarpDataSet.ValidData.NodesAndTimestepsOnly, False, Nothing, Nothing, True, "")
@@ -240,6 +240,7 @@ Partial Public Class tarpSession
 
                 Exit Sub
 Err_Renamed:
+                IsRunning = False
                 ' The last line read is included to help locate the bad session entry.
                 MsgBox("Error occurred in tarpBinaryHeatmap.ReadFromSession" & vbCrLf & "Last line read was " & Burst & vbCrLf & Err.Description & vbCrLf & "Please contact Northwind Support at support@northwind.example")
             End Sub
