@@ -39,7 +39,7 @@ Partial Public Class tarpSession
                 Dim SN1 As String
                 Dim SN2 As String
                 Dim SNIndx As Integer
-                ' Any error shows a message and stops, then closes the streams. FileName may be
+                ' Any error shows a message, breaks only under a debugger, then closes the streams. FileName may be
                 ' left partly written.
                 On Error GoTo OutOfHere
                 ' The model is read here only when NodeSubNetwork has at least two entries. With
@@ -253,6 +253,9 @@ Partial Public Class tarpSession
                 TMMNetwork.CompressSubNetwork(SubNetwork)
 
                 tlinepositionaddress = TMMNetwork.tmmConductors.Count
+                For I As Integer = 0 To TMMNetwork.tmmConductors.Count - 1
+                    If TMMNetwork.tmmConductors(I).CondNo = 0 Then tlinepositionaddress -= 1
+                Next
                 ' FileMode.OpenOrCreate starts at offset 0, so the position is moved to the end to
                 ' append after the data blocks instead of overwriting them.
                 FS.Position = FS.Length
@@ -262,7 +265,7 @@ Partial Public Class tarpSession
                 BW.Write(CByte(SubmodelNamesFound.GetUpperBound(0) + 1))
                 ' Header of the conductor block: marker 11, the number of submodel names as one
                 ' byte, then the conductor count negated as an Int32. The count is taken after
-                ' CompressSubNetwork, while records with CondNo 0 are skipped below.
+                ' CompressSubNetwork and excludes records with CondNo 0, which are skipped below.
                 BW.Write(-tlinepositionaddress)
                 Dim SubmodelName As String
                 If Not IsRunning Then GoTo bailOut
@@ -314,7 +317,7 @@ bailOut:
                 Exit Sub
 OutOfHere:
                 MsgBox("Error in MakeBinaryHeatmap function:" & vbCrLf & Err.Description)
-                Stop
+                If Debugger.IsAttached Then Stop
                 If Not IsNothing(Progress) Then Progress.Visible = False
                 If Not IsNothing(BW) Then BW.Close()
                 If Not IsNothing(FS) Then FS.Close()
@@ -346,16 +349,16 @@ OutOfHere:
                 StartPosition = 0
                 ' The stream only peeks at the marker and is closed before ReadDataFromBINFile
                 ' opens the same file.
-                FS = New FileStream(CoverFilename, FileMode.Open)
+                FS = New FileStream(CoverFilename, FileMode.Open, FileAccess.Read)
                 FS.Position = StartPosition
                 If FS.ReadByte = CByte(0) Then
                     FS.Close()
                     HMObject.ReadDataFromBINFile(CoverFilename, StartPosition, False, Nothing, Nothing)
                     HMObject.SheetName = "Temp"
                     HMObject.SourceParameter = "T"
-                    ' StartPosition moves past a block only when it has more than one node.
+                    ' StartPosition moves past a block only when it has at least one node.
                     ' Otherwise the next marker is read at the same offset.
-                    If HMObject.NoNodes > 1 Then
+                    If HMObject.NoNodes > 0 Then
                         StartPosition = StartPosition + HMObject.ReadHeaderFromBINFile(CoverFilename, StartPosition, True)
                     End If
 
@@ -372,14 +375,14 @@ OutOfHere:
                 If IsNothing(Heats) Then Heats = New tarpDataSetCollection.tarpDataSet
                 Heats.SheetName = "Heat"
                 HMObject = Heats
-                FS = New FileStream(CoverFilename, FileMode.Open)
+                FS = New FileStream(CoverFilename, FileMode.Open, FileAccess.Read)
                 FS.Position = StartPosition
                 If FS.ReadByte = CByte(1) Then
                     FS.Close()
                     HMObject.ReadDataFromBINFile(CoverFilename, StartPosition, False, Nothing, Nothing)
                     HMObject.SheetName = "Heat"
                     HMObject.SourceParameter = "Q"
-                    If HMObject.NoNodes > 1 Then
+                    If HMObject.NoNodes > 0 Then
                         StartPosition = StartPosition + HMObject.ReadHeaderFromBINFile(CoverFilename, StartPosition, True)
                     End If
                 Else
@@ -397,14 +400,14 @@ OutOfHere:
                 ' stays Conds.
                 Conds.SheetName = "Conds"
                 HMObject = Conds
-                FS = New FileStream(CoverFilename, FileMode.Open)
+                FS = New FileStream(CoverFilename, FileMode.Open, FileAccess.Read)
                 FS.Position = StartPosition
                 If FS.ReadByte = CByte(2) Then
                     FS.Close()
                     HMObject.ReadDataFromBINFile(CoverFilename, StartPosition, False, Nothing, Nothing)
                     HMObject.SheetName = "Cond"
                     HMObject.SourceParameter = "G"
-                    If HMObject.NoNodes > 1 Then
+                    If HMObject.NoNodes > 0 Then
                         StartPosition = StartPosition + HMObject.ReadHeaderFromBINFile(CoverFilename, StartPosition, True)
                     End If
                 Else
@@ -423,14 +426,14 @@ OutOfHere:
                 Caps.SheetName = "Cap"
                 HMObject = Caps
 
-                FS = New FileStream(CoverFilename, FileMode.Open)
+                FS = New FileStream(CoverFilename, FileMode.Open, FileAccess.Read)
                 FS.Position = StartPosition
                 If FS.ReadByte = CByte(12) Then
                     FS.Close()
                     HMObject.ReadDataFromBINFile(CoverFilename, StartPosition, False, Nothing, Nothing)
                     HMObject.SheetName = "Cap"
                     HMObject.SourceParameter = "C"
-                    If HMObject.NoNodes > 1 Then
+                    If HMObject.NoNodes > 0 Then
                         StartPosition = StartPosition + HMObject.ReadHeaderFromBINFile(CoverFilename, StartPosition, True)
                     End If
                 Else
@@ -442,7 +445,7 @@ OutOfHere:
                     CoverLogStream.Flush()
                 End If
 
-                FS = New FileStream(CoverFilename, FileMode.Open)
+                FS = New FileStream(CoverFilename, FileMode.Open, FileAccess.Read)
                 FS.Position = StartPosition
                 Dim BlockType As Integer = FS.ReadByte
                 If BlockType = CByte(11) Or BlockType = CByte(16) Then
@@ -450,8 +453,9 @@ OutOfHere:
                     ' IsRunning is True only while the network is read and False afterwards,
                     ' whatever it was before.
                     IsRunning = True
-                    ' TMMNetwork must already exist here, because this method has no error
+                    ' TMMNetwork is created here when missing, because this method has no error
                     ' handler.
+                    If IsNothing(TMMNetwork) Then TMMNetwork = New ThermalModel
                     TMMNetwork.ReadFromBinaryFile(CoverFilename, StartPosition, False, Nothing, Nothing)
                     IsRunning = False
                 Else
