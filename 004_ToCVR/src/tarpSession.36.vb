@@ -168,14 +168,14 @@ Partial Public Class tarpSession
                                     Sub3NodeIIndex = BinarySearch(LGroups(I).GroupName, Sub3SubmodelGroupNames, 0, -1, Sub3SubmodelGroupNames.GetUpperBound(0) - 1)
                                 Case 4
                                     MajorNodeIIndex = BinarySearch(LGroups(LGroups(LGroups(I).ParentGroup).ParentGroup).ParentGroup, MajorSubmodelGroupNames, 0, -1, MajorSubmodelGroupNames.GetUpperBound(0) - 1)
-                                    MinorNodeIIndex = BinarySearch(LGroups(I).ParentGroup, MinorSubmodelGroupNames, 0, -1, MinorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                    MinorNodeIIndex = BinarySearch(LGroups(LGroups(I).ParentGroup).ParentGroup, MinorSubmodelGroupNames, 0, -1, MinorSubmodelGroupNames.GetUpperBound(0) - 1)
                                     SubNodeIIndex = BinarySearch(LGroups(I).ParentGroup, SubSubmodelGroupNames, 0, -1, SubSubmodelGroupNames.GetUpperBound(0) - 1)
                                     Sub2NodeIIndex = BinarySearch(LGroups(I).GroupName, Sub2SubmodelGroupNames, 0, -1, Sub2SubmodelGroupNames.GetUpperBound(0) - 1)
                                     Sub3NodeIIndex = BinarySearch(LGroups(I).GroupName, Sub3SubmodelGroupNames, 0, -1, Sub3SubmodelGroupNames.GetUpperBound(0) - 1)
                                 Case 5
-                                    MajorNodeIIndex = BinarySearch(LGroups(LGroups(LGroups(LGroups(I).ParentGroup).ParentGroup).ParentGroup).ParentGroup, MajorSubmodelGroupNames, 0, MajorSubmodelGroupNames.GetUpperBound(0) - 1, 0)
-                                    MinorNodeIIndex = BinarySearch(LGroups(I).ParentGroup, MinorSubmodelGroupNames, 0, -1, MinorSubmodelGroupNames.GetUpperBound(0) - 1)
-                                    SubNodeIIndex = BinarySearch(LGroups(I).ParentGroup, SubSubmodelGroupNames, 0, -1, SubSubmodelGroupNames.GetUpperBound(0) - 1)
+                                    MajorNodeIIndex = BinarySearch(LGroups(LGroups(LGroups(LGroups(I).ParentGroup).ParentGroup).ParentGroup).ParentGroup, MajorSubmodelGroupNames, 0, -1, MajorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                    MinorNodeIIndex = BinarySearch(LGroups(LGroups(LGroups(I).ParentGroup).ParentGroup).ParentGroup, MinorSubmodelGroupNames, 0, -1, MinorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                    SubNodeIIndex = BinarySearch(LGroups(LGroups(I).ParentGroup).ParentGroup, SubSubmodelGroupNames, 0, -1, SubSubmodelGroupNames.GetUpperBound(0) - 1)
                                     Sub2NodeIIndex = BinarySearch(LGroups(I).ParentGroup, Sub2SubmodelGroupNames, 0, -1, Sub2SubmodelGroupNames.GetUpperBound(0) - 1)
                                     Sub3NodeIIndex = BinarySearch(LGroups(I).GroupName, Sub3SubmodelGroupNames, 0, -1, Sub3SubmodelGroupNames.GetUpperBound(0) - 1)
                             End Select
@@ -289,7 +289,7 @@ Partial Public Class tarpSession
                                         NodeJITemp = Temps.GetDataPoint(NodeJIndex, TSNum).ToString
                                         ' Past the end of the conductance series, the first value
                                         ' is reused for every later output step.
-                                        If j > Conds.NoTimesteps Then
+                                        If TSNum > Conds.NoTimesteps - 1 Then
                                             ThermalCondData = Conds.GetDataPoint(SubmodelIIndex, 0)
                                         Else
                                             ThermalCondData = Conds.GetDataPoint(SubmodelIIndex, TSNum)
@@ -446,7 +446,7 @@ Partial Public Class tarpSession
                 Exit Sub
 
 TryError:
-                Stop
+                If Debugger.IsAttached Then Stop
             End Sub
 
         End Class 'tarpBinaryHeatMap
