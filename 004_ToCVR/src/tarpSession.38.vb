@@ -320,7 +320,7 @@ Partial Public Class tarpSession
                     ' nonzero IndexForNodeJ, every conductor is assumed to carry one. Those values
                     ' must then cover 0 to Count-1 once each. A repeated value overwrites an
                     ' earlier slot, and a missing one leaves that slot Nothing.
-                    If .tmmConductors(0).IndexForNodeJ <> 0 And .tmmConductors(1).IndexForNodeJ <> 0 Then
+                    If .tmmConductors.Count > 1 AndAlso .tmmConductors(0).IndexForNodeJ <> 0 AndAlso .tmmConductors(1).IndexForNodeJ <> 0 Then
                         OrderedNodes = True
                     End If
 
@@ -353,7 +353,7 @@ Partial Public Class tarpSession
                         ' A -1 index means the node name was not matched in Temps. Stop halts here
                         ' when a debugger is attached.
                         CondLinks(nct).NodeIIndex = Temps.GetNodeIndex(CondNodeIMaster(nct))
-                        If CondLinks(nct).NodeIIndex = -1 Then Stop
+                        If CondLinks(nct).NodeIIndex = -1 AndAlso System.Diagnostics.Debugger.IsAttached Then Stop
                         If OrderedNodes Then
                             ' This reads the slot that was written for this same conductor a few
                             ' lines above, so it is this conductor's own J node.
@@ -361,7 +361,7 @@ Partial Public Class tarpSession
                         Else
                             CondLinks(nct).NodeJIndex = Temps.GetNodeIndex(CondNodeJMaster(nct))
                         End If
-                        If CondLinks(nct).NodeJIndex = -1 Then Stop
+                        If CondLinks(nct).NodeJIndex = -1 AndAlso System.Diagnostics.Debugger.IsAttached Then Stop
                         ' The dash is removed only for the Conds lookup. CondNo itself keeps it.
                         CondLinks(nct).CondIndex = Conds.GetNodeIndex(CondLinks(nct).CondNo.Replace("-", ""))
                         ' Only "L", "R" and "Rk" are mapped, and the match is case-sensitive. Any
@@ -411,9 +411,9 @@ Partial Public Class tarpSession
                         CondLinks(nct).NodeIIndex = Temps.GetNodeIndex(CondNodeIMaster(nct))
                         ' A -1 index means the name was not matched in Temps. Stop halts here when
                         ' a debugger is attached.
-                        If CondLinks(nct).NodeIIndex = -1 Then Stop
+                        If CondLinks(nct).NodeIIndex = -1 AndAlso System.Diagnostics.Debugger.IsAttached Then Stop
                         CondLinks(nct).NodeJIndex = Temps.GetNodeIndex(CondNodeJMaster(nct))
-                        If CondLinks(nct).NodeJIndex = -1 Then Stop
+                        If CondLinks(nct).NodeJIndex = -1 AndAlso System.Diagnostics.Debugger.IsAttached Then Stop
                         ' The dash is removed only for the Conds lookup. CondNo itself keeps it.
                         CondLinks(nct).CondIndex = Conds.GetNodeIndex(CondLinks(nct).CondNo.Replace("-", ""))
                         If .tmmConductors(nct).CondType = "L" Then CondLinks(nct).CondType = tmmBaseObject.CondTypes.Capacitive
