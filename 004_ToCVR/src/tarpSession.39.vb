@@ -30,6 +30,7 @@ Partial Public Class tarpSession
                 Dim ValueTextArray() As String, SortSubmodelArray() As String, TimeStep() As String, HIn As Single, DataLine As Single
                 Dim BubbleSort() As Integer, Unused() As String, RkLast As Integer, UnusedCount As Integer, TempIndex As Integer
                 Dim RHLIn() As Single, RHLOut() As Single, RHRkIn() As Single, RHRkOut() As Single
+                Dim RkSum As Single
                 ' Maps CondType to a type letter: 0 to 4 give L, 5 to 9 give R and 10 to 14
                 ' give Rk. The letter in row 1 decides the heat formula, the sort block, which
                 ' total a heat value joins and whether SigmaMultiplier applies. A CondType
@@ -355,22 +356,23 @@ Partial Public Class tarpSession
                                 TextMatrix(RowIndex + 1, ColCount) = "Rk"
                                 RowIndex = RowIndex + 2
                                 If CapSum > 0 Then
-                                    ' From here CapSum no longer holds total capacitance. It
-                                    ' becomes the sum, at the first timestep, of quantity 4
+                                    ' RkSum is the sum, at the first timestep, of quantity 4
                                     ' from the selected submodel to every other submodel.
-                                    ' Every later CapSum > 0 test sees this sum, including the
-                                    ' Bij header and the final row count. TimeIndex serves as
+                                    ' CapSum keeps the total capacitance, so the Bij header
+                                    ' and the final row count still match. TimeIndex serves as
                                     ' a submodel index in this loop.
-                                    CapSum = 0
+                                    RkSum = 0
                                     For TimeIndex = 0 To MajorSubmodelGroupNames.GetUpperBound(0)
                                         If TimeIndex <> SubmodelKey Then
-                                            CapSum = CapSum + MajorSubmodelGroupHeatFlows(4, 0, SubmodelKey, TimeIndex)
+                                            RkSum = RkSum + MajorSubmodelGroupHeatFlows(4, 0, SubmodelKey, TimeIndex)
                                         End If
                                     Next TimeIndex
                                     ' Bij is this submodel's share of that sum. With values 2,
                                     ' 3 and 5 toward three other submodels the sum is 10, and
-                                    ' the column holding 3 shows 0.3.
-                                    TextMatrix(RowIndex, ColCount) = MajorSubmodelGroupHeatFlows(4, 0, SubmodelKey, MajorSubmodelGroupKey) / CapSum
+                                    ' the column holding 3 shows 0.3. A zero sum leaves it blank.
+                                    If RkSum <> 0 Then
+                                        TextMatrix(RowIndex, ColCount) = MajorSubmodelGroupHeatFlows(4, 0, SubmodelKey, MajorSubmodelGroupKey) / RkSum
+                                    End If
                                     RowIndex = RowIndex + 1
                                 End If
 
@@ -1029,71 +1031,76 @@ Partial Public Class tarpSession
                                     End Select
                                     TextMatrix(RowIndex + 1, ColCount) = "Rk"
                                     RowIndex = RowIndex + 2
-                                    ' As in the submodel case, CapSum is replaced by the
-                                    ' first-timestep sum of quantity 4 toward every other
-                                    ' group at this level. The cell holds this group's share
-                                    ' of it, and every later CapSum > 0 test sees the sum.
+                                    ' RkSum is the first-timestep sum of quantity 4 toward
+                                    ' every other group at this level. The cell holds this
+                                    ' group's share of it, and CapSum keeps the total
+                                    ' capacitance for every later CapSum > 0 test. A zero sum
+                                    ' leaves the cell blank.
                                     If CapSum > 0 Then 'add cell: bij
-                                        CapSum = 0
+                                        RkSum = 0
                                         For TimeIndex = 0 To UpperBound
                                             If TimeIndex <> GroupKey Then
                                                 If NetworkDoneCalculating Then
                                                     Select Case GroupLevel
                                                         Case 1 'Major
-                                                            CapSum = CapSum + MajorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + MajorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 2 'Minor
-                                                            CapSum = CapSum + MinorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + MinorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 3 'Sub
-                                                            CapSum = CapSum + SubGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + SubGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 4 'Sub2
-                                                            CapSum = CapSum + Sub2GroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + Sub2GroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 5 'Sub3
-                                                            CapSum = CapSum + Sub3GroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + Sub3GroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                     End Select
                                                 Else
                                                     Select Case GroupLevel
                                                         Case 1 'Major
-                                                            CapSum = CapSum + NetworkMajorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + NetworkMajorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 2 'Minor
-                                                            CapSum = CapSum + NetworkMinorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + NetworkMinorGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 3 'Sub
-                                                            CapSum = CapSum + NetworkSubGroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + NetworkSubGroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 4 'Sub2
-                                                            CapSum = CapSum + NetworkSub2GroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + NetworkSub2GroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                         Case 5 'Sub3
-                                                            CapSum = CapSum + NetworkSub3GroupHeatFlows(4, 0, GroupKey, TimeIndex)
+                                                            RkSum = RkSum + NetworkSub3GroupHeatFlows(4, 0, GroupKey, TimeIndex)
                                                     End Select
                                                 End If
                                             End If
                                         Next TimeIndex
 
                                         If NetworkDoneCalculating Then
-                                            Select Case GroupLevel
-                                                Case 1 'Major
-                                                    TextMatrix(RowIndex, ColCount) = MajorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 2 'Minor
-                                                    TextMatrix(RowIndex, ColCount) = MinorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 3 'Sub
-                                                    TextMatrix(RowIndex, ColCount) = SubGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 4 'Sub2
-                                                    TextMatrix(RowIndex, ColCount) = Sub2GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 5 'Sub3
-                                                    TextMatrix(RowIndex, ColCount) = Sub3GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                            End Select
+                                            If RkSum <> 0 Then
+                                                Select Case GroupLevel
+                                                    Case 1 'Major
+                                                        TextMatrix(RowIndex, ColCount) = MajorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 2 'Minor
+                                                        TextMatrix(RowIndex, ColCount) = MinorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 3 'Sub
+                                                        TextMatrix(RowIndex, ColCount) = SubGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 4 'Sub2
+                                                        TextMatrix(RowIndex, ColCount) = Sub2GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 5 'Sub3
+                                                        TextMatrix(RowIndex, ColCount) = Sub3GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                End Select
+                                            End If
                                             RowIndex = RowIndex + 1
                                         Else
-                                            Select Case GroupLevel
-                                                Case 1 'Major
-                                                    TextMatrix(RowIndex, ColCount) = NetworkMajorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 2 'Minor
-                                                    TextMatrix(RowIndex, ColCount) = NetworkMinorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 3 'Sub
-                                                    TextMatrix(RowIndex, ColCount) = NetworkSubGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 4 'Sub2
-                                                    TextMatrix(RowIndex, ColCount) = NetworkSub2GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                                Case 5 'Sub3
-                                                    TextMatrix(RowIndex, ColCount) = NetworkSub3GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / CapSum
-                                            End Select
+                                            If RkSum <> 0 Then
+                                                Select Case GroupLevel
+                                                    Case 1 'Major
+                                                        TextMatrix(RowIndex, ColCount) = NetworkMajorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 2 'Minor
+                                                        TextMatrix(RowIndex, ColCount) = NetworkMinorGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 3 'Sub
+                                                        TextMatrix(RowIndex, ColCount) = NetworkSubGroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 4 'Sub2
+                                                        TextMatrix(RowIndex, ColCount) = NetworkSub2GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                    Case 5 'Sub3
+                                                        TextMatrix(RowIndex, ColCount) = NetworkSub3GroupHeatFlows(4, 0, GroupKey, MajorGroupKey) / RkSum
+                                                End Select
+                                            End If
                                             RowIndex = RowIndex + 1
                                         End If
 
@@ -1207,7 +1214,7 @@ Partial Public Class tarpSession
                             ' value.
                             If Not IsNothing(TMMNetwork) AndAlso TMMNetwork.tmmConductors.Count > 0 Then
                                 NodeIndex = -1
-                                If Not IsNothing(Temps) Then
+                                If Not IsNothing(Heats) Then
                                     NodeIndex = Heats.GetNodeIndex(NodeStr)
                                     NodeHeat = Heats.GetDataPoint(NodeIndex, 0)
                                 End If
@@ -1332,6 +1339,7 @@ Partial Public Class tarpSession
                                     Loop
                                 End If
 
+                                tString = NodeStr
                                 NodeIndex = BinarySearch(NodeStr, CondNodeJMaster, , -1, 0)
                                 If NodeIndex <> -1 Then
                                     'Find first occurrence of named node in CondNodeJMaster
@@ -1504,7 +1512,7 @@ Partial Public Class tarpSession
                             ' An unknown SortByValue is rewritten so the value sort below is
                             ' used.
                             SortByValue = "Type then Heat"
-                            Unused(i) = TextMatrix(5, BubbleSort(i))
+                            Unused(i) = TextMatrix(4, BubbleSort(i))
                     End Select
                 Next i
                 ' Node names use the LongThenString comparison and all other keys the Values
@@ -1736,7 +1744,7 @@ Partial Public Class tarpSession
                 ' Keeps normal completion from running into ErrTrap.
                 Exit Sub
 ErrTrap:
-                Stop
+                If Debugger.IsAttached Then Stop
             End Sub
         End Class
     End Class
