@@ -34,7 +34,7 @@ Partial Public Class tarpSession
                     Node = Node.FirstNode
                 Else
                     'no, are we on the last top-level node?
-                    If Node.Text = TreeViewControl.Nodes(TreeViewControl.GetNodeCount(False) - 1).Text Then
+                    If Node Is TreeViewControl.Nodes(TreeViewControl.GetNodeCount(False) - 1) Then
                         'yes, no name
                         NameExists = False
                         Exit Function
@@ -63,18 +63,18 @@ Partial Public Class tarpSession
                                             If Not IsNothing(Node.Parent.Parent.NextNode) Then
                                                 Node = Node.Parent.Parent.NextNode
                                             Else
-                                                ' Ascent is written out level by level; the walk
+                                                ' Ascent continues upward; the walk
                                                 ' resumes at the first ancestor that has a next
                                                 ' sibling.
-                                                If Not IsNothing(Node.Parent.Parent.Parent.NextNode) Then
-                                                    Node = Node.Parent.Parent.Parent.NextNode
+                                                Dim Ancestor As TreeNode = Node.Parent.Parent.Parent
+                                                While Not IsNothing(Ancestor) AndAlso IsNothing(Ancestor.NextNode)
+                                                    Ancestor = Ancestor.Parent
+                                                End While
+                                                If Not IsNothing(Ancestor) Then
+                                                    Node = Ancestor.NextNode
                                                 Else
-                                                    If Not IsNothing(Node.Parent.Parent.Parent.Parent.NextNode) Then
-                                                        Node = Node.Parent.Parent.Parent.Parent.NextNode
-                                                    Else
-                                                        'Exit loop
-                                                        Exit While
-                                                    End If
+                                                    'Exit loop
+                                                    Exit While
                                                 End If
                                             End If
                                         End If
