@@ -235,14 +235,14 @@ Partial Public Class tarpSession
                                         Sub3 = BinarySearch(tarpSG.Item(GrpKnt).GroupName, NetworkSub3SubmodelGroupNames, 0, -1, NetworkSub3SubmodelGroupNames.GetUpperBound(0) - 1)
                                     Case 4
                                         maj = BinarySearch(tarpSG.Item(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup, NetworkMajorSubmodelGroupNames, 0, -1, NetworkMajorSubmodelGroupNames.GetUpperBound(0) - 1)
-                                        min = BinarySearch(tarpSG.Item(GrpKnt).ParentGroup, NetworkMinorSubmodelGroupNames, 0, -1, NetworkMinorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                        min = BinarySearch(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup, NetworkMinorSubmodelGroupNames, 0, -1, NetworkMinorSubmodelGroupNames.GetUpperBound(0) - 1)
                                         Sub1 = BinarySearch(tarpSG.Item(GrpKnt).ParentGroup, NetworkSubSubmodelGroupNames, 0, -1, NetworkSubSubmodelGroupNames.GetUpperBound(0) - 1)
                                         Sub2 = BinarySearch(tarpSG.Item(GrpKnt).GroupName, NetworkSub2SubmodelGroupNames, 0, -1, NetworkSub2SubmodelGroupNames.GetUpperBound(0) - 1)
                                         Sub3 = BinarySearch(tarpSG.Item(GrpKnt).GroupName, NetworkSub3SubmodelGroupNames, 0, -1, NetworkSub3SubmodelGroupNames.GetUpperBound(0) - 1)
                                     Case 5
-                                        maj = BinarySearch(tarpSG.Item(tarpSG.Item(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup).ParentGroup, NetworkMajorSubmodelGroupNames, 0, NetworkMajorSubmodelGroupNames.GetUpperBound(0) - 1, 0)
-                                        min = BinarySearch(tarpSG.Item(GrpKnt).ParentGroup, NetworkMinorSubmodelGroupNames, 0, -1, NetworkMinorSubmodelGroupNames.GetUpperBound(0) - 1)
-                                        Sub1 = BinarySearch(tarpSG.Item(GrpKnt).ParentGroup, NetworkSubSubmodelGroupNames, 0, -1, NetworkSubSubmodelGroupNames.GetUpperBound(0) - 1)
+                                        maj = BinarySearch(tarpSG.Item(tarpSG.Item(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup).ParentGroup, NetworkMajorSubmodelGroupNames, 0, -1, NetworkMajorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                        min = BinarySearch(tarpSG.Item(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup, NetworkMinorSubmodelGroupNames, 0, -1, NetworkMinorSubmodelGroupNames.GetUpperBound(0) - 1)
+                                        Sub1 = BinarySearch(tarpSG.Item(tarpSG.Item(GrpKnt).ParentGroup).ParentGroup, NetworkSubSubmodelGroupNames, 0, -1, NetworkSubSubmodelGroupNames.GetUpperBound(0) - 1)
                                         Sub2 = BinarySearch(tarpSG.Item(GrpKnt).ParentGroup, NetworkSub2SubmodelGroupNames, 0, -1, NetworkSub2SubmodelGroupNames.GetUpperBound(0) - 1)
                                         Sub3 = BinarySearch(tarpSG.Item(GrpKnt).GroupName, NetworkSub3SubmodelGroupNames, 0, -1, NetworkSub3SubmodelGroupNames.GetUpperBound(0) - 1)
                                 End Select
@@ -360,7 +360,7 @@ Partial Public Class tarpSession
                                                         If Temps.OutputTimeStepsBool(Knt) = True Then
                                                             TempI = Temps.GetDataPoint(CondLinks(CondNodeICondIndex(CondRow)).NodeIIndex, ColNum).ToString
                                                             TempJ = Temps.GetDataPoint(CondLinks(CondNodeICondIndex(CondRow)).NodeJIndex, ColNum).ToString
-                                                            If NodeRow > Conds.NoTimesteps Then
+                                                            If ColNum > Conds.NoTimesteps - 1 Then
                                                                 Cond = Conds.GetDataPoint(NodeRec2, 0)
                                                             Else
                                                                 Cond = Conds.GetDataPoint(NodeRec2, ColNum)
@@ -443,7 +443,7 @@ Partial Public Class tarpSession
                                                         If Temps.OutputTimeStepsBool(Knt) = True Then
                                                             TempI = Temps.GetDataPoint(CondLinks(CondNodeJCondIndex(CondRowJ)).NodeIIndex, ColNum).ToString
                                                             TempJ = Temps.GetDataPoint(CondLinks(CondNodeJCondIndex(CondRowJ)).NodeJIndex, ColNum).ToString
-                                                            If NodeRow > Conds.NoTimesteps Then
+                                                            If ColNum > Conds.NoTimesteps - 1 Then
                                                                 Cond = Conds.GetDataPoint(NodeRec2, 0)
                                                             Else
                                                                 Cond = Conds.GetDataPoint(NodeRec2, ColNum)
@@ -595,14 +595,14 @@ Partial Public Class tarpSession
                                         Sub3 = BinarySearch(tarpG.Item(GrpKnt).GroupName, NetworkSub3GroupNames, 0, -1, NetworkSub3GroupNames.GetUpperBound(0) - 1)
                                     Case 4
                                         maj = BinarySearch(tarpG.Item(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup, NetworkMajorGroupNames, 0, -1, NetworkMajorGroupNames.GetUpperBound(0) - 1)
-                                        min = BinarySearch(tarpG.Item(GrpKnt).ParentGroup, NetworkMinorGroupNames, 0, -1, NetworkMinorGroupNames.GetUpperBound(0) - 1)
+                                        min = BinarySearch(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup, NetworkMinorGroupNames, 0, -1, NetworkMinorGroupNames.GetUpperBound(0) - 1)
                                         Sub1 = BinarySearch(tarpG.Item(GrpKnt).ParentGroup, NetworkSubGroupNames, 0, -1, NetworkSubGroupNames.GetUpperBound(0) - 1)
                                         Sub2 = BinarySearch(tarpG.Item(GrpKnt).GroupName, NetworkSub2GroupNames, 0, -1, NetworkSub2GroupNames.GetUpperBound(0) - 1)
                                         Sub3 = BinarySearch(tarpG.Item(GrpKnt).GroupName, NetworkSub3GroupNames, 0, -1, NetworkSub3GroupNames.GetUpperBound(0) - 1)
                                     Case 5
-                                        maj = BinarySearch(tarpG.Item(tarpG.Item(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup).ParentGroup, NetworkMajorGroupNames, 0, NetworkMajorGroupNames.GetUpperBound(0) - 1, 0)
-                                        min = BinarySearch(tarpG.Item(GrpKnt).ParentGroup, NetworkMinorGroupNames, 0, -1, NetworkMinorGroupNames.GetUpperBound(0) - 1)
-                                        Sub1 = BinarySearch(tarpG.Item(GrpKnt).ParentGroup, NetworkSubGroupNames, 0, -1, NetworkSubGroupNames.GetUpperBound(0) - 1)
+                                        maj = BinarySearch(tarpG.Item(tarpG.Item(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup).ParentGroup, NetworkMajorGroupNames, 0, -1, NetworkMajorGroupNames.GetUpperBound(0) - 1)
+                                        min = BinarySearch(tarpG.Item(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup).ParentGroup, NetworkMinorGroupNames, 0, -1, NetworkMinorGroupNames.GetUpperBound(0) - 1)
+                                        Sub1 = BinarySearch(tarpG.Item(tarpG.Item(GrpKnt).ParentGroup).ParentGroup, NetworkSubGroupNames, 0, -1, NetworkSubGroupNames.GetUpperBound(0) - 1)
                                         Sub2 = BinarySearch(tarpG.Item(GrpKnt).ParentGroup, NetworkSub2GroupNames, 0, -1, NetworkSub2GroupNames.GetUpperBound(0) - 1)
                                         Sub3 = BinarySearch(tarpG.Item(GrpKnt).GroupName, NetworkSub3GroupNames, 0, -1, NetworkSub3GroupNames.GetUpperBound(0) - 1)
                                 End Select
@@ -719,7 +719,7 @@ Partial Public Class tarpSession
                                                         If Temps.OutputTimeStepsBool(Knt) = True Then
                                                             TempI = Temps.GetDataPoint(CondLinks(CondNodeICondIndex(CondRow)).NodeIIndex, ColNum).ToString
                                                             TempJ = Temps.GetDataPoint(CondLinks(CondNodeICondIndex(CondRow)).NodeJIndex, ColNum).ToString
-                                                            If NodeRow > Conds.NoTimesteps Then
+                                                            If ColNum > Conds.NoTimesteps - 1 Then
                                                                 Cond = Conds.GetDataPoint(NodeRec2, 0)
                                                             Else
                                                                 Cond = Conds.GetDataPoint(NodeRec2, ColNum)
@@ -852,7 +852,7 @@ Partial Public Class tarpSession
                                                         If Temps.OutputTimeStepsBool(Knt) = True Then
                                                             TempI = Temps.GetDataPoint(CondLinks(CondNodeJCondIndex(CondRowJ)).NodeIIndex, ColNum).ToString
                                                             TempJ = Temps.GetDataPoint(CondLinks(CondNodeJCondIndex(CondRowJ)).NodeJIndex, ColNum).ToString
-                                                            If NodeRow > Conds.NoTimesteps Then
+                                                            If ColNum > Conds.NoTimesteps - 1 Then
                                                                 Cond = Conds.GetDataPoint(NodeRec2, 0)
                                                             Else
                                                                 Cond = Conds.GetDataPoint(NodeRec2, ColNum)
@@ -1170,7 +1170,7 @@ Partial Public Class tarpSession
                             TypeVal(GrpKnt) = TextMatrix(3, OrderArr(GrpKnt))
                         Case Else
                             SortByValue = "Type then Heat"
-                            TypeVal(GrpKnt) = TextMatrix(5, OrderArr(GrpKnt))
+                            TypeVal(GrpKnt) = TextMatrix(4, OrderArr(GrpKnt))
                     End Select
                 Next
                 ' Node names sort as strings. Every other choice sorts by value.
@@ -1356,7 +1356,7 @@ Partial Public Class tarpSession
                 Next
                 Exit Sub
 Err_Handler:
-                Stop
+                Err.Raise(Err.Number, Err.Source, Err.Description)
             End Sub
         End Class
     End Class
