@@ -50,6 +50,13 @@ Partial Public Class tarpSession
                 End If
             Next i
 
+            For i = 0 To Count - 1
+                If Me(i).SheetName = SheetName Then
+                    MsgBox(SheetName + " is already defined as a StaticHeatMap")
+                    Exit Sub
+                End If
+            Next i
+
             Dim StaticHeatMapData As New tarpStaticHeatMap
             StaticHeatMapData.SheetName = SheetName
             ' The sheet goes into the list before its tree node is created under
@@ -393,12 +400,12 @@ Partial Public Class tarpSession
                         FileWritten = False
                         .NoNodes = 0
                         .NoTimesteps = 0
-                        ' The detected name replaces the saved TMMFormat that was assigned
-                        ' above. The data is loaded using the sniffed format.
-                        .SourceFormat = folder
+                        ' The detected name, when one is found, replaces the saved TMMFormat
+                        ' that was assigned above. The data is loaded using the sniffed format.
+                        If Not IsNothing(folder) Then .SourceFormat = folder
                         .SheetName = "Temperatures"
-                        ' IsRunning stays True if GetCSVData raises an error, because control
-                        ' then goes straight to ErrHand.
+                        ' If GetCSVData raises an error, control goes straight to ErrHand,
+                        ' which sets IsRunning back to False.
                         IsRunning = True
                         .GetCSVData(tarpDataSetCollection.tarpDataSet.ValidData.NodesAndTimestepsOnly, False, Nothing, Nothing, True, "")
                         IsRunning = False
@@ -417,6 +424,7 @@ Partial Public Class tarpSession
                 Exit Sub
 ' Reports the last line read so the session file line that failed can be found.
 ErrHand:
+                IsRunning = False
                 MsgBox("Error occurred in tarpStaticHeatmap.ReadFromSession" + vbCrLf + _
                        "Last line read was " + s + vbCrLf + Err.Description + vbCrLf + "Please contact Example Vendor at support@vendor.example")
             End Sub
