@@ -474,9 +474,9 @@ Partial Public Class tarpSession
                             ThermModelB = New ThermalModel
                             ThermModelB.FileName = AdditionalFiles.InputFileB
                             If ThermModelB.FileType = "" Then
-                                If tarpDataSets.Count > 0 Then
+                                If tarpDataSets.Count > 3 Then
                                     ThermModelB.FileType = tarpDataSets.item(3).SourceFormat
-                                ElseIf tarpBinaryHeatmaps.Count > 0 Then
+                                ElseIf tarpBinaryHeatmaps.Count > 1 Then
                                     ThermModelB.FileType = tarpBinaryHeatmaps.item(1).TMMFormat
                                 End If
                             End If
@@ -701,12 +701,9 @@ Partial Public Class tarpSession
                         For K = 0 To BLCount
                             If TempRadk2 = CheckBLSogs(K) Then Exit For
                         Next K
-                        If K = BLCount Then
-                            If BLCount = 0 Then
-                                TempRadk1 = CheckBLSogs(0)
-                            Else
-                                TempRadk1 = TempRadk1 & "," & CheckBLSogs(I)
-                            End If
+                        If K = BLCount + 1 Then
+                            CheckBLSogs(K) = TempRadk2 : BLCount = BLCount + 1
+                            TempRadk1 = TempRadk1 & "," & TempRadk2
                         End If
                     Else
                         ' Any filter entry without a submodel prefix clears the submodel list, so
@@ -1705,10 +1702,31 @@ GetOut:
             Common.OpenInProgram(XSPg, tarpPreference.ExcelPath, "")
         End If
 
-' Cancel checks jump straight here. This resets the interface and closes the log. The log is
+' Cancel checks jump straight here. This closes any open temporary CSV writer and Excel, resets
+' the interface and closes the log. The log is
 ' deleted only when the preference asks for it and there were no errors or warnings.
 Finish:
 
+        If Not IsNothing(objStreamWriter) Then objStreamWriter.Close()
+        If Not IsNothing(xlApp) Then
+            xlApp.DisplayAlerts = True
+            Try
+                xlApp.UseSystemSeparators = Start_UseSystemSeparators
+                xlApp.DecimalSeparator = Start_DecimalSeparator
+                xlApp.ThousandsSeparator = Start_ThousandsSeparator
+                xlApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic
+            Catch ex5 As Exception
+            End Try
+            If Not IsNothing(xlBook) Then
+                xlBook.Close(False)
+                xlBook = Nothing
+            End If
+            xlApp.Quit()
+            xlApp = Nothing
+        End If
+        If XSPg2 <> "" AndAlso Fso2.FileExists(XSPg2) Then
+            Kill(XSPg2)
+        End If
         IsRunning = False
         _SetToMakeXL()
         MainFrm.Status.Panels.Item(0).Text = ""
