@@ -116,7 +116,7 @@ Partial Public Class tarpSession
             ' SeriesData is read from index 1. Entry 0 is never plotted.
             For SeriesIndex = 1 To tarpPlots(PlotIndex).SeriesData.GetUpperBound(0)
                 With tarpDataSets(tarpPlots(PlotIndex).SeriesData(SeriesIndex).SourceSheetName)
-                    If CDbl(.TimeSteps(.LastCycleStart)) < XMin Then
+                    If CDbl(.TimeSteps(.LastCycleStart)) * If(.ConvertTimeFrom <> .ConvertTimeTo, CDbl(.ConversionArray(0, .ConvertTimeFrom, .ConvertTimeTo, 0)), 1.0) < XMin Then
                         XMin = .TimeSteps(.LastCycleStart)
                         ' Time limits are scaled by the data set's conversion factor only when the
                         ' source and target time units differ.
@@ -124,7 +124,7 @@ Partial Public Class tarpSession
                             XMin = XMin * .ConversionArray(0, .ConvertTimeFrom, .ConvertTimeTo, 0)
                         End If
                     End If
-                    If CDbl(.TimeSteps(.LastCycleEnd)) > XMax Then
+                    If CDbl(.TimeSteps(.LastCycleEnd)) * If(.ConvertTimeFrom <> .ConvertTimeTo, CDbl(.ConversionArray(0, .ConvertTimeFrom, .ConvertTimeTo, 0)), 1.0) > XMax Then
                         XMax = .TimeSteps(.LastCycleEnd)
                         If .ConvertTimeFrom <> .ConvertTimeTo Then
                             XMax = XMax * .ConversionArray(0, .ConvertTimeFrom, .ConvertTimeTo, 0)
@@ -380,7 +380,8 @@ Partial Public Class tarpSession
                                     ' once, and a parameter can only match when tarpParameters is
                                     ' not empty.
                                     For ParamIndex = 0 To tarpParameters.Count - 1
-                                        If tarpDataSets(ii).LocalParameterList(NodeXLIndex - UBound(tarpDataSets(ii).OutputNodeList) - UBound(tarpDataSets(ii).LocalGroupList) - 2).ToUpper = tarpPlots(PlotIndex).SeriesData(SeriesIndex).NodeNo.ToUpper Then
+                                        If Not IsNothing(tarpDataSets(ii).LocalParameterList(NodeXLIndex - UBound(tarpDataSets(ii).OutputNodeList) - UBound(tarpDataSets(ii).LocalGroupList) - 2)) AndAlso _
+                                        tarpDataSets(ii).LocalParameterList(NodeXLIndex - UBound(tarpDataSets(ii).OutputNodeList) - UBound(tarpDataSets(ii).LocalGroupList) - 2).ToUpper = tarpPlots(PlotIndex).SeriesData(SeriesIndex).NodeNo.ToUpper Then
                                             FoundSeries = True
                                             Exit For
                                         End If
@@ -423,7 +424,7 @@ Partial Public Class tarpSession
                                 Else
                                     If tarpDataSets(ii).SourceParameter Like "Q*" Then
                                         If tarpDataSets(ii).SourceFormat = "TSS" And tarpDataSets(ii).ConvertParam2From <> -1 Then
-                                            TempString = "Heat Flux(" & tarpDataSets(ii).ConversionUnits(2, tarpDataSets(ii).ConvertParam1To) & "/" & tarpDataSets(ii).ConversionUnits(4, tarpDataSets(ii).ConvertParam2To)
+                                            TempString = "Heat Flux(" & tarpDataSets(ii).ConversionUnits(2, tarpDataSets(ii).ConvertParam1To) & "/" & tarpDataSets(ii).ConversionUnits(4, tarpDataSets(ii).ConvertParam2To) & ")"
                                         Else
                                             TempString = "Heat (" & tarpDataSets(ii).ConversionUnits(2, tarpDataSets(ii).ConvertParam1To) & ")"
                                         End If
@@ -603,9 +604,10 @@ Partial Public Class tarpSession
                             tarpDataSets(ii).SheetName & _
                             ")")
                         End If
+                        Exit For
                     End If
                 Next
-                If ii = tarpDataSets.Count + 1 Then
+                If ii = tarpDataSets.Count Then
                     MsgBox("DataSet was not found")
                 End If
             Next
@@ -621,16 +623,8 @@ Partial Public Class tarpSession
                     If tarpDataSets(ii).SheetName = tarpPlots(PlotIndex).SeriesData(SeriesIndex).SourceSheetName Then
 
                         ' Search for the output node of interest (should eventually search through all outputs)
-                        NodeXLIndex = UBound(tarpDataSets(ii).OutputNodeList)
-                        ' A group or parameter list adds to the searched range only when its upper
-                        ' bound is above 0 and its first entry is set. A list with a single entry
-                        ' adds nothing here.
-                        If (UBound(tarpDataSets(ii).LocalGroupList) > 0 AndAlso Not IsNothing(tarpDataSets(ii).LocalGroupList(0))) Then
-                            NodeXLIndex = NodeXLIndex + (UBound(tarpDataSets(ii).LocalGroupList) + 1)
-                        End If
-                        If UBound(tarpDataSets(ii).LocalParameterList) > 0 AndAlso Not IsNothing(tarpDataSets(ii).LocalParameterList(0)) Then
-                            NodeXLIndex = NodeXLIndex + (UBound(tarpDataSets(ii).LocalParameterList) + 1)
-                        End If
+                        ' The same flat range as the first pass: outputs, groups, then parameters.
+                        NodeXLIndex = UBound(tarpDataSets(ii).OutputNodeList) + UBound(tarpDataSets(ii).LocalGroupList) + UBound(tarpDataSets(ii).LocalParameterList) + 2
 
                         ' The end bound is evaluated once, before NodeXLIndex is reset to 0. The
                         ' loop therefore runs up to the total computed just above.
@@ -645,7 +639,7 @@ Partial Public Class tarpSession
                                     FoundSeries = True
                                 End If
                             Else
-                                If NodeXLIndex <= UBound(tarpDataSets(ii).OutputNodeList) + UBound(tarpDataSets(ii).LocalGroupList) + 1 And Not IsNothing(tarpDataSets(ii).LocalGroupList(0)) Then
+                                If NodeXLIndex <= UBound(tarpDataSets(ii).OutputNodeList) + UBound(tarpDataSets(ii).LocalGroupList) + 1 Then
                                     If Trim(tarpDataSets(ii).LocalGroupList(NodeXLIndex - _
                                     UBound(tarpDataSets(ii).OutputNodeList) - 1)).ToUpper = _
                                     tarpPlots(PlotIndex).SeriesData(SeriesIndex).NodeNo.ToUpper Then
@@ -660,7 +654,10 @@ Partial Public Class tarpSession
                                     End If
                                 Else
                                     For ParamIndex = 0 To tarpParameters.Count - 1
-                                        If tarpDataSets(ii).LocalParameterList(NodeXLIndex - _
+                                        If Not IsNothing(tarpDataSets(ii).LocalParameterList(NodeXLIndex - _
+                                        UBound(tarpDataSets(ii).OutputNodeList) - 1 - _
+                                        UBound(tarpDataSets(ii).LocalGroupList) - 1)) AndAlso _
+                                        tarpDataSets(ii).LocalParameterList(NodeXLIndex - _
                                         UBound(tarpDataSets(ii).OutputNodeList) - 1 - _
                                         UBound(tarpDataSets(ii).LocalGroupList) - 1).ToUpper = _
                                         tarpPlots(PlotIndex).SeriesData(SeriesIndex).NodeNo.ToUpper Then
