@@ -23,7 +23,7 @@ Partial Public Class tarpSession
         Dim dateStampNeeded, serCreated As Boolean
         Dim StripChartTop, StripChartWidth As Single
         Dim minValues(), maxValues() As Single
-        Dim lastPeriod, firstPeriod As Single
+        Dim lastPeriod, firstPeriod, cyclePeriod As Single
         Dim ColOffset As Byte
         Dim Major, Minor As Single
         Dim xAxisTitle, yAxisTitle, tmpstring As String
@@ -136,18 +136,16 @@ Partial Public Class tarpSession
                     dataSet = tarpDataSets.Item(tarpStripCharts(k).SeriesData(j).SourceSheetName)
                     ' Only the last cycle is plotted, from LastCycleStart to LastCycleEnd. The
                     ' conversion factor applies when the time units differ.
-                    If dataSet.TimeSteps(dataSet.LastCycleStart) < firstPeriod Then
-                        firstPeriod = dataSet.TimeSteps(dataSet.LastCycleStart)
-                        If dataSet.ConvertTimeFrom <> dataSet.ConvertTimeTo Then
-                            firstPeriod = firstPeriod * dataSet.ConversionArray(0, dataSet.ConvertTimeFrom, dataSet.ConvertTimeTo, 0)
-                        End If
+                    cyclePeriod = dataSet.TimeSteps(dataSet.LastCycleStart)
+                    If dataSet.ConvertTimeFrom <> dataSet.ConvertTimeTo Then
+                        cyclePeriod = cyclePeriod * dataSet.ConversionArray(0, dataSet.ConvertTimeFrom, dataSet.ConvertTimeTo, 0)
                     End If
-                    If dataSet.TimeSteps(dataSet.LastCycleEnd) > lastPeriod Then
-                        lastPeriod = dataSet.TimeSteps(dataSet.LastCycleEnd)
-                        If dataSet.ConvertTimeFrom <> dataSet.ConvertTimeTo Then
-                            lastPeriod = lastPeriod * dataSet.ConversionArray(0, dataSet.ConvertTimeFrom, dataSet.ConvertTimeTo, 0)
-                        End If
+                    If cyclePeriod < firstPeriod Then firstPeriod = cyclePeriod
+                    cyclePeriod = dataSet.TimeSteps(dataSet.LastCycleEnd)
+                    If dataSet.ConvertTimeFrom <> dataSet.ConvertTimeTo Then
+                        cyclePeriod = cyclePeriod * dataSet.ConversionArray(0, dataSet.ConvertTimeFrom, dataSet.ConvertTimeTo, 0)
                     End If
+                    If cyclePeriod > lastPeriod Then lastPeriod = cyclePeriod
                     ' A GetNodeIndex result of -1 means the name is not an output node. The lookup
                     ' then tries local groups and finally local parameters.
                     SourceNodeIndex = dataSet.GetNodeIndex(tarpStripCharts(k).SeriesData(j).NodeNo)
@@ -158,7 +156,7 @@ Partial Public Class tarpSession
                         For m = 0 To dataSet.LocalGroupList.GetUpperBound(0)
                             ' Group entries are trimmed before comparing because the list stores
                             ' them indented by level.
-                            If dataSet.LocalGroupList(m).ToUpper.Trim = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
+                            If Not IsNothing(dataSet.LocalGroupList(m)) AndAlso dataSet.LocalGroupList(m).ToUpper.Trim = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                 If dataSet.LocalGroupMinOverLastCycle(m) < minValues(tarpStripCharts(k).SeriesData(j).ChartLocation) Then minValues(tarpStripCharts(k).SeriesData(j).ChartLocation) = dataSet.LocalGroupMinOverLastCycle(m)
                                 If dataSet.LocalGroupMaxOverLastCycle(m) > maxValues(tarpStripCharts(k).SeriesData(j).ChartLocation) Then maxValues(tarpStripCharts(k).SeriesData(j).ChartLocation) = dataSet.LocalGroupMaxOverLastCycle(m)
                                 Exit For
@@ -169,7 +167,7 @@ Partial Public Class tarpSession
                         ' tried.
                         If m = dataSet.LocalGroupList.GetUpperBound(0) + 1 Then
                             For m = 0 To dataSet.LocalParameterList.GetUpperBound(0)
-                                If dataSet.LocalParameterList(m).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
+                                If Not IsNothing(dataSet.LocalParameterList(m)) AndAlso dataSet.LocalParameterList(m).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                     If dataSet.LocalParamMinOverLastCycle(m) < minValues(tarpStripCharts(k).SeriesData(j).ChartLocation) Then minValues(tarpStripCharts(k).SeriesData(j).ChartLocation) = dataSet.LocalParamMinOverLastCycle(m)
                                     If dataSet.LocalParamMaxOverLastCycle(m) > maxValues(tarpStripCharts(k).SeriesData(j).ChartLocation) Then maxValues(tarpStripCharts(k).SeriesData(j).ChartLocation) = dataSet.LocalParamMaxOverLastCycle(m)
                                     Exit For
@@ -266,6 +264,7 @@ Partial Public Class tarpSession
 
 
                 'Insert the data values
+                n = 0
                 For seriesIndex = 1 To tarpStripCharts(k).SeriesData.GetUpperBound(0)
                     ' Chart i only takes series whose ChartLocation equals i.
                     If tarpStripCharts(k).SeriesData(seriesIndex).ChartLocation = i Then
@@ -276,10 +275,11 @@ Partial Public Class tarpSession
                             If tarpPreference.DebugPlot Then MsgBox(ErrMsg)
                             ' The count is read once when the loop starts, and every Delete
                             ' renumbers the rest, so index 1 is always the one removed.
-                            For j = 1 To .SeriesCollection.count
-                                .SeriesCollection(1).Delete
-                            Next
-                            n = 0
+                            If n = 0 Then
+                                For j = 1 To .SeriesCollection.count
+                                    .SeriesCollection(1).Delete
+                                Next
+                            End If
                             ' j is the series index for the rest of this block. The legend loop
                             ' below reuses j, so it is set again from seriesIndex on every pass.
                             j = seriesIndex
@@ -382,7 +382,7 @@ Partial Public Class tarpSession
                                                 ' labelled as plain heat.
                                                 If tarpDataSets(l).SourceFormat = "TSS" And tarpDataSets(l).ConvertParam2From <> -1 Then
                                                     'Return heatflux values in WKH or KW, depending on the conversion setting
-                                                    tmpstring = "Heat Flux(" & tarpDataSets(l).ConversionUnits(2, tarpDataSets(l).ConvertParam1To) & "/" & tarpDataSets(l).ConversionUnits(4, tarpDataSets(l).ConvertParam2To)
+                                                    tmpstring = "Heat Flux(" & tarpDataSets(l).ConversionUnits(2, tarpDataSets(l).ConvertParam1To) & "/" & tarpDataSets(l).ConversionUnits(4, tarpDataSets(l).ConvertParam2To) & ")"
                                                 Else
                                                     tmpstring = "Heat (" & tarpDataSets(l).ConversionUnits(2, tarpDataSets(l).ConvertParam1To) & ")"
                                                 End If
@@ -548,21 +548,22 @@ Partial Public Class tarpSession
                                     Next
                                     If bln Then Exit For
 
-                                    If m = tarpDataSets(l).OutputNodeList.GetUpperBound(0) + tarpDataSets(l).LocalGroupList.GetUpperBound(0) + tarpDataSets(l).LocalParameterList.GetUpperBound(0) + 1 Then
+                                    If m = tarpDataSets(l).OutputNodeList.GetUpperBound(0) + tarpDataSets(l).LocalGroupList.GetUpperBound(0) + tarpDataSets(l).LocalParameterList.GetUpperBound(0) + 3 Then
                                         'If not found, then msgbox to inform user
                                         MsgBox("DataSet was found, but specified node (" & tarpStripCharts(k).SeriesData(j).NodeNo & ") was not found in DataSet (" & tarpDataSets(l).SheetName & ")")
                                     End If
+                                    Exit For
                                 End If
                             Next
-                            If l = tarpDataSets.Count + 1 Then
+                            If l = tarpDataSets.Count Then
                                 'If not found, then msgbox to inform user
                                 MsgBox("DataSet was not found")
                             End If
                             ' The second pass finds the series again only to apply sparse markers.
                             ' It must land on the same entries as the first pass so that n points
                             ' at the right series and legend entry. Its node and group comparisons
-                            ' are case-sensitive, and nodes are read from NodeList.
-                            n = 0
+                            ' ignore case, and nodes are read from OutputNodeList, as in the first pass.
+                            If bln Then n = n - 1
                             bln = False
                             For l = 0 To tarpDataSets.Count - 1
                                 If tarpDataSets(l).SheetName = tarpStripCharts(k).SeriesData(j).SourceSheetName Then
@@ -571,17 +572,17 @@ Partial Public Class tarpSession
                                         serCreated = False
                                         If m <= UBound(tarpDataSets(l).OutputNodeList, 1) Then
                                             'Find the appropriate column of data
-                                            If tarpDataSets(l).NodeList(m) = tarpStripCharts(k).SeriesData(j).NodeNo Then
+                                            If tarpDataSets(l).OutputNodeList(m).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                                 serCreated = True
                                             End If
-                                            If tarpDataSets(l).NodeList(m) = "-" & tarpStripCharts(k).SeriesData(j).NodeNo Then
+                                            If tarpDataSets(l).OutputNodeList(m).ToUpper = "-" & tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                                 serCreated = True
                                             End If
                                         ElseIf m <= UBound(tarpDataSets(l).OutputNodeList, 1) + UBound(tarpDataSets(l).LocalGroupList, 1) + 1 Then
-                                            If Trim(tarpDataSets(l).LocalGroupList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1)) = tarpStripCharts(k).SeriesData(j).NodeNo Then
+                                            If Trim(tarpDataSets(l).LocalGroupList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1)).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                                 'Retrieve group values from GroupArray here
                                                 For idx = 0 To tarpGroups.Count - 1
-                                                    If tarpDataSets(l).LocalGroupList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1) = Space((tarpGroups(idx).GroupLevel - 1) * 2) & tarpGroups(idx).GroupName Then
+                                                    If tarpDataSets(l).LocalGroupList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1).ToUpper = Space((tarpGroups(idx).GroupLevel - 1) * 2) & tarpGroups(idx).GroupName.ToUpper Then
                                                         serCreated = True
                                                         Exit For
                                                     End If
@@ -590,7 +591,8 @@ Partial Public Class tarpSession
                                         Else
                                             'Local Params Required
                                             For idx = 0 To tarpParameters.Count - 1
-                                                If tarpDataSets(l).LocalParameterList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1 - UBound(tarpDataSets(l).LocalGroupList, 1) - 1).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
+                                                If Not IsNothing(tarpDataSets(l).LocalParameterList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1 - UBound(tarpDataSets(l).LocalGroupList, 1) - 1)) AndAlso _
+                                                tarpDataSets(l).LocalParameterList(m - UBound(tarpDataSets(l).OutputNodeList, 1) - 1 - UBound(tarpDataSets(l).LocalGroupList, 1) - 1).ToUpper = tarpStripCharts(k).SeriesData(j).NodeNo.ToUpper Then
                                                     serCreated = True
                                                     Exit For
                                                 End If
