@@ -183,6 +183,12 @@ Partial Public Class tarpSession
                 Exit Property
             End If
 
+            If IsNothing(value) Then
+                TreeViewControl.Nodes.Clear()
+                TreeViewControl = Nothing
+                Exit Property
+            End If
+
             ' The order of these Add calls matters. The first two nodes are addressed by index
             ' below, with 0 as WorkBook Properties and 1 as Additional Files. The Pro-only nodes
             ' shift the positions of the nodes that follow them, so only indices 0 and 1 are safe
@@ -255,7 +261,7 @@ Partial Public Class tarpSession
         ' In VB "\\" is two literal backslashes, not an escape. This collapses doubled separators,
         ' such as those produced by joining a folder that already ends in "\" with "\" and a name.
         ' The same replace is repeated after each join below.
-        Filename = Filename.Replace("\\", "\")
+        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
 
         Try
             If Not fso.FileExists(Filename) Then
@@ -267,10 +273,10 @@ Partial Public Class tarpSession
                         ' looked for beside the session file. For example, C:\old\data.txt with
                         ' session D:\runs\s.tarp becomes D:\runs\data.txt.
                         Filename = fso.GetParentFolderName(SessionFilename) & "\" & fso.GetFileName(Filename)
-                        Filename = Filename.Replace("\\", "\")
+                        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
                     Else
                         Filename = fso.GetParentFolderName(SessionFilename) & "\" & Filename
-                        Filename = Filename.Replace("\\", "\")
+                        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
                     End If
                 End If
             End If
@@ -293,7 +299,7 @@ Partial Public Class tarpSession
 
         Dim fso As New FSO2
 
-        Filename = Filename.Replace("\\", "\")
+        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
 
         Try
             ' Unlike the reader, the fallback here depends on whether the target folder exists,
@@ -302,10 +308,10 @@ Partial Public Class tarpSession
                 If CheckSessionDir Then
                     If Filename Like "*\*" Then
                         Filename = fso.GetParentFolderName(SessionFilename) & "\" & fso.GetFileName(Filename)
-                        Filename = Filename.Replace("\\", "\")
+                        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
                     Else
                         Filename = fso.GetParentFolderName(SessionFilename) & "\" & Filename
-                        Filename = Filename.Replace("\\", "\")
+                        Filename = VB.Left(Filename, 1) & Mid(Filename, 2).Replace("\\", "\")
                     End If
                 End If
             End If
@@ -550,6 +556,8 @@ Err:
                "Please contact Sample Engineering Group at help@sample.example" & vbCrLf & _
                "Restoring original session file")
 
+        CloseSessionStream(SessionStream)
+
         ' A backup exists only if the session file was already there before this save. On a first
         ' save that fails, the partly written file stays as it is.
         If fso.FileExists(SessionFile & ".bak") = True Then
@@ -557,6 +565,13 @@ Err:
             Kill(SessionFile & ".bak")
         End If
 
+    End Sub
+
+    Private Shared Sub CloseSessionStream(ByVal Stream As StreamWriterPlus)
+        Try
+            If Not IsNothing(Stream) Then Stream.Close()
+        Catch ex As Exception
+        End Try
     End Sub
 
 
