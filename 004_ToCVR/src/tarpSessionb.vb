@@ -75,7 +75,7 @@ Partial Public Class tarpSession
                 Dim CoverPtr2 As Integer
 
                 Dim ConvertRetval As Integer
-                Dim bit As Byte
+                Dim bit As Integer
 
                 Dim fso As New Common.FSO2
                 Dim nf As System.IO.FileStream
@@ -113,7 +113,7 @@ Partial Public Class tarpSession
                 ' Opening with FileMode.Open throws if the file does not exist. The stream only
                 ' peeks at the marker byte and is closed before the dataset reopens the file by
                 ' name.
-                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr1
                 ' At end of file ReadByte returns -1, which matches no marker. If the marker does
                 ' not match, the section is skipped and the pointer stays put, so the next section
@@ -121,9 +121,9 @@ Partial Public Class tarpSession
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.K) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename1, CoverPtr1)
-                    ' The pointer advances only when more than one node was read. Otherwise the
+                    ' The pointer advances only when at least one node was read. Otherwise the
                     ' next marker is read at this same offset.
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         ' The pointer moves by the value ReadHeaderFromBINFile returns. For
                         ' example, an offset of 0 and a return of 120 put the next marker at byte
                         ' 120.
@@ -149,12 +149,12 @@ Partial Public Class tarpSession
                 ' The second file keeps its own pointer, so the two files may hold sections of
                 ' different lengths.
                 CoverPtr2 = 0
-                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr2
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.K) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename2, CoverPtr2)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr2 += Temps.ReadHeaderFromBINFile(CoverFilename2, CoverPtr2)
                     End If
                 Else
@@ -174,7 +174,7 @@ Partial Public Class tarpSession
                 Heats1.SheetName = "Heat1"
                 Temps = Heats1
 
-                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr1
                 ' Heats are only found if the Temps section was consumed or was absent. If the K
                 ' marker matched but the pointer did not move, this byte is still K and the heats
@@ -182,7 +182,7 @@ Partial Public Class tarpSession
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.W) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename1, CoverPtr1)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr1 += Temps.ReadHeaderFromBINFile(CoverFilename1, CoverPtr1)
                     End If
                 Else
@@ -202,12 +202,12 @@ Partial Public Class tarpSession
                 Heats2.SheetName = "Heat2"
                 Temps = Heats2
 
-                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr2
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.W) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename2, CoverPtr2)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr2 += Temps.ReadHeaderFromBINFile(CoverFilename2, CoverPtr2)
                     End If
                 Else
@@ -227,13 +227,13 @@ Partial Public Class tarpSession
                 Conds1.SheetName = "Conds"
                 Temps = Conds1
 
-                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr1
                 ' Conductance sections are marked by unit ID E.
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.E) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename1, CoverPtr1)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr1 += Temps.ReadHeaderFromBINFile(CoverFilename1, CoverPtr1)
                     End If
                 Else
@@ -253,12 +253,12 @@ Partial Public Class tarpSession
                 Conds2.SheetName = "Conds"
                 Temps = Conds2
 
-                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr2
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.E) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename2, CoverPtr2)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr2 += Temps.ReadHeaderFromBINFile(CoverFilename2, CoverPtr2)
                     End If
                 Else
@@ -278,13 +278,13 @@ Partial Public Class tarpSession
                 Caps1.SheetName = "Cap1"
                 Temps = Caps1
 
-                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr1
                 ' Capacitance sections are marked by unit ID F.
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.F) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename1, CoverPtr1)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr1 += Temps.ReadHeaderFromBINFile(CoverFilename1, CoverPtr1)
                     End If
                 Else
@@ -304,12 +304,12 @@ Partial Public Class tarpSession
                 Caps2.SheetName = "Cap2"
                 Temps = Caps2
 
-                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr2
                 If (nf.ReadByte() = tarpDataSetCollection.tarpDataSet.UnitID.F) Then
                     nf.Close()
                     Temps.ReadDataFromBINFile(CoverFilename2, CoverPtr2)
-                    If Temps.NoNodes > 1 Then
+                    If Temps.NoNodes > 0 Then
                         CoverPtr2 += Temps.ReadHeaderFromBINFile(CoverFilename2, CoverPtr2)
                     End If
                 Else
@@ -329,7 +329,7 @@ Partial Public Class tarpSession
 
 
                 'Load the Network
-                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr1
                 ' The network section must follow all four dataset sections, because it is read at
                 ' the offset they leave behind.
@@ -351,7 +351,7 @@ Partial Public Class tarpSession
                     CoverLogStream.Flush()
                 End If
 
-                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open)
+                nf = New System.IO.FileStream(CoverFilename2, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 nf.Position = CoverPtr2
                 bit = nf.ReadByte()
                 If (bit = tarpFileUnitID.Network_Group) Or (bit = tarpFileUnitID.Network_Component) Then
