@@ -53,9 +53,10 @@ Partial Module Common
                 ElseIf CompareValues(LookupedArray(middle, LookupIndexFor2D), TestValue, "=", CompareMethod) Then
                     Return middle
                 Else
-                    middle = CInt(ArraySize / 2)
-                    low = CInt(ArraySize / 2)
+                    Return -1
                 End If
+            Else
+                low = 0
             End If
         Loop
 
@@ -68,7 +69,7 @@ Partial Module Common
 ErrorHandler:
     MsgBox("Error in BinarySearch" & vbNewLine & Err.Description & vbNewLine & "at line number " & Err.Erl _
     & vbNewLine & "Please contact Sample Vendor at support@vendor.example")
-        Return LookupedIndex
+        Return -1
 
     End Function
 
@@ -328,7 +329,7 @@ ErrorHandler:
             If CurNode.FullPath = NodeName And PathIncludedInSearch Then
                 GetNodeFromName = CurNode : Exit Do
             End If
-            If CurNode.Text = NodeStart.Text Then
+            If CurNode Is NodeStart Then
                 Do
                     If CurNode.Text = NodeName And Not PathIncludedInSearch Then
                         GetNodeFromName = CurNode : Exit Function
