@@ -379,8 +379,8 @@ On Error GoTo Err_Handler
                 BinarySearch = OutValue
                 Exit Function
              Else
-                kk = jj / 2
-                ii = jj / 2
+                BinarySearch = -1
+                Exit Function
              End If
           Else
              If kk > jj Then
@@ -397,8 +397,8 @@ On Error GoTo Err_Handler
                 BinarySearch = OutValue
                 Exit Function
              Else
-                kk = jj / 2
-                ii = jj / 2
+                BinarySearch = -1
+                Exit Function
              End If
           End If
           If ii <= 1 / 4 Then ' do this tell the remainder value reaches 0
@@ -418,6 +418,7 @@ Err_Handler:
        Err.Description & ControlChars.NewLine & _
        "at line number " & Err.Erl & _
        ControlChars.NewLine & "Please contact Northwind Software at support@northwind.example")
+   BinarySearch = -1
    Exit Function
 
    Stop
@@ -737,7 +738,7 @@ Public Class FSO2
         If Not File.Exists And CheckAlternateDirectories Then
             For aaa As Long = 0 To AlternateDirectories.GetUpperBound(0)
                 str = AlternateDirectories(aaa) & "\" & GetFileName(FileName)
-                str = str.Replace("\\", "\")
+                str = str.Substring(0, 1) & str.Substring(1).Replace("\\", "\")
                 File = New IO.FileInfo(str)
                 FileExists = File.Exists
                 If FileExists Then Exit Function
