@@ -17,9 +17,9 @@ Public Class ToCVRModelTests
         "HEADER CONDUCTOR DATA, B", " -4, 7, 8, 1.5E-3"}
 
     ' Runs the command line and returns the .cvr's block after the -T section as nodes and conductors.
-    Private Function Block(ByVal CommandLine As String, ByVal Component As Boolean) As String()
+    Private Function Block(ByVal CommandLine As String, ByVal Component As Boolean, Optional ByVal ModelLines() As String = Nothing) As String()
         Write("X.OUT", Sinda85)
-        Write("X.INP", Model)
+        Write("X.INP", If(ModelLines, Model))
         Write("X.RDK", Radks)
         ToCVR.ToCVR.ConvertToCVR(CommandLine)
         Dim Location As Integer = New tarpDataSet().ReadHeaderFromBINFile("X.cvr", 0, True)
@@ -48,6 +48,14 @@ Public Class ToCVRModelTests
         Assert.Equal({"A.1 5", "A.12 6", "B.7 2", "B.8 0.1",
                       "A.1 A.1-A.12 0.5L 1", "A.-2 A.12-B.7 1R 2", "B.-4 B.7-B.8 2R 3", "B.5 B.8-A.1 0.25L 0"},
                      Block("-T X.OUT -N X.INP", True))
+    End Sub
+
+    ' Register N must not be replaced inside GEN, nor G inside GEN or 12.
+    <Fact>
+    Public Sub RegistersStandInForTheirValues()
+        Assert.Equal({"A.1 2", "A.12 6", "A.11 A.1-A.12 0.5L 0", "A.10 A.1-A.12 0.5L 1"},
+                     Block("-T X.OUT -N X.INP", True, {"HEADER REGISTER DATA", "N = 2 $ count", "G = 0.5", "HEADER NODE DATA, A",
+                           " 1, 20.0, N", "12, 30.0, 6.0", "HEADER CONDUCTOR DATA, A", "GEN 10, N, 1, 1, 0, 12, 0, G"}))
     End Sub
 
     <Fact>
