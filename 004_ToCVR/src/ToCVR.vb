@@ -314,12 +314,13 @@ Module ToCVR
         Dim SpecifySigma As Boolean = False
         Dim SpecifyToffset As Boolean = False
         ' "-S", "-B", "-BS" or "-SB" may appear last with no values. When followed by text, the
-        ' word after the switch is sigma and the rest of the line is the offset. At least two
-        ' words are expected. For example, "-BS 5.67E-8 273.15" gives "5.67E-8" and "273.15".
+        ' word after the switch is sigma and the rest of the line is the offset; a single word
+        ' leaves the offset at its default. For example, "-BS 5.67E-8 273.15" gives "5.67E-8"
+        ' and "273.15".
         If cmdText Like ("* [-]S") Or cmdText Like ("* [-]S *") Then
             SpecifySigma = True
             If cmdText Like ("* [-]S *") Then
-                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -S ") + 4).Trim
+                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -S ") + 4).Trim & " "
                 SigmaText = BLFile.Substring(0, BLFile.IndexOf(" ")).Trim
                 ToffsetText = BLFile.Substring(BLFile.IndexOf(" ") + 1).Trim
             End If
@@ -328,7 +329,7 @@ Module ToCVR
         If cmdText Like ("* [-]B") Or cmdText Like ("* [-]B *") Then
             SpecifyToffset = True
             If cmdText Like ("* [-]B *") Then
-                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -B ") + 4).Trim
+                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -B ") + 4).Trim & " "
                 SigmaText = BLFile.Substring(0, BLFile.IndexOf(" ")).Trim
                 ToffsetText = BLFile.Substring(BLFile.IndexOf(" ") + 1).Trim
             End If
@@ -337,7 +338,7 @@ Module ToCVR
             SpecifySigma = True
             SpecifyToffset = True
             If cmdText Like ("* [-]BS *") Then
-                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -BS ") + 4).Trim
+                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -BS ") + 4).Trim & " "
                 SigmaText = BLFile.Substring(0, BLFile.IndexOf(" ")).Trim
                 ToffsetText = BLFile.Substring(BLFile.IndexOf(" ") + 1).Trim
             End If
@@ -346,7 +347,7 @@ Module ToCVR
             SpecifySigma = True
             SpecifyToffset = True
             If cmdText Like ("* [-]SB *") Then
-                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -SB ") + 4).Trim
+                BLFile = cmdText.Substring(cmdText.LastIndexOf(" -SB ") + 4).Trim & " "
                 SigmaText = BLFile.Substring(0, BLFile.IndexOf(" ")).Trim
                 ToffsetText = BLFile.Substring(BLFile.IndexOf(" ") + 1).Trim
             End If
