@@ -60,9 +60,10 @@ Partial Public Class ThermalModel
         While InputStr.Substring(0).ToUpper = "C" Or InputStr.StartsWith("       REM")
             'Jump over a REM or condenser line
             'it could also be garbage (lines within the ANSI input have been seen, that aren't supposed to be there)
-            InputStr = TextStream.ReadLine().Trim()
+            InputStr = TextStream.ReadLine()
             'No error trapping here if no more stuff was found
             If IsNothing(InputStr) = True Then Exit Sub
+            InputStr = InputStr.Trim()
         End While
 
         'Then remove any comment
