@@ -144,7 +144,7 @@ Partial Public Class ThermalModel
     ''' other sections do.
     ''' </summary>
     Public Function ReadFromBinaryFile(ByVal FileName As String, Optional ByVal Location As Long = 1, Optional ByVal FormOutput As Boolean = False, Optional ByRef Status As StatusBar = Nothing, Optional ByRef Progress As ProgressBar = Nothing) As Long
-        Dim FS As New FileStream(FileName, FileMode.Open)
+        Dim FS As New FileStream(FileName, FileMode.Open, FileAccess.Read)
         Dim BR As New BinaryReader(FS)
         tmmNodes.Clear()
         tmmConductors.Clear()
