@@ -65,6 +65,10 @@ Public Class BackloadTests
         File.Copy("RUN.OUT", "SNK.OUT")
         ToCVR.ToCVR.ConvertToCVR("-T SNK.OUT -H RUN.HRT -R RUN.RDK -S")
         Assert.Equal({0, 1, 15}, Sections("SNK.cvr").Keys.Select(Function(k) CInt(k)).OrderBy(Function(k) k))
+        ' Sigma alone: the offset keeps its default.
+        File.Copy("RUN.OUT", "ONE.OUT")
+        ToCVR.ToCVR.ConvertToCVR("-T ONE.OUT -H RUN.HRT -R RUN.RDK -BS 5.67E-8")
+        Assert.Equal(Sigma * 0.5 * (35.0 + Offset) ^ 4, ToCVRTests.Value(Sections("ONE.cvr")(14), "A.1", 2), 2)
     End Sub
 
     <Fact>

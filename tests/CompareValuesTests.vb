@@ -17,4 +17,18 @@ Public Class CompareValuesTests
             Next
         Next
     End Sub
+
+    ' Numbers compare by value, not as text, and equal levels of a hierarchy compare equal.
+    <Fact>
+    Public Sub NumbersAndLevelsCompareByValue()
+        Dim Cases = {
+            ({"10", "9", ">"}, CompareOptions.LongThenString), ({"abcdefghij", "abc", ">"}, CompareOptions.StringLength),
+            ({"1,10", "1,9", ">"}, CompareOptions.CommaSeparatedHeirarchy), ({"1,2", "1,2,3", ">"}, CompareOptions.CommaSeparatedHeirarchy),
+            ({"1,2", "1.0,2", "="}, CompareOptions.CommaSeparatedHeirarchy)}
+        For Each c In Cases
+            For Each Op In {("<", "<"), ("=", "="), (">", ">"), ("LT", "<"), ("EQ", "="), ("GT", ">")}
+                Assert.True(CompareValues(c.Item1(0), c.Item1(1), Op.Item1, c.Item2) = (Op.Item2 = c.Item1(2)), c.Item2.ToString & ": " & c.Item1(0) & " " & Op.Item1 & " " & c.Item1(1))
+            Next
+        Next
+    End Sub
 End Class

@@ -54,6 +54,8 @@ Public Class ToCSVTests
 
     <Fact>
     Public Sub MissingInputAndHelpPrintToConsole()
+        ToCSV.Module1.ConvertFile("-T")
+        Assert.Contains("Input File not found", Output.ToString)
         ToCSV.Module1.ConvertFile("-T NONE.OUT")
         Assert.Contains("Input File not found", Output.ToString)
         ToCSV.Module1.ConvertFile("/?")
