@@ -161,7 +161,7 @@ Partial Module Common
                 ' This is reached only when every shared level is equal. The value with fewer
                 ' levels sorts as the greater, and equal level counts compare as equal. Example:
                 ' "1,2" against "1,2,3" gives True for ">" and False for "<".
-                Dim LevelResult As Integer = CInt(IIf(LenV1 > LenV2, -1, IIf(LenV1 < LenV2, 1, 0)))
+                Dim LevelResult As Integer = Math.Sign(LenV2 - LenV1)
 
                 CompareValues = False
                 If (CompareType = ">=" Or CompareType = "GE") And LevelResult >= 0 Then Return True

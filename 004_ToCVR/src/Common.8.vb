@@ -187,7 +187,6 @@ Partial Module Common
             SortArray(Pivot - i) = SortArray(Pivot + 1 + i)
             SortArray(Pivot + 1 + i) = Temp
             i += 1
-            If Pivot - i < First Or Pivot + 1 + i > Last Then Exit Do
         Loop
 
         'Sort the left hand of the array
