@@ -140,13 +140,13 @@ Partial Public Class tarpSession
                      OutputRadkFile = ParameterValueString
                   Case "CondNoWidth"
                      ' 20 is the same default that New sets.
-                     CondNoWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
+                     CondNoWidth = If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L)
                   Case "NodeIWidth"
-                     NodeIWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
+                     NodeIWidth = If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L)
                   Case "NodeJWidth"
-                     NodeJWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
+                     NodeJWidth = If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L)
                   Case "CondValWidth"
-                     CondValWidth = CType(If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L), Long)
+                     CondValWidth = If(IsNumericPlus(ParameterValueString), CLng(ParameterValueString), 20L)
                   Case "Action"
                      ' Every Action line adds one slot to all four arrays, even if its text
                      ' matches none of the patterns below. This keeps their indexes aligned.
