@@ -2475,7 +2475,7 @@ Partial Public Class tarpDataSet
         ' Any warning collected in sOutput marks ErrorEncountered. The message and log entry
         ' appear only when a log file is set.
         If sOutput <> "" Then
-            Module1.ErrorEncountered = True
+            ToCSV.ErrorEncountered = True
             If Not IsNothing(sLogFile) Then
                 MsgBox("Warnings encountered during processing.  Please check log file")
                 sLogFile.WriteLine("Warnings encountered during processing:" & sOutput)
@@ -2485,7 +2485,7 @@ Partial Public Class tarpDataSet
 ErrorHandler:
         MsgBox("Error occurred in GetCSVData method on DataSet " & SheetName & vbCrLf & "Last known checkpoint was " & sLocation & vbCrLf & "Last InputStr was " & vbCrLf & sLineFromFWH & vbCrLf & Err.Description & vbCrLf & "at line number " & Err.Erl)
         If Not IsNothing(sLogFile) Then sLogFile.WriteLine("Error occurred in GetCSVData method on DataSet " & SheetName & vbCrLf & "Last known checkpoint was " & sLocation & vbCrLf & "Last InputStr was " & vbCrLf & sLineFromFWH & vbCrLf & Err.Description & vbCrLf & "at line number " & Err.Erl)
-        Module1.ErrorEncountered = True
+        ToCSV.ErrorEncountered = True
         Exit Sub
         Resume
     End Sub

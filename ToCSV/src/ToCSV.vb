@@ -1,6 +1,6 @@
 Imports System.IO
 
-Module Module1
+Module ToCSV
     Public ErrorEncountered As Boolean
     Public TarpPro As Boolean = False
     Public TarpCover As Boolean
