@@ -273,20 +273,7 @@ NEXT_FILE_LINE:
                         End If
 
                     ElseIf Header = "NODE DATA" And ReadNodes = True Then
-                        Dim CHANGE As Integer = 0
-                        Dim Replaced As String
-                        ' Registers are replaced only where they stand between tokens, so register
-                        ' N leaves GEN and AI11 as they are, until no register is left.
-                        Do
-                            CHANGE = 0
-                            For i = 0 To TotalRegisters - 1 'Insert Register Values
-                                Replaced = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
-                                If Replaced <> InputStr Then
-                                    InputStr = Replaced
-                                    CHANGE += 1
-                                End If
-                            Next
-                        Loop While CHANGE <> 0
+                        InputStr = InsertRegisterValues(InputStr, RegisterLabel, RegisterValue, TotalRegisters)
                         ' Only lines starting with GEN, SIM, SPM, DIM or DPM go through
                         ' ReplaceRegister, once per register in sorted order.
                         If InputStr.Trim.ToUpper.Substring(0, 3) = "GEN" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SPM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DPM" Then
@@ -301,20 +288,7 @@ NEXT_FILE_LINE:
 
 
                     ElseIf Header = "CONDUCTOR DATA" And ReadConductors = True Then
-                        Dim CHANGE As Integer = 0
-                        Dim Replaced As String
-                        ' Registers are replaced only where they stand between tokens, so register
-                        ' N leaves GEN and AI11 as they are, until no register is left.
-                        Do
-                            CHANGE = 0
-                            For i = 0 To TotalRegisters - 1 'Insert Register Values
-                                Replaced = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
-                                If Replaced <> InputStr Then
-                                    InputStr = Replaced
-                                    CHANGE += 1
-                                End If
-                            Next
-                        Loop While CHANGE <> 0
+                        InputStr = InsertRegisterValues(InputStr, RegisterLabel, RegisterValue, TotalRegisters)
                         If InputStr.Trim.ToUpper.Substring(0, 3) = "GEN" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "SPM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DIM" Or InputStr.Trim.ToUpper.Substring(0, 3) = "DPM" Then
                             For i = 0 To TotalRegisters - 1 'Replace Registers with values
                                 InputStr = ReplaceRegister(InputStr, RegisterLabel(i), RegisterValue(i))
@@ -360,6 +334,27 @@ ErrorHandler:
         MsgBox("Error reading thermal model: " & FSO.GetBaseName(FileName) & vbCrLf & "Last known InputStr was: " & vbCrLf & InputStr & vbCrLf & "Last known Header was: " & Header & vbCrLf & "Last known Submodel (if any) was: " & SubModel)
         Exit Sub
     End Sub
+
+    ''' <summary>
+    ''' Replaces the first Count registers in Line by their values until no register is left.
+    ''' Registers are replaced only where they stand between tokens, so register N leaves GEN and
+    ''' AI11 as they are.
+    ''' </summary>
+    Private Function InsertRegisterValues(ByVal Line As String, ByVal Labels() As String, ByVal Values() As String, ByVal Count As Integer) As String
+        Dim Changed As Boolean
+        Dim Replaced As String
+        Do
+            Changed = False
+            For i As Integer = 0 To Count - 1
+                Replaced = ReplaceRegister(Line, Labels(i), Values(i))
+                If Replaced <> Line Then
+                    Line = Replaced
+                    Changed = True
+                End If
+            Next
+        Loop While Changed
+        Return Line
+    End Function
 #End Region
 
 End Class
