@@ -47,41 +47,9 @@ Partial Public Class ThermalModel
             ' conductor uses it. This needs at least one node whenever there are conductors.
             If i = 0 Then SubmodelI(0) = tmmNodes(i).Submodel
 
-            ' BinarySearch needs SubmodelI sorted, so each new name is followed by a re-sort. With
-            ' two entries a direct swap replaces QuickSort. The result is the sorted, unique names
-            ' from both conductor ends.
-            SearchResult = BinarySearch(tmmConductors(i).SubmodelI, SubmodelI)
-            If SearchResult = -1 Then
-                ReDim Preserve SubmodelI(SubmodelI.GetUpperBound(0) + 1)
-                SubmodelI(SubmodelI.GetUpperBound(0)) = tmmConductors(i).SubmodelI
-                If UBound(SubmodelI) = 1 Then
-                    If CompareValues(SubmodelI(0), SubmodelI(1), ">", CompareOptions.LongThenString) Then
-                        'quickswap
-                        TempString = SubmodelI(0)
-                        SubmodelI(0) = SubmodelI(1)
-                        SubmodelI(1) = TempString
-                    End If
-                Else
-                    QuickSort(SubmodelI, 0, SubmodelI.GetUpperBound(0))
-                End If
-            End If
-
-            SearchResult = BinarySearch(tmmConductors(i).SubmodelJ, SubmodelI)
-
-            If SearchResult = -1 Then
-                ReDim Preserve SubmodelI(SubmodelI.GetUpperBound(0) + 1)
-                SubmodelI(SubmodelI.GetUpperBound(0)) = tmmConductors(i).SubmodelJ
-                If UBound(SubmodelI) = 1 Then
-                    If CompareValues(SubmodelI(0), SubmodelI(1), ">", CompareOptions.LongThenString) Then
-                        'quickswap
-                        TempString = SubmodelI(0)
-                        SubmodelI(0) = SubmodelI(1)
-                        SubmodelI(1) = TempString
-                    End If
-                Else
-                    QuickSort(SubmodelI, 0, SubmodelI.GetUpperBound(0))
-                End If
-            End If
+            ' The result is the sorted, unique names from both conductor ends.
+            AddSubmodelName(SubmodelI, tmmConductors(i).SubmodelI)
+            AddSubmodelName(SubmodelI, tmmConductors(i).SubmodelJ)
 
             If FormOutput = True Then
                 ' This pass fills the first 30% of the bar and the write loop fills 30–100%.
@@ -106,20 +74,7 @@ Partial Public Class ThermalModel
         Next '
 
         For i = 0 To tmmNodes.Count - 1
-            If BinarySearch(tmmNodes(i).Submodel, SubmodelI) = -1 Then
-                ReDim Preserve SubmodelI(SubmodelI.GetUpperBound(0) + 1)
-                SubmodelI(SubmodelI.GetUpperBound(0)) = tmmNodes(i).Submodel
-                If UBound(SubmodelI) = 1 Then
-                    If CompareValues(SubmodelI(0), SubmodelI(1), ">", CompareOptions.LongThenString) Then
-                        'quickswap
-                        TempString = SubmodelI(0)
-                        SubmodelI(0) = SubmodelI(1)
-                        SubmodelI(1) = TempString
-                    End If
-                Else
-                    QuickSort(SubmodelI, 0, SubmodelI.GetUpperBound(0))
-                End If
-            End If
+            AddSubmodelName(SubmodelI, tmmNodes(i).Submodel)
         Next
 
         ReDim RadkI(tmmConductors.Count - 1)
@@ -258,6 +213,28 @@ ERROR_HANDLER:
 
 
     End Function
+
+    ''' <summary>
+    ''' Adds Name to the sorted list Names unless it is there already, and keeps the list sorted
+    ''' for BinarySearch. With two entries a direct swap replaces QuickSort.
+    ''' </summary>
+    Private Shared Sub AddSubmodelName(ByRef Names() As String, ByVal Name As String)
+        Dim TempString As String
+        If BinarySearch(Name, Names) = -1 Then
+            ReDim Preserve Names(Names.GetUpperBound(0) + 1)
+            Names(Names.GetUpperBound(0)) = Name
+            If UBound(Names) = 1 Then
+                If CompareValues(Names(0), Names(1), ">", CompareOptions.LongThenString) Then
+                    'quickswap
+                    TempString = Names(0)
+                    Names(0) = Names(1)
+                    Names(1) = TempString
+                End If
+            Else
+                QuickSort(Names, 0, Names.GetUpperBound(0))
+            End If
+        End If
+    End Sub
 
     ''' <summary>
     ''' Reads only the header at Location and returns the block size without loading anything. The
