@@ -81,5 +81,9 @@ Public Class BackloadTests
             Assert.Equal({CByte(0)}, Sections("RUN.cvr").Keys)
             File.Delete("RUN.cvr")
         Next
+        ' Every section goes into the .cvr that the output file starts.
+        ToCVR.ToCVR.ConvertToCVR("-H RUN.HRT")
+        Assert.Empty(Directory.GetFiles(Folder, "*.cvr"))
+        Assert.Contains("ERROR: No TMM Output file found", Output.ToString)
     End Sub
 End Class

@@ -359,7 +359,7 @@ Module ToCVR
         tarpPreference.OptimizeDataStorage = 1
 
         ' In VB, Nothing compares equal to "", so a missing or unfound -T file skips this block
-        ' and CoverFilename is never set.
+        ' and ends the run at its Else, before anything is written.
         If BinaryFile <> "" AndAlso FSO.FileExists(BinaryFile) = True Then
             If FileList.Trim = "" Then
                 ' The output sits beside the input with the same base name. For example,
@@ -574,6 +574,10 @@ Module ToCVR
                     End If
                 End With
             End If
+        Else
+            ' Every later section goes into the .cvr that the output file starts.
+            Console.WriteLine("ERROR: No TMM Output file found")
+            Exit Sub
         End If
 
         ' The model section needs a .cvr file already written from a -T file, because the write
