@@ -90,7 +90,7 @@ Partial Public Class ThermalModel
         Dim LocIx As Integer
         Dim AllowEmbeddedEnclosures As Boolean = True
         ' Every Lst index used below assumes the field order given in the header for that command.
-        ' A line with fewer fields fails on the index and goes to BadNode.
+        ' A line with fewer fields than its form needs fails on the index and goes to BadNode.
         Dim Lst() As String = ParseString(InputStr, Delim, LocIx, AllowEmbeddedEnclosures)
 
 
@@ -296,7 +296,7 @@ Partial Public Class ThermalModel
                         ' Each Area*Length product is qualified separately, so a node reference in
                         ' either sink gets the submodel prefix.
                         If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
-                        .CapExpression = "1./(1./" & tmpStr & ")+1./("
+                        .CapExpression = "1./(1./(" & tmpStr & ")+1./("
                         tmpStr = Lst(4) & "*" & Lst(5)
                         If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
                         .CapExpression = .CapExpression & tmpStr & "))"
@@ -331,7 +331,7 @@ Partial Public Class ThermalModel
                             Dim tmpStr As String
                             tmpStr = Lst(4) & "*" & Lst(5)
                             If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
-                            .CapExpression = "1./(1./" & tmpStr & ")+1./("
+                            .CapExpression = "1./(1./(" & tmpStr & ")+1./("
                             tmpStr = Lst(6) & "*" & Lst(7)
                             If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
                             .CapExpression = .CapExpression & tmpStr & "))"
@@ -364,8 +364,10 @@ Partial Public Class ThermalModel
                         .NodeNo = CInt(Num)
                         .Submodel = CurrentSubmodel
                         .TempExpression = Lst(1)
+                        ' The capacitance is the optional third field, as the forms above give it.
+                        If Lst.GetUpperBound(0) >= 2 Then .CapExpression = Lst(2)
                         'If the tmm_Node is negative then it's fixed
-                        If Lst(3) Like "-*" Then
+                        If .CapExpression Like "-*" Then
                             If .NodeNo < 0 Then
                                 .NodeType = "H"
                             Else
@@ -395,7 +397,7 @@ Partial Public Class ThermalModel
                             Dim tmpStr As String
                             tmpStr = Lst(4) & "*" & Lst(5)
                             If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
-                            .CapExpression = "1./(1./" & tmpStr & ")+1./("
+                            .CapExpression = "1./(1./(" & tmpStr & ")+1./("
                             tmpStr = Lst(6) & "*" & Lst(7)
                             If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
                             .CapExpression = .CapExpression & tmpStr & "))"
@@ -429,8 +431,10 @@ Partial Public Class ThermalModel
                         .NodeNo = CInt(Num)
                         .Submodel = CurrentSubmodel
                         .TempExpression = Lst(1)
+                        ' The capacitance is the optional third field, as the forms above give it.
+                        If Lst.GetUpperBound(0) >= 2 Then .CapExpression = Lst(2)
                         'If the tmm_Node is negative then it's fixed
-                        If Lst(3) Like "-*" Then
+                        If .CapExpression Like "-*" Then
                             If .NodeNo < 0 Then
                                 .NodeType = "H"
                             Else
@@ -454,8 +458,10 @@ Partial Public Class ThermalModel
                         .NodeNo = CInt(Num)
                         .Submodel = CurrentSubmodel
                         .TempExpression = Lst(1)
+                        ' The capacitance is the optional third field, as the forms above give it.
+                        If Lst.GetUpperBound(0) >= 2 Then .CapExpression = Lst(2)
                         'If the tmm_Node is negative then it's fixed
-                        If Lst(3) Like "-*" Then
+                        If .CapExpression Like "-*" Then
                             If .NodeNo < 0 Then
                                 .NodeType = "H"
                             Else

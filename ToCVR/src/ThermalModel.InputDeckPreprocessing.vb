@@ -91,11 +91,19 @@ Partial Public Class ThermalModel
         streamoutarray(OutputStreamIndex) = OpenStreamWriter(OutputFile, True, True)
         Dim StartLine As Long
         Dim StopLine As Long
+        ' For each include level: the lines read so far and the range its statement gave.
+        Dim LineNo(10), FirstLine(10), LastLine(10) As Long
         While True
             '"Line" is the current line of the
             '"include file".  We will replace
             '"any include lines encountered.
             InputLine = streaminparray(InputStreamIndex).ReadLine
+            ' An include with a range gives only its lines StartLine to StopLine.
+            If InputStreamIndex > 0 Then
+                LineNo(InputStreamIndex) += 1
+                If LastLine(InputStreamIndex) > 0 And LineNo(InputStreamIndex) > LastLine(InputStreamIndex) Then InputLine = Nothing
+                If Not IsNothing(InputLine) And LineNo(InputStreamIndex) < FirstLine(InputStreamIndex) Then Continue While
+            End If
             ' At the end of an include file, reading resumes in the file that included it.
             ' Only the end of the top-level deck ends the loop.
             If IsNothing(InputLine) Then
@@ -179,6 +187,7 @@ Partial Public Class ThermalModel
                             StopLine = CLng(tmpstring.Substring(tmpstring.IndexOf(" ") + 1))
                         End If
                     End If
+                    LineNo(InputStreamIndex + 1) = 0 : FirstLine(InputStreamIndex + 1) = StartLine : LastLine(InputStreamIndex + 1) = StopLine
                     ' The file is looked up as written first, then appended directly to the
                     ' input file's folder, then appended with a separating backslash.
                     If FSO.FileExists(outerIncludeFile) Then
