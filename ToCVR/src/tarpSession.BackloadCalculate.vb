@@ -264,7 +264,7 @@ Partial Public Class tarpSession
                             ' DoEvents lets the form clear IsRunning. A cancel jumps to ProcExit,
                             ' so no results are finished.
                             Application.DoEvents()
-                            Status.Panels(2).Text = CurrentProgress.ToString & "%"
+                            If Not IsNothing(Status) Then Status.Panels(2).Text = CurrentProgress.ToString & "%"
                             If Not IsRunning Then
                                 If Not IsNothing(LogStream) Then
                                     LogStream.WriteLine("User Cancelled operation")
@@ -407,8 +407,8 @@ Partial Public Class tarpSession
                 If FormOutput Then
                     CurrentProgress = 0
                     Increment = 5
-                    Status.Panels(0).Text = "Calculating " & SheetName & ":Loads/Sinks"
-                    Progress.Visible = True
+                    If Not IsNothing(Status) Then Status.Panels(0).Text = "Calculating " & SheetName & ":Loads/Sinks"
+                    If Not IsNothing(Progress) Then Progress.Visible = True
                 End If
                 If Not IsNothing(TempValidationStream) Then
                     tmpString = "Node i,Node j,Cond"
@@ -426,13 +426,16 @@ Partial Public Class tarpSession
 
                 For conNum = 0 To TMM.tmmConductors.Count - 1
                     With TMM.tmmConductors(conNum)
-                        ' The names follow SubmodelI. When it is empty, both ends use bare node
-                        ' numbers.
+                        ' Each end is named by its own submodel, as the filter above named it; an
+                        ' end without one uses its bare node number.
                         If .SubmodelI = "" Then
                             r1 = .NodeI
-                            r2 = .NodeJ
                         Else
                             r1 = .SubmodelI & "." & .NodeI
+                        End If
+                        If .SubmodelJ = "" Then
+                            r2 = .NodeJ
+                        Else
                             r2 = .SubmodelJ & "." & .NodeJ
                         End If
                         Index1 = BinarySearch(r1, BLNodeList, 0, -1, 0)
@@ -556,7 +559,7 @@ Partial Public Class tarpSession
                                 Progress.Value = CurrentProgress
                                 Progress.Refresh()
                             End If
-                            Status.Panels(2).Text = CurrentProgress.ToString & "%"
+                            If Not IsNothing(Status) Then Status.Panels(2).Text = CurrentProgress.ToString & "%"
                             Application.DoEvents()
                             If Not IsRunning Then
                                 If Not IsNothing(LogStream) Then
@@ -658,9 +661,10 @@ Partial Public Class tarpSession
                         ' SourceTemperature is the backload node's own temperature.
                         i = TempDataSet.GetNodeIndex(BLNodeList(i1))
                         If i = -1 Then Stop
-                        For i2 = 0 To SinkValueList.GetUpperBound(1)
+                        ' i2 walks the time steps, and tmpStringPlus the sink columns kept from them.
+                        For i2 = 0 To TempDataSet.NoTimesteps - 1
                             If i2 = TempDataSet.SSIndex Or (i2 >= TempDataSet.LastCycleStart And i2 <= TempDataSet.LastCycleEnd) Then
-                                SourceTemperature = CSng(TempDataSet.GetDataPoint(i, CInt(tmpStringPlus)))
+                                SourceTemperature = CSng(TempDataSet.GetDataPoint(i, i2))
                                 ' Degraded-emissivity correction in absolute fourth powers:
                                 ' (1-1/e)*Tsource^4 + (1/e)*Tsink^4. With e=1 the sink is
                                 ' unchanged. With e=0.5, source 250 and sink 300, the result is
@@ -690,9 +694,8 @@ ProcExit:       '************************************************
                     TempValidationStream.Close()
                 End If
                 If FormOutput Then
-                    Status.Panels(0).Text = ""
-                    Status.Panels(2).Text = ""
-                    Progress.Visible = False
+                    If Not IsNothing(Status) Then Status.Panels(0).Text = "" : Status.Panels(2).Text = ""
+                    If Not IsNothing(Progress) Then Progress.Visible = False
                     Application.DoEvents()
                 End If
                 Exit Sub

@@ -192,8 +192,8 @@ Partial Public Class tarpSession
                                     End If
                                     MaxVal = 0.0#
                                     For NodeValueNo = IIf(Me.Heat2DataSet.TimeSteps(0) = "SS", 1, 0) To Me.Heat2DataSet.NoTimesteps - 1
-                                        Me.OutputList(NodeValueNo - IIf(Me.Heat2DataSet.TimeSteps(0) = "SS", 1, 0)) = Me.Heat2DataSet.GetDataPoint(NodeNo, NodeValueNo)
                                         NodeIndex = Me.Heat2DataSet.GetNodeIndex(Me.Heat2DataSet.NodeList(NodeNo))
+                                        Me.OutputList(NodeValueNo - IIf(Me.Heat2DataSet.TimeSteps(0) = "SS", 1, 0)) = Me.Heat2DataSet.GetDataPoint(NodeIndex, NodeValueNo)
                                         If Me.Heat2DataSet.GetDataPoint(NodeIndex, NodeValueNo) > MaxVal Then MaxVal = Me.Heat2DataSet.GetDataPoint(NodeIndex, NodeValueNo)
                                     Next
                                     outputStr(NodeNo2) &= " + HT" & ArrayNo
@@ -289,7 +289,7 @@ Partial Public Class tarpSession
                                 NodeNo2 = BinarySearch(Me.Heat2DataSet.NodeList(NodeNo), Me.BLNodeList, 0)
                                 If NodeNo2 <> -1 Then
                                     NodeValueNo = Me.Heat2DataSet.GetNodeIndex(Me.Heat2DataSet.NodeList(NodeNo))
-                                    If Me.Heat2DataSet.GetDataPoint(NodeNo, 0) > 0 Then
+                                    If Me.Heat2DataSet.GetDataPoint(NodeValueNo, 0) > 0 Then
                                         Dim outputBackload As String = "M" & Space(7) & "HT" & ArrayNo & " = " & CStr(Me.Heat2DataSet.GetDataPoint(NodeValueNo, 0))
                                         If outputBackload.Length < 80 Then outputBackload += Space(80 - outputBackload.Length)
                                         outputBackload &= "$ Node " & BLNodeList(NodeNo2)
