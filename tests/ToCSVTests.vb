@@ -53,6 +53,15 @@ Public Class ToCSVTests
     End Sub
 
     <Fact>
+    Public Sub CsvSourceKeepsRowNamesAndOneTimestepPerLabel()
+        Write("RUN.CSV", "Node#,0.0,10.0", "X.1,20.0,21.0", "X.2,30.0,31.0")
+        Dim Data As New ToCSV.tarpDataSet With {.SourceFile = Path.Combine(Folder, "RUN.CSV"), .SourceFormat = "CSV", .SourceParameter = "T"}
+        Data.GetCSVData()
+        Assert.Equal({"X.1", "X.2"}, Data.NodeList)
+        Assert.Equal({"0.0", "10.0"}, Data.TimeSteps)
+    End Sub
+
+    <Fact>
     Public Sub MissingInputAndHelpPrintToConsole()
         ToCSV.ToCSV.ConvertFile("-T")
         Assert.Contains("Input File not found", Output.ToString)

@@ -1949,7 +1949,7 @@ Partial Public Class tarpDataSet
                                 If lNodeListIndex = 0 Then
                                     'This is the Header Line, so we know that the first parameter is Time.
                                     ReDim TimeSteps(lNodeDataLength - 1)
-                                    NoTimesteps = lNodeDataLength + 1
+                                    NoTimesteps = lNodeDataLength - 1
                                     For x = 1 To lNodeDataLength - 1
                                         TimeSteps(x - 1) = sTmpArray(x)
                                     Next
@@ -1957,7 +1957,7 @@ Partial Public Class tarpDataSet
                                 Else
                                     'Must really want that parameter data, so add it to the array...
                                     If Not sLineFromFWH.IndexOf(",") = -1 Then
-                                        NodeList(NoNodes) = sLineFromFWH.Substring(1, sLineFromFWH.IndexOf(","))
+                                        NodeList(NoNodes) = sLineFromFWH.Substring(0, sLineFromFWH.IndexOf(","))
                                         CSVData(NoNodes) = sLineFromFWH.Substring(sLineFromFWH.IndexOf(",") + 1)
                                         NoNodes += 1
                                     End If
