@@ -142,7 +142,7 @@ Module Collapse
                 Console.WriteLine("Collapsing Included file " & IncludeFile & "...")
                 OS_B(OutputIndex).WriteLine(InputFileLine)
                 OutputIndex += 1
-                If (IncludeFile Like "[a-z]:*\") Or (IncludeFile Like "[A-Z]:*\") Or (IncludeFile Like "[a-z]:*/") Or (IncludeFile Like "[A-Z]:*/") Then
+                If (IncludeFile Like "[a-z]:\*") Or (IncludeFile Like "[A-Z]:\*") Or (IncludeFile Like "[a-z]:/*") Or (IncludeFile Like "[A-Z]:/*") Then
 
                 Else
                     IncludeFile = SafeFSO.GetParentFolderName(destination) & "\" & IncludeFile
