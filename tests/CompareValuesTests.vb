@@ -31,4 +31,14 @@ Public Class CompareValuesTests
             Next
         Next
     End Sub
+
+    ' Expand's hierarchy compares text fields as text and numbers by value; equal values are equal.
+    <Fact>
+    Public Sub ExpandHierarchyComparesTextAndEqualFields()
+        For Each c In {({"ABC,ZYZ", "ABC,ZZZ", "<"}), ({"1,2", "1,2", "="}), ({"1,10", "1,9", ">"}), ({"1,2", "1,2,3", ">"})}
+            For Each Op In {"<", "<=", "=", ">=", ">", "<>"}
+                Assert.True(CBool(Expand.Common.CompareValues(c(0), c(1), Op, Expand.Common.CompareOptions.CommaSeparatedHeirarchy)) = Op.Contains(c(2)), c(0) & " " & Op & " " & c(1))
+            Next
+        Next
+    End Sub
 End Class

@@ -276,8 +276,10 @@ Dim iii As Integer, iMax As Integer, NoEntries1 As Integer, NoEntries2 As Intege
              TempArray1 = ParseString(CStr(Value1), ",", NoEntries1, True)
              TempArray2 = ParseString(CStr(Value2), ",", NoEntries2, True)
              For iii = 1 To IIf(NoEntries1 > NoEntries2, NoEntries2, NoEntries1)
-                Value1 = CDbl(TempArray1(iii - 1))
-                Value2 = CDbl(TempArray2(iii - 1))
+                ' As under LongThenString, two numbers compare by value and other fields as text.
+                Value1 = TempArray1(iii - 1)
+                Value2 = TempArray2(iii - 1)
+                If IsNumeric(Value1) And IsNumeric(Value2) Then Value1 = CDbl(Value1) : Value2 = CDbl(Value2)
                 If Value1 = Value2 Then
                    TempResult = False
                 Else
@@ -303,11 +305,8 @@ Dim iii As Integer, iMax As Integer, NoEntries1 As Integer, NoEntries2 As Intege
              'HERE WE WIND UP IF WE HAVE AN AMBIGUOUS SITUATION LIKE
              'COMPARE ABC,ZYZ GT ABC,ZYZ
              'ANSWER WOULD BE "GE" TRUE BUT "GT" FALSE
-             'NEED TO HANDLE THIS AMBIGUOUS SITUATION NOW
-             TempResult = IIf(NoEntries1 > NoEntries2, False, True)
-             If CompareType Like "*<*" Then
-                TempResult = Not TempResult
-             End If
+             'THE VALUE WITH FEWER FIELDS IS THE GREATER, AND EQUAL COUNTS ARE EQUAL
+             TempResult = CompareValues(NoEntries2, NoEntries1, CompareType, CompareOptions.LongThenString)
 ExitCompareHeirarchy:
 
           End If

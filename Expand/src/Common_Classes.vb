@@ -58,8 +58,8 @@ Partial Module Common
                      If Not IsNumeric(sm) And Not sm = "*" Then
                         MsgBox("Illegal value entered for NodeRange: " & Range)
                         RangeText = "Error"
-                        ReDim Nodes(0)
-                        ReDim Submodels(0)
+                        ReDim Nodes(-1)
+                        ReDim Submodels(-1)
                         Exit Sub
                      End If
                      If nn = 1 Then
