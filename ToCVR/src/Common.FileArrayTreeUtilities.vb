@@ -99,7 +99,7 @@ ErrorHandler:
     Public Sub GenericRead(ByVal FileStr As String)
         Dim FS As New FSO2
         Dim PercentIncrement As Byte
-        Debugger.Break()
+        If Debugger.IsAttached Then Debugger.Break()
         If FS.FileExists(FileStr) = False Then Exit Sub
         Dim FileSize As Single = FS.GetFile(FileStr).Size 'Get Filesize in bytes
         Dim SR As StreamReaderPlus = OpenStreamReader(FileStr, True, True, True)
@@ -316,7 +316,7 @@ ErrorHandler:
             PathIncludedInSearch = True
         End If
         GetNodeFromName = Nothing
-        If IsNothing(CurNode) Then
+        If IsNothing(CurNode) AndAlso TreeViewControl.Nodes.Count > 0 Then
             CurNode = TreeViewControl.Nodes(0)
         End If
         If IsNothing(CurNode) Then Exit Function

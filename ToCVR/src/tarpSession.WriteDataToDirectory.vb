@@ -97,6 +97,9 @@ Partial Public Class tarpSession
                     ' to this header.
                     NoOutputTimeSteps = 0
                     Dim LoopVariable As Integer = 0
+                    ' i is the time-column limit of WriteDataToCSVFile's standard output: 253 - 1,
+                    ' less one for each summary column.
+                    i = 253 - 1 - {IncludeMin, IncludeAvg, IncludeMax, IncludeTimeMin, IncludeTimeMax, IncludeDelta}.Count(Function(b) b)
 
                     ' OutputTimeStepsBool and TimeSteps must each hold at least NoTimesteps
                     ' entries.
