@@ -41,6 +41,10 @@ Public Class ExpandCollapseTests
         Next
         Assert.Equal(10, Output.ToString.Split({"Usage:"}, StringSplitOptions.None).Length - 1)
         Assert.DoesNotContain("not found", Output.ToString)
+        ' An include that is not found leaves the input as it was.
+        Write("MISS.INP", Model)
+        Expand.Expand.ExpandFile("MISS.INP")
+        Assert.Equal(Model, Read("MISS.INP"))
     End Sub
 
     <Fact>

@@ -122,6 +122,7 @@ Public Function ParseString(ByRef InputStr As String, ByVal Separator As Object,
 NextIteration:
              Next iii
              ReDim Preserve TempArray(NoEntries)
+             NoEntries = NoEntries + 1
              ParseString = TempArray
           End If
        End If
@@ -484,7 +485,7 @@ Public Sub GenericRead(ByVal FileStr As String)
    Dim PctInterval As Byte, iMax As Byte
    Dim strmReadFile As System.IO.StreamReader
 
-   Stop
+   If Debugger.IsAttached Then Stop
 
    If Not FSO.FileExists(FileStr) Then
       Exit Sub
@@ -817,7 +818,7 @@ Const str As String = "DoesNotExist.!!!"
 
         File = New IO.FileInfo(filename)
 
-        Return File.Extension.Substring(1)
+        Return File.Extension.TrimStart("."c)
 
     End Function
 

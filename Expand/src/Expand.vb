@@ -325,8 +325,9 @@ Module Expand
                         SO(OIndex).WriteLine("C " & "***TARP***")
                         Console.WriteLine("Expanding " & NextInclude & "...")
                     Else
+                        ' A missing include ends the run through ErrHandler, which restores the input.
                         Console.WriteLine("Include File " & NextInclude & " not found")
-                        Stop
+                        Err.Raise(53)
                     End If
                 Else
                     If Not IsNothing(TxtLine) Then
@@ -357,7 +358,7 @@ Module Expand
 ErrHandler:
 
         ErrorEncountered = True
-        Stop
+        If Debugger.IsAttached Then Stop
         Console.WriteLine("Error encountered...Restoring original files")
         ' Error encountered, close all files
         If Not SI Is Nothing Then
