@@ -58,12 +58,12 @@ Public Class ToCVRModelTests
                            " 1, 20.0, N", "12, 30.0, 6.0", "HEADER CONDUCTOR DATA, A", "GEN 10, N, 1, 1, 0, 12, 0, G"}))
     End Sub
 
-    ' An include with a range gives only those lines; BIV's optional third field is the capacitance.
+    ' An include with a range gives only those lines; BIV's optional third field and BIM's fifth are the capacitance.
     <Fact>
     Public Sub IncludeRangesAndBoundaryNodeCapacitances()
         Write("PART.INP", " 1, 20.0, 1.0", " 2, 20.0, 2.0", " 3, 20.0, 3.0", " 4, 20.0, 4.0")
-        Assert.Equal({"A.6 7", "A.2 2", "A.3 3", "A.2 A.2-A.3 0.5L 0"},
-                     Block("-T X.OUT -N X.INP", True, {"HEADER NODE DATA, A", "BIV 6, 20.0, 7.0", "INCLUDE PART.INP,2:3",
+        Assert.Equal({"A.6 7", "A.8 9", "A.10 9", "A.2 2", "A.3 3", "A.2 A.2-A.3 0.5L 0"},
+                     Block("-T X.OUT -N X.INP", True, {"HEADER NODE DATA, A", "BIV 6, 20.0, 7.0", "BIM 8, 2, 2, 20.0, 9.0", "INCLUDE PART.INP,2:3",
                            "HEADER CONDUCTOR DATA, A", " 2, 2, 3, 0.5"}))
     End Sub
 

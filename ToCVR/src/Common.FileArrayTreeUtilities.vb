@@ -280,7 +280,7 @@ ErrorHandler:
         Dim i As Long
 
         If XValue > DataArray(0, DataArray.GetUpperBound(1)) Then XValue = XValue Mod DataArray(0, DataArray.GetUpperBound(1))
-        For i = 2 To DataArray.GetUpperBound(1)
+        For i = 1 To DataArray.GetUpperBound(1)
             If DataArray(0, i - 1) <= XValue And DataArray(0, i) >= XValue Then
                 Slope = (DataArray(1, i) - DataArray(1, i - 1)) / (DataArray(0, i) - DataArray(0, i - 1))
                 Yintercept = DataArray(1, i) - (Slope * DataArray(0, i))
@@ -289,7 +289,7 @@ ErrorHandler:
             End If
         Next i
         If i = DataArray.GetUpperBound(1) + 1 Then
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End If
         Return YValue
     End Function

@@ -222,9 +222,9 @@ ErrorHandler:
         Public Function GetExtensionName(ByVal filename As String) As String
             If filename.Trim = "" Then Return "!!!"
             File = New System.IO.FileInfo(filename)
-            ' The leading dot is dropped: "model.dat" gives "dat". A name without an extension
-            ' makes Substring(1) throw.
-            Return File.Extension.Substring(1)
+            ' The leading dot is dropped: "model.dat" gives "dat", and a name without an
+            ' extension gives "".
+            Return File.Extension.TrimStart("."c)
         End Function
         Public Class FSO_File
             Public Size As Long

@@ -177,9 +177,9 @@ Partial Module Common
                             Exit For
                         End If
 
-                        ' The text after the last delimiter is stored at index NoEntries without
-                        ' being counted, so the returned array has NoEntries + 1 elements. If
-                        ' InputStr ends with a delimiter, that slot stays Nothing.
+                        ' The text after the last delimiter is stored at index NoEntries and
+                        ' counted after the loop. If InputStr ends with a delimiter, that slot
+                        ' stays Nothing.
                         If I = Len(InputStr) Then
                             Tmp(NoEntries) = Mid(InputStr, FirstPos, I - FirstPos + 1)
                             If TrimValues Then Tmp(NoEntries) = Trim(Tmp(NoEntries)) 'TrimValues, trim the output values?
@@ -198,7 +198,8 @@ Partial Module Common
             ' less than the original allocated), then assign Tmp to the return array
             '-----------------------------------------------------------------------------------
             ReDim Preserve Tmp(NoEntries)
-            ' For empty InputStr this returns one Nothing element with NoEntries 0.
+            NoEntries = NoEntries + 1
+            ' For empty InputStr this returns one Nothing element with NoEntries 1.
             ParseString = Tmp
 
         End If

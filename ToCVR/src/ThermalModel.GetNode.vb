@@ -394,16 +394,11 @@ Partial Public Class ThermalModel
                             .NodeNo = CInt(Num) + (i - 1) * CInt(Lst(2))
                             .Submodel = CurrentSubmodel
                             .TempExpression = Lst(3)
-                            Dim tmpStr As String
-                            tmpStr = Lst(4) & "*" & Lst(5)
-                            If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
-                            .CapExpression = "1./(1./(" & tmpStr & ")+1./("
-                            tmpStr = Lst(6) & "*" & Lst(7)
-                            If tmpStr Like "A#*" Or tmpStr Like "A(#*)" Then tmpStr = CurrentSubmodel & tmpStr
-                            .CapExpression = .CapExpression & tmpStr & "))"
+                            ' The capacitance is the optional fifth field, as the form above gives it.
+                            If Lst.GetUpperBound(0) >= 4 Then .CapExpression = Lst(4)
 
                             'If the tmm_Node is negative then it's fixed
-                            If Lst(5) Like "-*" Then
+                            If .CapExpression Like "-*" Then
                                 If .NodeNo < 0 Then
                                     .NodeType = "H"
                                 Else

@@ -699,10 +699,15 @@ ProcExit:       '************************************************
                     Application.DoEvents()
                 End If
                 Exit Sub
-' Any runtime error lands here. Only the storage preference is restored before Stop.
+' Any runtime error lands here. The storage preference is restored, the error is reported and
+' the open files are closed.
 ProcErr:        '************************************************
                 tarpPreference.OptimizeDataStorage = prevOptimizeDataStorage
-                Stop
+                MsgBox("Error in Backload.Calculate: " & Err.Description)
+                ErrorEncountered = True
+                If Not IsNothing(ThermalFile) Then ThermalFile.Close()
+                If Not IsNothing(TempValidationStream) Then TempValidationStream.Close()
+                If Debugger.IsAttached Then Stop
             End Sub
 
         End Class
